@@ -1,4 +1,4 @@
-Imports MideViaLib.MideViaLib
+Imports AccVbLib.AccVbLib
 
 Friend Class cDongle
 
@@ -70,7 +70,7 @@ Friend Class cDongle
 		Try
 			mutex.WaitOne()
 		Catch ex As UnauthorizedAccessException
-			MideVia_Msg(Me, MSGLEVEL.msg_error, "Dongle.vb", "Fehler beim Mutex-Zugriff: " & ex.Message, "", Nothing, "", "", MSG_ACCEPTSTAT.msgaccept_none, True, True)
+			AccVb_Msg(Me, MSGLEVEL.msg_error, "Dongle.vb", "Fehler beim Mutex-Zugriff: " & ex.Message, "", Nothing, "", "", MSG_ACCEPTSTAT.msgaccept_none, True, True)
 		End Try
 
 		Try
@@ -113,7 +113,7 @@ Friend Class cDongle
 				lStatus = LC_close(liHandle)
 			End If
 		Catch ex As Exception
-			MideVia_Msg(Me, MSGLEVEL.msg_error, "Dongle.vb", "Fehler beim Ermitteln der Hardware-ID:" & ex.Message, "", Nothing, "", "", MSG_ACCEPTSTAT.msgaccept_none, True, True)
+			AccVb_Msg(Me, MSGLEVEL.msg_error, "Dongle.vb", "Fehler beim Ermitteln der Hardware-ID:" & ex.Message, "", Nothing, "", "", MSG_ACCEPTSTAT.msgaccept_none, True, True)
 		Finally
 			mutex.ReleaseMutex()
 		End Try

@@ -1,6 +1,6 @@
 Imports System.Net
 Imports System.IO
-Imports MideViaLib
+Imports AccVbLib
 Imports System.Net.Configuration
 Imports System.Reflection
 Imports System.Threading
@@ -65,7 +65,7 @@ Public Class HttpRequestClient
         Try
             ' The SecurityProtocol assigned below is process-wide, so the last caller's value
             ' applies to all later connections in the process.
-            MideViaLib.MideViaLib.LogMgr.LogMsg(Me, "HTTP --> " & sIpa & "/" & sPath, 15)
+            AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "HTTP --> " & sIpa & "/" & sPath, 15)
             ' The following command is recommended by Microsoft - otherwise I got the error message:
             '  "Could not create SSL/TLS Secure Channel" when trying to send HTTP requests to the MS server...
             System.Net.ServicePointManager.SecurityProtocol = spt
@@ -322,14 +322,14 @@ Public Class HttpRequestClient
         Dim cnonce As String = Guid.NewGuid().ToString("N").Substring(0, 8) ' Client Nonce
 
         ' Berechnung der Response (nur einfaches Beispiel, für komplexe Fälle ist mehr Code erforderlich)
-        Dim ha1 As String = MideViaLib.MideViaLib.MideVia_MD5string(String.Format("{0}:{1}:{2}", username, realm, password))
-        Dim ha2 As String = MideViaLib.MideViaLib.MideVia_MD5string(String.Format("{0}:{1}", method, uriString))
+        Dim ha1 As String = AccVbLib.AccVbLib.AccVb_MD5string(String.Format("{0}:{1}:{2}", username, realm, password))
+        Dim ha2 As String = AccVbLib.AccVbLib.AccVb_MD5string(String.Format("{0}:{1}", method, uriString))
         Dim response As String
 
         If Not String.IsNullOrEmpty(qop) Then
-            response = MideViaLib.MideViaLib.MideVia_MD5string(String.Format("{0}:{1}:{2}:{3}:{4}:{5}", ha1, nonce, nc, cnonce, qop, ha2))
+            response = AccVbLib.AccVbLib.AccVb_MD5string(String.Format("{0}:{1}:{2}:{3}:{4}:{5}", ha1, nonce, nc, cnonce, qop, ha2))
         Else
-            response = MideViaLib.MideViaLib.MideVia_MD5string(String.Format("{0}:{1}:{2}", ha1, nonce, ha2))
+            response = AccVbLib.AccVbLib.AccVb_MD5string(String.Format("{0}:{1}:{2}", ha1, nonce, ha2))
         End If
 
         ' Erstellen des Authorization-Headers
@@ -430,7 +430,7 @@ Public Class HttpRequestClient
                 ' Deshalb vor dem Senden als Event müssen uns selber in der Aufruf-Reihenfolge
                 ' vorandrängen...
                 iStep = 3
-                MideViaLib.MideViaLib.LogMgr.LogMsg(Me, "HTTP <-- " & oResponseData.m_sAbsolutePath & vbCrLf & oResponseData.m_oHeaders.ToString, 15)
+                AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "HTTP <-- " & oResponseData.m_sAbsolutePath & vbCrLf & oResponseData.m_oHeaders.ToString, 15)
                 iStep = 4
                 RaiseEvent evDataReceived(oResponseData.m_abyRecData, oResponseData.m_sAbsolutePath, oResponseData.m_oHeaders)
             End If
@@ -443,7 +443,7 @@ Public Class HttpRequestClient
     Private Sub PostErrorIfAppIsRunning(ByVal ex As Exception)
         ' Errors are posted only while the application status is AS_RUNNING; otherwise they are
         ' dropped. Received data is posted regardless of status.
-        If MideViaLib.MideViaLib.MideVia_AppStatus = MideViaLib.MideViaLib.APPSTATUS.AS_RUNNING Then
+        If AccVbLib.AccVbLib.AccVb_AppStatus = AccVbLib.AccVbLib.APPSTATUS.AS_RUNNING Then
             Me.m_WFSC.Post(New SendOrPostCallback(AddressOf FireErrorOnCallThread), ex)
         End If
     End Sub
@@ -497,7 +497,7 @@ Public Class HttpRequestClient
             End If
         End If
 
-        MideViaLib.MideViaLib.LogMgr.LogMsg(Me, sErrorType & "-Error " & CStr(iSysErrorCode) & ": " & sExp, 3)
+        AccVbLib.AccVbLib.LogMgr.LogMsg(Me, sErrorType & "-Error " & CStr(iSysErrorCode) & ": " & sExp, 3)
         RaiseEvent evError(sExp, iSysErrorCode)
     End Sub
 

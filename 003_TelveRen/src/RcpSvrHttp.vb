@@ -20,7 +20,7 @@ Partial Public Class RcpSvrHttp
 
     Private m_iMyStatusIdx As Integer
 
-    Private WithEvents m_oDefragLines As RalvibexVbLib.cDefragLines
+    Private WithEvents m_oDefragLines As AccVbLib.cDefragLines
 
     ''' <summary>
     ''' Constructor.
@@ -31,7 +31,7 @@ Partial Public Class RcpSvrHttp
     ''' any generated data on their own.</remarks>
     Public Sub New(sHttpRootDir As String)
         Me.New()
-        RalvibexVbLib.RalvibexVb_AddBackslash(sHttpRootDir)
+        AccVbLib.AccVb_AddBackslash(sHttpRootDir)
         m_sRootDir = sHttpRootDir
     End Sub
 
@@ -42,7 +42,7 @@ Partial Public Class RcpSvrHttp
     ''' </summary>
     ''' <param name="sHttpStatus"></param>
     Public Sub SendHttpStatus(ByRef sHttpStatus As String, Optional bClose As Boolean = False, Optional sMoreParams As String = Nothing)
-        RalvibexVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: SendHttpStatus '" & sHttpStatus & "'", 15)
+        AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: SendHttpStatus '" & sHttpStatus & "'", 15)
 
 
         p_losStatus(m_iMyStatusIdx) = "HTTP/" & m_sHttpVer & " Status " & sHttpStatus
@@ -105,7 +105,7 @@ Partial Public Class RcpSvrHttp
     End Sub
 
     Private Sub EventhandlerDispose()
-        RalvibexVbLib.cObjectMgr.DisposeObj(m_oDefragLines)
+        AccVbLib.cObjectMgr.DisposeObj(m_oDefragLines)
     End Sub
 
     Private Sub m_oDefragLines_evLineComplete(ByRef sLine As String) Handles m_oDefragLines.evLineComplete
@@ -124,7 +124,7 @@ Partial Public Class RcpSvrHttp
                     sPars = sAllPars(1)
                 End If
 
-                RalvibexVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: navigating to '" & sPageName & "'" & sPars, 15)
+                AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: navigating to '" & sPageName & "'" & sPars, 15)
 
                 p_losStatus(m_iMyStatusIdx) = "navigating '" & sPageName & "'" & sPars
 
@@ -166,7 +166,7 @@ Partial Public Class RcpSvrHttp
                             Return
                         End If
 
-                        oFileData = RalvibexVbLib.RalvibexVb_FileRead(sPageName, False, True, False, "")
+                        oFileData = AccVbLib.AccVb_FileRead(sPageName, False, True, False, "")
 
                     End If
                     Dim oSB As New System.Text.StringBuilder
@@ -200,7 +200,7 @@ Partial Public Class RcpSvrHttp
                     TcpSend(oFileData)
                     TcpSend(vbNewLine)
 
-                    RalvibexVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!", 15)
+                    AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!", 15)
 
                 End If
             End If

@@ -1,6 +1,6 @@
-Imports RalvibexVbLib.RalvibexVbLib.LogMgr
-Imports RalvibexVbLib
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib.AccVbLib.LogMgr
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
 
 Public Class SmtpSender
 	'https://de.wikipedia.org/wiki/Simple_Mail_Transfer_Protocol
@@ -188,7 +188,7 @@ Public Class SmtpSender
 
 		RaiseEvent evLineReceived(sLine)
 
-		lLineResponse = RalvibexVb_String2Int32(Left$(sLine, 3))
+		lLineResponse = AccVb_String2Int32(Left$(sLine, 3))
 
 		If lLineResponse = 220 Then
 			If Len(m_sSmtpUsr) Then
@@ -250,7 +250,7 @@ Public Class SmtpSender
 		ElseIf lLineResponse = 354 Then
 			SetStatus(SMTP_STATUS.SMTPSTAT_Send_Data, "")
 			Dim sTempEmailContent As String = m_sEmailContent
-			If m_iMaxLineLength Then sTempEmailContent = RalvibexVb_LineLengthLimiter(sTempEmailContent, m_iMaxLineLength)
+			If m_iMaxLineLength Then sTempEmailContent = AccVb_LineLengthLimiter(sTempEmailContent, m_iMaxLineLength)
 			sTempEmailContent = DotStuffLines(sTempEmailContent)
 			SendCmd("From: <" & m_sEmailFrom & ">" & vbCrLf &
 			"To: <" & m_sEmailTo & ">" & vbCrLf &

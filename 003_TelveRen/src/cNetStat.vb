@@ -2,15 +2,15 @@ Option Explicit On
 Option Strict On
 
 Imports System.Windows.Forms
-Imports MideViaLib
-Imports MideViaLib.MideViaLib
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
 
 ''' <summary>
 ''' Runs "netstat -ano", keeps the lines whose local port and protocol match, and reports them
 ''' through evPortInfo on the thread that owns the control passed to the constructor.
 ''' </summary>
 Public Class cNetStat
-    Inherits cMideViaClass
+    Inherits cAccVbClass
 
     Private ReadOnly m_oGuiControl As Control
     ''' <summary>
@@ -73,12 +73,12 @@ Public Class cNetStat
             Dim sCep As String = cols(eNetStatCols.LocalCep)
             Dim portIp() As String = sCep.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
             If portIp.Length <> 2 Then Continue For
-            Dim iPortNodeListener As Integer = MideVia_String2Int32(portIp(1))
+            Dim iPortNodeListener As Integer = AccVb_String2Int32(portIp(1))
             If iPortNodeListener <> iPort Then Continue For
             ' The comparison is case-sensitive, so the caller must pass "TCP" or "UDP" in
             ' upper case.
             If cols(eNetStatCols.TransportLayerProtocol) <> sTransportLayerProtocol Then Continue For
-            Dim iPid As Integer = MideVia_String2Int32(cols(cols.Length - 1))
+            Dim iPid As Integer = AccVb_String2Int32(cols(cols.Length - 1))
             ' Lines reporting PID 0 are dropped.
             If iPid = 0 Then Continue For
             Dim oci As New cConnectionInfo

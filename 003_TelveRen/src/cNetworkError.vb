@@ -1,9 +1,9 @@
 Option Explicit On
 Option Strict On
 
-Imports MideViaLib
-Imports MideViaLib.MideViaLib
-Imports MideViaLib.DateAndTimeLib
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
+Imports AccVbLib.DateAndTimeLib
 
 ''' <summary>
 ''' Network error record. Only Caller and HandledBy can change after construction. RcpParams and
@@ -115,10 +115,10 @@ Public Class cNetworkError
         Dim sTC As String = oRcpLine.GetValue("networkerror_tc", "")
         Dim sOut4 As String = Nothing
         m_i64Tc = DAT_UTC17ToI64(sTC, sOut4)
-        m_iErrorCode = CType(MideVia_String2Int32(oRcpLine.GetValue("networkerror_errorcode", "")), eNetworkError)
-        m_iParam = MideVia_String2Int32(oRcpLine.GetValue("networkerror_iparam", ""))
-        m_sParam = MideVia_DeEscaping(oRcpLine.GetValue("networkerror_sparam", ""))
-        m_sErrorDescription = MideVia_DeEscaping(oRcpLine.GetValue("networkerror_errordescription", ""))
+        m_iErrorCode = CType(AccVb_String2Int32(oRcpLine.GetValue("networkerror_errorcode", "")), eNetworkError)
+        m_iParam = AccVb_String2Int32(oRcpLine.GetValue("networkerror_iparam", ""))
+        m_sParam = AccVb_DeEscaping(oRcpLine.GetValue("networkerror_sparam", ""))
+        m_sErrorDescription = AccVb_DeEscaping(oRcpLine.GetValue("networkerror_errordescription", ""))
         ' The caller is written and read without escaping, unlike sParam and the description.
         m_sCaller = oRcpLine.GetValue("networkerror_caller", "")
         ' sOut4 is reused here to hold the osi4 value.
@@ -139,8 +139,8 @@ Public Class cNetworkError
         Return "networkerror_tc=" & DAT_i64ToUTC17(m_i64Tc) & sSeparator & _
                "networkerror_errorcode=" & CStr(m_iErrorCode) & sSeparator & _
                "networkerror_iparam=" & CStr(m_iParam) & sSeparator & _
-               "networkerror_sparam=" & MideVia_Escaping(m_sParam) & sSeparator & _
-               "networkerror_errordescription=" & MideVia_Escaping(m_sErrorDescription) & sSeparator & _
+               "networkerror_sparam=" & AccVb_Escaping(m_sParam) & sSeparator & _
+               "networkerror_errordescription=" & AccVb_Escaping(m_sErrorDescription) & sSeparator & _
                "networkerror_caller=" & m_sCaller & sSeparator & _
                "networkerror_osi4=" & m_OsiLayer4Protocol.ToString & sSeparator & _
                "networkerror_osi3=" & m_OsiLayer3Protocol.ToString

@@ -2,7 +2,7 @@
 ''' A class that keeps a list of IRcp objects, and forwards their dispose events when being disposed.
 ''' </summary>
 Public Class cRcpDispatcher
-    Inherits RalvibexVbLib.cRalvibexVbClass
+    Inherits AccVbLib.cAccVbClass
 
 
     Private ReadOnly m_oTcp As ctlTcpRcp
@@ -22,7 +22,7 @@ Public Class cRcpDispatcher
         ' An empty list is only reported. The dispatcher stays usable, and AddProtocol can still
         ' add handlers later.
         If m_loIRcp.Count = 0 Then
-            RalvibexVbLib.RalvibexVb_AppError("RcpDispatcher", "There was an incoming TCP call, but no protocol module to handle it")
+            AccVbLib.AccVb_AppError("RcpDispatcher", "There was an incoming TCP call, but no protocol module to handle it")
         Else
             For Each o In m_loIRcp
                 o.Init(m_oTcp)

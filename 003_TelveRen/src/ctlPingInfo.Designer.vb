@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class ctlPingInfo
-    Inherits RalvibexVbLib.RalvibexVbUserControl
+    Inherits AccVbLib.AccVbUserControl
 
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer

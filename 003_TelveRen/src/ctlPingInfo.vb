@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.NetworkInformation
 Imports System.Text
 Imports System.Net.NetworkInformation.Ping
-Imports RalvibexVbLib
+Imports AccVbLib
 
 ''' <summary>
 ''' 
@@ -12,7 +12,7 @@ Imports RalvibexVbLib
 ''' Once an ip address is set the ping request is startet an then periodically repeated (interval by <span Class="code">SetInterval()</span>).
 ''' </summary>
 Public Class ctlPingInfo
-Inherits RalvibexVbLib.RalvibexVbUserControl
+Inherits AccVbLib.AccVbUserControl
 #Region "Public types and members"
     '========================================================
     ' public types and members
@@ -232,7 +232,7 @@ Inherits RalvibexVbLib.RalvibexVbUserControl
         If labPingInfo.Tag IsNot Nothing Then
             s = s & " from " + labPingInfo.Tag.ToString
         End If
-        RalvibexVbLib.RalvibexVb_TextDisplay(labPingInfo.Text, s, 10, -36, 500, 100, True, Decimal.Zero)
+        AccVbLib.AccVb_TextDisplay(labPingInfo.Text, s, 10, -36, 500, 100, True, Decimal.Zero)
     End Sub
     '--------------------------------------------------------
     ' start pending ping request on handle creation

@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class ctlTcpRcp
-    Inherits MideViaLib.MideViaUserControl
+    Inherits AccVbLib.AccVbUserControl
 
     'Wird vom Windows Form-Designer benötigt.
     Private components As System.ComponentModel.IContainer

@@ -1,6 +1,6 @@
 Imports System.Text
 Imports System.Net
-Imports MideViaLib
+Imports AccVbLib
 Imports System.Net.Sockets
 Imports System.ComponentModel
 
@@ -9,7 +9,7 @@ Imports System.ComponentModel
 ''' data through a dispatcher until a module is attached. It also answers alive probes and enforces
 ''' the listen and alive timeouts.
 ''' </summary>
-Public Class ctlTcpRcp : Inherits MideViaUserControl
+Public Class ctlTcpRcp : Inherits AccVbUserControl
 
     Private m_lIdx As Integer = 0
     Private m_oRcp As IRcp = Nothing
@@ -18,7 +18,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     Private m_bAliveCheck As Boolean = False
     Private m_sRcpFrom As String = Nothing
     Private m_sRcpTo As String = Nothing
-    Private m_enc As Encoding = MideViaLib.MideVia_Encoding
+    Private m_enc As Encoding = AccVbLib.AccVb_Encoding
     Private ReadOnly m_sbReceivedData As New StringBuilder
     Private m_i64ListenTimeoutSec As Long = 0
     Private m_i64ListenTimeout As Long = 0
@@ -32,7 +32,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     Private m_i64BytesReceived As Long = 0
     Private m_sCloseInfo As String = Nothing
     Private m_sCloseReason As String = Nothing
-    Private WithEvents m_oPopupMenu As MideViaLib.frmPopupMenu
+    Private WithEvents m_oPopupMenu As AccVbLib.frmPopupMenu
     Private m_oRcpDispatcher As cRcpDispatcher    ' Auflistung von Rcp's, welche für die Protokoll-Erkennung auf eingehenden Daten dieser Verbindung herangezogen werden
     Private m_bAccepting As Boolean = False
     Private Const cnstMaxLenReceivedDataInStatus As Integer = 100
@@ -43,7 +43,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     ''' Disposes the attached module and detaches the socket handlers added in Init.
     ''' </summary>
     Private Sub Me_evDispose(bDisposing As Boolean) Handles Me.evDispose
-        MideViaLib.cObjectMgr.DisposeObj(m_oRcp)
+        AccVbLib.cObjectMgr.DisposeObj(m_oRcp)
         RemoveHandler ctlTcpSock1.evTcpRequest, AddressOf RequestHandler
         RemoveHandler ctlTcpSock1.evTcpConnected, AddressOf ConnectedHandler
         RemoveHandler ctlTcpSock1.evTcpClosed, AddressOf ClosedHandler
@@ -107,7 +107,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
             LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Send was called with empty string", 2)
             Return False
         Else
-            If m_bLogging Then LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "] --> " & MideVia_Escaping(sData), 14)
+            If m_bLogging Then LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "] --> " & AccVb_Escaping(sData), 14)
             Dim aby As Byte() = m_enc.GetBytes(sData)
             Return Send(aby)
         End If
@@ -334,7 +334,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
         ' the handlers twice.
         Static s_bInitialized As Boolean = False
         If s_bInitialized Then
-            MideVia_AppError(Me.GetType().Name, "Multiple call of Sub 'Init' is not allowed!")
+            AccVb_AppError(Me.GetType().Name, "Multiple call of Sub 'Init' is not allowed!")
             Exit Sub
         End If
         s_bInitialized = True
@@ -371,7 +371,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
         Dim sLocalProt As String = ""
         RaiseEvent evGetRcpLocalProtocol(Me, sLocalProt)
         LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Connect " & sLocalProt & " -> " & sIpAddress & ":" & sTcpPort, 13)
-        TimerMgr.Subscribe(Me, MideViaLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, MideViaLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
+        TimerMgr.Subscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, AccVbLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
         Return ctlTcpSock1.Connect(sIpAddress, sTcpPort, bNoDelay)
     End Function
     ' Listen
@@ -379,7 +379,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     Friend Function Listen(sTcpPort As String, Optional sHostNameOrAddress As String = "", Optional bNoDelay As Boolean = True, Optional i64ListenTimeoutSec As Long = 0) As Boolean
         InitConnectionParams()
         m_sStatus = "Listening..."
-        TimerMgr.Subscribe(Me, MideViaLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, MideViaLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
+        TimerMgr.Subscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, AccVbLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
         ' Kept only to be passed along with each incoming request. The listening connection itself
         ' gets no deadline.
         m_i64ListenTimeoutSec = i64ListenTimeoutSec
@@ -395,7 +395,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     'Verbindung aus Warteschlange entgegennehmen
     Friend Function Accept(lIndexOfListenCon As Integer, sbc As ctlTcpSock.cSockBufCep, Optional StringEncoder As Encoding = Nothing, Optional i64ListenTimeoutSec As Long = 0) As Boolean
         InitConnectionParams()
-        TimerMgr.Subscribe(Me, MideViaLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, MideViaLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
+        TimerMgr.Subscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar, AccVbLib.frmTimerMgr.eTimerEventsDependingOnAppStatus.None)
         ' Zero means no deadline. Otherwise the deadline is an absolute second; for example, now
         ' 1000 plus 30 gives 1030.
         If i64ListenTimeoutSec <> 0 Then
@@ -419,7 +419,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     'Anruf an Server(IP,Port), der von unser Listener entgegengenommen werden kann
     Private Sub RequestHandler(ByVal sender As Object, ByVal sbc As ctlTcpSock.cSockBufCep)
         ' Requests are handled only while MideVia_AppStatus is at most APPSTATUS_Closing.
-        If MideVia_AppStatus <= MideViaLib.MideViaLib.APPSTATUS_Closing Then
+        If AccVb_AppStatus <= AccVbLib.AccVbLib.APPSTATUS_Closing Then
             Try
                 ' IP-Address prüfen
                 Dim ipep As IPEndPoint = CType(sbc.Socket.RemoteEndPoint, IPEndPoint)
@@ -436,7 +436,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
                     cObjectMgr.DisposeObj(sbc)
                 End If
             Catch ex As Exception
-                MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL_Warning, "Annahme von TCP Verbindungen", "IP-Adresse des Anrufers konnte nicht ermittelt werden." & vbLf, "", Nothing, ex.ToString(), "TcpErrAcceptFailed_NoIpaAvailable", MideViaLib.MideViaLib.MSG_ACCEPTSTAT_Ok, True, True)
+                AccVb_Msg(Me, AccVbLib.AccVbLib.MSGLEVEL_Warning, "Annahme von TCP Verbindungen", "IP-Adresse des Anrufers konnte nicht ermittelt werden." & vbLf, "", Nothing, ex.ToString(), "TcpErrAcceptFailed_NoIpaAvailable", AccVbLib.AccVbLib.MSG_ACCEPTSTAT_Ok, True, True)
             Finally
                 ' Runs on acceptance, rejection and exceptions alike, so the listener is always
                 ' prepared for the next request.
@@ -478,7 +478,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     End Sub
     Private Sub ReceiveHandler(ByVal sender As Object, ByVal aby As Byte())
         ' Same application status gate as for requests. Data arriving later is dropped.
-        If MideVia_AppStatus <= MideViaLib.MideViaLib.APPSTATUS_Closing Then
+        If AccVb_AppStatus <= AccVbLib.AccVbLib.APPSTATUS_Closing Then
             ' Daten für tiefere Programmebenen empfangen
             If m_bAccepting Then
                 m_bAccepting = False
@@ -498,7 +498,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
             ' text decoded below uses the replaced bytes.
             RaiseEvent evTcpReceive(Me, aby, oRcp)
             Dim sData As String = m_enc.GetString(aby)
-            If m_bLogging Then LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "] <-- " & MideVia_Escaping(sData), 14)
+            If m_bLogging Then LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "] <-- " & AccVb_Escaping(sData), 14)
             ' Text is buffered only while no module is attached. CheckAlive may shorten s, and the
             ' buffer is rebuilt only when it did.
             If m_oRcp Is Nothing Then
@@ -522,9 +522,9 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
     Private Sub CheckDestination(sData As String)
         ' Only the first line, up to the first CR or LF, is examined. A buffer without a line end
         ' is left for a later call.
-        Dim iPosCR As Integer = MideViaLib.MideVia_InstrMultiple(1, sData, {vbCr, vbLf})
+        Dim iPosCR As Integer = AccVbLib.AccVb_InstrMultiple(1, sData, {vbCr, vbLf})
         If iPosCR > 0 Then
-            Dim sLine As String = MideVia_Substring(sData, 0, iPosCR - 1)
+            Dim sLine As String = AccVb_Substring(sData, 0, iPosCR - 1)
             Dim lst As New List(Of String)
             Dim arr As String() = Split(sLine, " ")
             For Each s As String In arr
@@ -553,21 +553,21 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
             Dim iPosAfter As Integer = iPos + tokenAlive.Length
             ' After a tab the rest of the line is skipped up to the next CR or LF, so
             ' "alive<TAB>x<CR>" still counts.
-            If MideVia_Substring(sData, iPosAfter - 1, 1) = vbTab Then iPosAfter = MideVia_InstrMultiple(iPosAfter, sData, {vbCr, vbLf})
+            If AccVb_Substring(sData, iPosAfter - 1, 1) = vbTab Then iPosAfter = AccVb_InstrMultiple(iPosAfter, sData, {vbCr, vbLf})
             ' CR and LF are tested in turn, so CRLF, a bare CR or a bare LF each end the line and
             ' are removed with it.
-            If MideVia_Substring(sData, iPosAfter - 1, 1) = vbCr Then bOk = True : iPosAfter += 1
-            If MideVia_Substring(sData, iPosAfter - 1, 1) = vbLf Then bOk = True : iPosAfter += 1
+            If AccVb_Substring(sData, iPosAfter - 1, 1) = vbCr Then bOk = True : iPosAfter += 1
+            If AccVb_Substring(sData, iPosAfter - 1, 1) = vbLf Then bOk = True : iPosAfter += 1
             If bOk Then
                 Dim iKey As Integer = iPos
                 ' Walks back to the start of the line so that text before the token on the same
                 ' line becomes part of the compared string; "xalive" therefore does not match.
                 While iKey > 0
-                    If MideVia_Substring(sData, iKey - 1, 1) = vbCr OrElse MideVia_Substring(sData, iKey - 1, 1) = vbLf Then Exit While
+                    If AccVb_Substring(sData, iKey - 1, 1) = vbCr OrElse AccVb_Substring(sData, iKey - 1, 1) = vbLf Then Exit While
                     iKey -= 1
                 End While
                 iKey += 1
-                Dim sSubStr As String = MideVia_Substring(sData, iKey - 1, iPos + tokenAlive.Length - iKey)
+                Dim sSubStr As String = AccVb_Substring(sData, iKey - 1, iPos + tokenAlive.Length - iKey)
                 If sSubStr = tokenAlive OrElse
                    sSubStr = "cmd=alive" OrElse
                    sSubStr = "cmd=test alive" Then
@@ -580,7 +580,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
                     Send(sSubStr & " OK" & vbCrLf)
                     ' Removes the line from its first character through its terminator, so
                     ' protocol detection never sees the probe.
-                    sData = MideVia_Substring(sData, 0, iKey - 1) & MideVia_Substring(sData, iPosAfter - 1, -1)
+                    sData = AccVb_Substring(sData, 0, iKey - 1) & AccVb_Substring(sData, iPosAfter - 1, -1)
                 End If
             End If
             iPos = InStr(iPos + 1, sData, tokenAlive)
@@ -610,7 +610,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
         ' is shown.
         If oNetworkError.HandledBy.Count = 0 Then
             ' Wenn kein Handler, zumindest allgemeine GUI-Darstellung
-            MideVia_Msg(Me, MideViaLib.MideViaLib.MSGLEVEL_Error, "TCP[" & m_lIdx & "]", sMsg, "?", Nothing, "", "TcpErrHandler", MideViaLib.MideViaLib.MSG_ACCEPTSTAT_Ok, True, True)
+            AccVb_Msg(Me, AccVbLib.AccVbLib.MSGLEVEL_Error, "TCP[" & m_lIdx & "]", sMsg, "?", Nothing, "", "TcpErrHandler", AccVbLib.AccVbLib.MSG_ACCEPTSTAT_Ok, True, True)
         End If
     End Sub
     'Ergebnis der Namensauflösung weiterleiten
@@ -640,11 +640,11 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
                 m_oPopupMenu.AddItem("Detaillierte Verbindungsdaten anzeigen", &HFF00)
                 m_oPopupMenu.AddItem("Logbuch " & If(m_bLogging, "de", "") & "aktivieren", &HFFFF)
                 m_oPopupMenu.AddItem("Verbindung manuell trennen", &HFF)
-                MideVia_Display(m_oPopupMenu, True, -30, -40, False)
+                AccVb_Display(m_oPopupMenu, True, -30, -40, False)
         End Select
     End Sub
     Private Sub m_oPopupMenu_evSelected(eventSender As Object, iItemNr As Integer) Handles m_oPopupMenu.evSelected
-        LogMgr.LogMsg(Me, "User has selected menu entry '" & MideVia_Substring(m_oPopupMenu.ItemText(iItemNr), 1, -1) & "' for TCP[" & m_lIdx & "]", 6)
+        LogMgr.LogMsg(Me, "User has selected menu entry '" & AccVb_Substring(m_oPopupMenu.ItemText(iItemNr), 1, -1) & "' for TCP[" & m_lIdx & "]", 6)
         ' Item numbers follow the AddItem order above.
         Select Case iItemNr
             Case 0 'detaillierte Verbindungsdaten anzeigen
@@ -669,7 +669,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
         If m_sCloseReason IsNot Nothing Then
             sClosedTxt = vbCrLf & "Closed by " & m_sCloseReason
         End If
-        With MideVia_TextDisplay(labStatus.Text & vbCrLf &
+        With AccVb_TextDisplay(labStatus.Text & vbCrLf &
                                "Connection " & If(ctlTcpSock1.TcpAccepted, "accepted", "established") & ": " & ctlTcpSock1.ConnectionStartTime.ToString() & If(ctlTcpSock1.ConnectionEndTime = Nothing, "", " - " & ctlTcpSock1.ConnectionEndTime.ToString()) & " (" & tmGap.ToString() & ")" & vbCrLf &
                                m_i64BytesSent & " bytes sent, " & m_i64BytesReceived & " bytes received" & vbCrLf &
                                "Text encoding: " & m_enc.CodePage & " - " & m_enc.EncodingName & vbCrLf &
@@ -678,7 +678,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
             .rtb.Font = New System.Drawing.Font(FontFamily.GenericMonospace, 10)
         End With
     End Sub
-    Private Sub Me_evTimer(eTimerType As MideViaLib.frmTimerMgr.TIMER_TYPE, dblTimerValue As Double) Handles Me.evTimer
+    Private Sub Me_evTimer(eTimerType As AccVbLib.frmTimerMgr.TIMER_TYPE, dblTimerValue As Double) Handles Me.evTimer
         ' The socket is closed directly here. The close reason is kept so the status line can show
         ' it.
         If ctlTcpSock1.Status = ctlTcpSock.TCP_SOCKET_STATUS.TSS_ERROR Then
@@ -704,7 +704,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
             End If
         End If
         If ctlTcpSock1.IsBusy = False Then
-            TimerMgr.Unsubscribe(Me, MideViaLib.frmTimerMgr.TIMER_TYPE.WaitingForPoolConnect)
+            TimerMgr.Unsubscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForPoolConnect)
         End If
     End Sub
     Private Sub DisplayConStatus()
@@ -725,7 +725,7 @@ Public Class ctlTcpRcp : Inherits MideViaUserControl
         ' unrecognised data instead of the module status.
         If m_oRcpDispatcher IsNot Nothing Then
             sStat = "Dispatcher"
-            sStat1 = MideVia_Escaping(m_sbReceivedData.ToString)
+            sStat1 = AccVb_Escaping(m_sbReceivedData.ToString)
             If sStat1.Length > cnstMaxLenReceivedDataInStatus Then
                 sStat1 = sStat1.Substring(0, cnstMaxLenReceivedDataInStatus)
             End If

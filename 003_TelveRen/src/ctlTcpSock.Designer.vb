@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class ctlTcpSock
-    Inherits MideViaLib.MideViaUserControl
+    Inherits AccVbLib.AccVbUserControl
 
     'Die Komponente "Windows Form-Designer" benötigt diese Prozedur.
     Private components As System.ComponentModel.IContainer

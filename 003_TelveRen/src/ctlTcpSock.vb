@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports MideViaLib
+Imports AccVbLib
 
 Public Class ctlTcpSock
 
@@ -1175,7 +1175,7 @@ Public Class ctlTcpSock
         sb.AppendLine("Status of  local DNS query: " & LocalHostNameStatus.ToString.Substring(4))
         sb.AppendLine("Status of remote DNS query: " & RemoteHostNameStatus.ToString.Substring(4))
 
-        MideVia_TextDisplay(sb.ToString, "TCP/IP socket status", 10, -36, 640, 360, True, 0D).rtb.Font = New Font(FontFamily.GenericMonospace, 10)
+        AccVb_TextDisplay(sb.ToString, "TCP/IP socket status", 10, -36, 640, 360, True, 0D).rtb.Font = New Font(FontFamily.GenericMonospace, 10)
     End Sub
 
 
@@ -1329,7 +1329,7 @@ Public Class ctlTcpSock
 #Region "class cSockBufCep"
 
     Public Class cSockBufCep
-        Inherits cMideViaClass
+        Inherits cAccVbClass
 
 #Region "class elements"
 
@@ -1360,7 +1360,7 @@ Public Class ctlTcpSock
                 Buffer = Nothing
                 Cep = Nothing
             Catch ex As Exception
-                MideVia_AppError("SockBufCep.Dispose", ex.ToString)
+                AccVb_AppError("SockBufCep.Dispose", ex.ToString)
             End Try
         End Sub
 

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class ctlUdpSock
-    Inherits RalvibexVbLib.RalvibexVbUserControl
+    Inherits AccVbLib.AccVbUserControl
 
     'Required by the Windows Form Designer
     Private components As IContainer

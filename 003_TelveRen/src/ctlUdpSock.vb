@@ -6,15 +6,15 @@ Imports System.ComponentModel
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports RalvibexVbLib
-Imports RalvibexVbLib.DateAndTimeLib
+Imports AccVbLib
+Imports AccVbLib.DateAndTimeLib
 
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib.AccVbLib
 Imports TelveRen.cNetworkError
 
 Public Class ctlUdpSock
 
-    Inherits RalvibexVbUserControl
+    Inherits AccVbUserControl
 
     Public Sub New()
         'call designer generated procedure
@@ -94,7 +94,7 @@ Public Class ctlUdpSock
         ' initialised once.
         Static st_bCalled As Boolean = False
         If st_bCalled Then
-            RalvibexVb_AppError(Me.GetType().Name,
+            AccVb_AppError(Me.GetType().Name,
                            "Multiple call of Sub 'Init' is not allowed!")
             Exit Sub
         End If
@@ -789,7 +789,7 @@ Enqueue:
         ' Drops the first four characters of the enum name. A name shorter than four characters
         ' would throw here.
         sb.AppendLine("Status of DNS query: " & RemoteHostNameStatus.ToString.Substring(4))
-        RalvibexVb_TextDisplay(sb.ToString,
+        AccVb_TextDisplay(sb.ToString,
                           "UDP/IP socket status",
                           10, -36, 640, 240, True, 0D).rtb.Font = New Drawing.Font(Drawing.FontFamily.GenericMonospace, 10)
     End Sub

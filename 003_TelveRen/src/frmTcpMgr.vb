@@ -2,15 +2,15 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Net
-Imports MideViaLib
-Imports MideViaLib.MideViaLib
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
 
 Public Class frmTcpMgr
-	Inherits MideViaForm
+	Inherits AccVbForm
 
     Private Const cnstTcpHeight As Integer = 16            ' distance between TCP-connections
 
-    Private m_enc As Text.Encoding = MideVia_Encoding
+    Private m_enc As Text.Encoding = AccVb_Encoding
     ''' <summary>
     ''' Applies as the slot limit even if Init is never called, with slots then created on demand.
     ''' </summary>
@@ -140,7 +140,7 @@ Public Class frmTcpMgr
 
     Private Sub Me_evLanguage() Handles Me.evLanguage
         ' language has changed or is chosen for the first time
-        Me.Text = " " & MideVia_AppFamily & " " & MideVia_AppComponent & " - TCP/" & LanguageText.GetText(106, "IP Verbindungs-Liste (bis zu %0 Verbindungen)", {CStr(m_lInstances)})
+        Me.Text = " " & AccVb_AppFamily & " " & AccVb_AppComponent & " - TCP/" & LanguageText.GetText(106, "IP Verbindungs-Liste (bis zu %0 Verbindungen)", {CStr(m_lInstances)})
         labNr.Text = LanguageText.GetRow(107, "Nr.")
         LabLocalIP.Text = LanguageText.GetRow(108, "lokale IP")
         labRemoteIP.Text = LanguageText.GetRow(109, "Gegenstelle IP")
@@ -164,7 +164,7 @@ Public Class frmTcpMgr
 
     Private Sub frmTcpMgr_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
-        If MideVia_AppStatus = APPSTATUS.VB_APP_CLOSING Then
+        If AccVb_AppStatus = APPSTATUS.VB_APP_CLOSING Then
             ' remove all Tcp-entries before the controls will be disposed, otherwise processes
             '	might already try to access disposed controls
             m_oTcpList.Clear()
@@ -195,7 +195,7 @@ Public Class frmTcpMgr
         '	change array size if required
         Dim oTcp As ctlTcpRcp = CreateNewTcpInstance()
         If oTcp Is Nothing Then
-            MideVia_Msg(Me, MSGLEVEL.LOG_MSG, LanguageText.GetRow(112, "TCP-Manager"), LanguageText.GetText(113, "Die maximale Anzahl %0/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von '%1' kann daher nicht mehr bedient werden.", {"TCP", sRequester}), LanguageText.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut"), Nothing, "", "TcpErr_TcpMgr.GetFreeTcpCtl", MSG_ACCEPTSTAT.MSG_AUTOACCEPT, False, False)
+            AccVb_Msg(Me, MSGLEVEL.LOG_MSG, LanguageText.GetRow(112, "TCP-Manager"), LanguageText.GetText(113, "Die maximale Anzahl %0/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von '%1' kann daher nicht mehr bedient werden.", {"TCP", sRequester}), LanguageText.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut"), Nothing, "", "TcpErr_TcpMgr.GetFreeTcpCtl", MSG_ACCEPTSTAT.MSG_AUTOACCEPT, False, False)
         End If
         Return oTcp
     End Function

@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> Partial Class frmUdpMgr
-    Inherits RalvibexVbLib.RalvibexVbForm
+    Inherits AccVbLib.AccVbForm
 
     Private components As System.ComponentModel.IContainer
 

@@ -1,7 +1,7 @@
 Partial Public Class frmUdpMgr
-    Inherits RalvibexVbLib.RalvibexVbForm
+    Inherits AccVbLib.AccVbForm
     Private Const cnstUdpHeight As Integer = 16
-    Private m_enc As System.Text.Encoding = RalvibexVbLib.RalvibexVbLib.RalvibexVb_Encoding
+    Private m_enc As System.Text.Encoding = AccVbLib.AccVbLib.AccVb_Encoding
     Private m_lInstances As Integer = 200
     <Obsolete("please use event evCheckIpAddressX instead")>
     Public Shadows Event evCheckIpAddress(ByVal cepIncomingUdpData As Net.IPEndPoint, ByRef bOk As Boolean)
@@ -17,14 +17,14 @@ Partial Public Class frmUdpMgr
         If StringEncoder IsNot Nothing Then
             m_enc = StringEncoder
         End If
-        RalvibexVbLib.RalvibexVbLib.LogMgr.LogMsg(Me, "UdpMgr.Init creates " & lInstances & " UDP-controls...", 1)
+        AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "UdpMgr.Init creates " & lInstances & " UDP-controls...", 1)
         m_lInstances = lInstances
         For i As Integer = 1 To m_lInstances
             CreateNewUdpInstance()
         Next
         ' Raises the Load event so load handlers run even if the form is not shown yet.
         Me.OnLoad(System.EventArgs.Empty)
-        RalvibexVbLib.RalvibexVbLib.LogMgr.LogMsg(Me, "UdpMgr.Init OK!", 1)
+        AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "UdpMgr.Init OK!", 1)
     End Sub
 
 
@@ -57,7 +57,7 @@ Partial Public Class frmUdpMgr
     End Sub
 
     Private Sub Me_evLanguage() Handles Me.evLanguage
-        Me.Text = " " & RalvibexVbLib.RalvibexVbLib.RalvibexVb_AppFamily & " " & RalvibexVbLib.RalvibexVbLib.RalvibexVb_AppComponent & " - UDP/" & LanguageText.GetText(106, "IP Verbindungs-Liste (bis zu %0 Verbindungen)", {m_lInstances})
+        Me.Text = " " & AccVbLib.AccVbLib.AccVb_AppFamily & " " & AccVbLib.AccVbLib.AccVb_AppComponent & " - UDP/" & LanguageText.GetText(106, "IP Verbindungs-Liste (bis zu %0 Verbindungen)", {m_lInstances})
         labNr.Text = LanguageText.GetRow(107, "Nr.")
         LabLocalIP.Text = LanguageText.GetRow(108, "lokale IP")
         labRemoteIP.Text = LanguageText.GetRow(109, "Gegenstelle IP")
@@ -75,7 +75,7 @@ Partial Public Class frmUdpMgr
     Private Sub frmUdpMgr_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Only a terminating application really closes this window; otherwise it is hidden and the
         ' close is cancelled, so the socket pool stays alive.
-        If RalvibexVbLib.RalvibexVbLib.RalvibexVb_AppStatus = RalvibexVbLib.RalvibexVbLib.APPSTATUS.PROG_TERMINATE Then
+        If AccVbLib.AccVbLib.AccVb_AppStatus = AccVbLib.AccVbLib.APPSTATUS.PROG_TERMINATE Then
             m_oUdpList.Clear()
         Else
             Me.Hide()
@@ -91,7 +91,7 @@ Partial Public Class frmUdpMgr
         Next
         Dim oUdpCtlX As ctlUdpSock = CreateNewUdpInstance()
         If oUdpCtlX Is Nothing Then
-            RalvibexVbLib.RalvibexVbLib.RalvibexVb_Msg(Me, 4, "UDP" & LanguageText.GetRow(112, "-Manager"), _
+            AccVbLib.AccVbLib.AccVb_Msg(Me, 4, "UDP" & LanguageText.GetRow(112, "-Manager"), _
                 LanguageText.GetText(113, "Die maximale Anzahl %0/IP-Verbindungen ist erreicht.\rDie aktuelle Verbindungsanforderung von '%1' kann daher nicht mehr bedient werden.", {"UDP", sRequester}), _
                 LanguageText.GetRow(115, "Beenden Sie andere Verbindungen und versuchen Sie es dann erneut"), Nothing, "", _
                 "UdpErr_UdpMgr.GetFreeUdpCtl", 4, False, False)

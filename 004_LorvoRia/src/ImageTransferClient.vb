@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports TelveRen
-Imports RalvibexVbLib
+Imports AccVbLib
 
 Public Class ImageTransferClient
 
@@ -143,7 +143,7 @@ Public Class ImageTransferClient
             Dim sBq As String = oSL.GetValue("bq", "")
             Dim sTc As String = oSL.GetValue("time", "")
             Dim sStatus As String = oSL.GetValue("status", "")
-            Dim eType As VIDEOWINTYP = CType(RalvibexVb_String2Int32(oSL.GetValue("type", "")), VIDEOWINTYP)
+            Dim eType As VIDEOWINTYP = CType(AccVb_String2Int32(oSL.GetValue("type", "")), VIDEOWINTYP)
             Call cObjectMgr.DisposeObj(oSL)
 
             Dim sSentImg2 As String = sSo & ":" & sBq & ":" & sTc & "->" & CStr(eType)
@@ -178,7 +178,7 @@ Public Class ImageTransferClient
         LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " connected to " & RemoteRcpEndpointDescription & " receives TcpError: " &
                            "Status=" & GetStatus() & ", " &
                            "Msg=" & sModule & sMsg, 3)
-        RalvibexVb_Msg(Me, MSGLEVEL.MSGERROR, MultiLang_Row(1290, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint,
+        AccVb_Msg(Me, MSGLEVEL.MSGERROR, MultiLang_Row(1290, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint,
                   sModule & sMsg, "", Nothing, "", "RcpErrEITP2")
 
         RaiseEvent evError(sModule & sMsg)

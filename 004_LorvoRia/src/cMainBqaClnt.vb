@@ -1,8 +1,8 @@
-Imports RalvibexVbLib
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
 
 Public Class cMainBqaClnt
-    Inherits RalvibexVbForm
+    Inherits AccVbForm
 
 
     '//////////////////////////////////////////////////////////////////////////////
@@ -71,7 +71,7 @@ Public Class cMainBqaClnt
         ' No images are sent once termination has begun.
         If p_bTerminating Then Return
         If m_a.RcpClntEitp Is Nothing Then
-            RalvibexVb_AppError( _
+            AccVb_AppError( _
                 "LorvoRia.cMainBqaClnt.SendImg", _
                 "EITP was not instanciated, so no images could be sent")
             Return
@@ -90,16 +90,16 @@ Public Class cMainBqaClnt
     Private Sub cMainBqaClnt_evLanguage() Handles MyBase.evLanguage
         If DesignMode Then Exit Sub
 
-        Dim sList As String = RalvibexVb_CmdLineArgs.sList
+        Dim sList As String = AccVb_CmdLineArgs.sList
         ' Drops one trailing ";" before quoting, e.g. "a=1;b=2;" becomes "  'a=1;b=2'".
         If sList.Length AndAlso sList.EndsWith(";") Then sList = sList.Substring(0, sList.Length - 1)
         If sList.Length > 0 Then sList = "  '" & sList & "'"
 
         ' Title example: component "[2]", then the version, " x64" or " x86", then the quoted
         ' argument list.
-        Text = RalvibexVb_AppComponent & "[" & p_iInstanceIdx & "]" _
+        Text = AccVb_AppComponent & "[" & p_iInstanceIdx & "]" _
                & "  " & Application.ProductVersion.ToString _
-               & " x" & If(RalvibexVb_GetAppBits = 64, "64", "86") _
+               & " x" & If(AccVb_GetAppBits = 64, "64", "86") _
                & " " & sList
     End Sub
 
@@ -109,7 +109,7 @@ Public Class cMainBqaClnt
     Private Sub cMainBqaClnt_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) _
         Handles Me.FormClosed
         ' Only instance 1 subscribed to termination, so only it unsubscribes.
-        If p_iInstanceIdx = 1 Then RemoveHandler RalvibexVbLib.RalvibexVbLib.evTerminate, AddressOf TerminateHandler
+        If p_iInstanceIdx = 1 Then RemoveHandler AccVbLib.AccVbLib.evTerminate, AddressOf TerminateHandler
         RemoveHandler m_a.RcpClntBqa.evBqaClntUrl, AddressOf EventHandlerBqaClntUrl
         If Not m_a.RcpClntEitp Is Nothing Then
             RemoveHandler m_a.RcpClntEitp.evImgSent, AddressOf EventHandlerEitpImgSent
@@ -128,7 +128,7 @@ Public Class cMainBqaClnt
 
         '// If the application is closing then check if this is the only instance left, 
         '// or if there are other instances of this form left open.
-        If RalvibexVb_AppStatus <> APPSTATUS.APPSTATUS_CLOSING Then Exit Sub
+        If AccVb_AppStatus <> APPSTATUS.APPSTATUS_CLOSING Then Exit Sub
 
         '// If not the only instance
         If p_iInstanceIdx > 1 Then
@@ -141,7 +141,7 @@ Public Class cMainBqaClnt
         LogMgr.LogMsg(Me, "Close ALL ****************************", 5)
         ' Set before terminating so SendImg stops sending during shutdown.
         p_bTerminating = True
-        RalvibexVb_Terminate("Terminate by user")
+        AccVb_Terminate("Terminate by user")
         ' Instance 1 stays open here; the application shutdown goes through RalvibexVb_Terminate
         ' instead.
         e.Cancel = True
@@ -177,16 +177,16 @@ Public Class cMainBqaClnt
 
         ' "tcp" holds CRLF-separated name=value pairs, but only "ipa" is read from it; port,
         ' password and bqa come from the top-level arguments.
-        Dim oTcp As New cStringList(RalvibexVb_CmdLineArgs.GetValue("tcp", ""), vbCrLf, "=")
+        Dim oTcp As New cStringList(AccVb_CmdLineArgs.GetValue("tcp", ""), vbCrLf, "=")
         Dim sIpAddress As String = oTcp.GetValue("ipa", "")
         ' Nothing connects unless an IP address is given.
         If Len(sIpAddress) Then
-            Dim sTcpPort As String = RalvibexVb_CmdLineArgs.GetValue("ipp", "")
-            Dim sRcpPwd As String = RalvibexVb_CmdLineArgs.GetValue("pwd", "")
-            Dim sBqaIndex As String = RalvibexVb_CmdLineArgs.GetValue("bqa", "")
+            Dim sTcpPort As String = AccVb_CmdLineArgs.GetValue("ipp", "")
+            Dim sRcpPwd As String = AccVb_CmdLineArgs.GetValue("pwd", "")
+            Dim sBqaIndex As String = AccVb_CmdLineArgs.GetValue("bqa", "")
 
             If m_a Is Nothing Then _
-                RalvibexVb_AppError("LorvoRia.cMainBqaClnt.New(a)", "parameter a was nothing")
+                AccVb_AppError("LorvoRia.cMainBqaClnt.New(a)", "parameter a was nothing")
 
             AddHandler m_a.RcpClntBqa.evBqaClntUrl, AddressOf EventHandlerBqaClntUrl
             m_a.RcpClntBqa.Connect(sIpAddress, sTcpPort, sRcpPwd, sBqaIndex)
@@ -199,7 +199,7 @@ Public Class cMainBqaClnt
         cObjectMgr.DisposeObj(oTcp)
 
         '/// The method to call when terminating the application.
-        If p_iInstanceIdx = 1 Then AddHandler RalvibexVbLib.RalvibexVbLib.evTerminate, AddressOf TerminateHandler
+        If p_iInstanceIdx = 1 Then AddHandler AccVbLib.AccVbLib.evTerminate, AddressOf TerminateHandler
 
         HoldInstance = False
     End Sub

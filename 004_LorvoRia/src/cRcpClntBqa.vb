@@ -1,4 +1,4 @@
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib.AccVbLib
 
 Partial Public Class cRcpClntBqa
     Inherits cRcpClntBqaBase
@@ -17,7 +17,7 @@ Partial Public Class cRcpClntBqa
         BqaRcpConnect(sIpAddress, sTcpPort, sRcpPwd, sBqaIndex)
     End Sub
 
-    Private Sub EventhandlerCmdReceived(ByVal oRcpLine As RalvibexVbLib.cStringList)
+    Private Sub EventhandlerCmdReceived(ByVal oRcpLine As AccVbLib.cStringList)
 
         ' An index of 0 is treated as instance 1.
         Dim idx As Integer = CInt(oRcpLine.GetValue("idx", ""))

@@ -2,9 +2,9 @@ Option Strict On
 Option Explicit On
 Option Infer Off
 
-Imports RalvibexVbLib
-Imports RalvibexVbLib.RalvibexVbLib
-Imports RalvibexVbLib.cObjectMgr
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
+Imports AccVbLib.cObjectMgr
 Imports TelveRen
 Imports TelveRen.cRcpBase
 Imports TelveRen.cTcpMgr
@@ -69,7 +69,7 @@ Public Class cRcpClntBqaBase
     m_sRcpPwd = sRcpPwd
     ' This must be set before RcpConnect, because EventhandlerLoginOk reads it to build the select
     ' command.
-    m_lBqaIndex = RalvibexVb_String2Int32(sBqaIndex)
+    m_lBqaIndex = AccVb_String2Int32(sBqaIndex)
     sMsg = "connect " & p_sLocalRcpEndpoint & " to " & "BQA[" & sBqaIndex & "]@" & sIpAddress & ":" & sTcpPort
     LogMgr.LogMsg(Me, sMsg, cLogMgr.eLOGMSGLEVEL.COMM)
     ' forward remaining Args as additional login parameters (which are the same as CFG parameters)
@@ -133,10 +133,10 @@ Public Class cRcpClntBqaBase
       Dim sOtherInfo As String = ""
       ' Tcp may be Nothing here, so the connection index is added only when it exists.
       If (Tcp IsNot Nothing) Then sOtherInfo = "Connection index: " & Tcp.Index & vbCr
-      RalvibexVb_Msg(Me, cTelveRen.MSGLEVEL, Me.GetType.ToString, ex.ToString, "?", Nothing, _
+      AccVb_Msg(Me, cTelveRen.MSGLEVEL, Me.GetType.ToString, ex.ToString, "?", Nothing, _
                 "Remote endpoint: " & RemoteRcpEndpointDescription & vbCr & _
                 sOtherInfo & _
-                "Received RCP line: " & RalvibexVb_Escaping(sLine), "", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
+                "Received RCP line: " & AccVb_Escaping(sLine), "", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
     End Try
     '.do
     cObjectMgr.DisposeObj(oRcpLine)
@@ -157,7 +157,7 @@ Public Class cRcpClntBqaBase
     RaiseEvent evDisconnected()
     ' Every disconnect, whatever the reason, ends in RalvibexVb_Terminate after evDisconnected was
     ' raised.
-    RalvibexVb_Terminate("BQA_RCP Disconnected cause " & eReason.ToString & ": " & sReason)
+    AccVb_Terminate("BQA_RCP Disconnected cause " & eReason.ToString & ": " & sReason)
   End Sub
   Private Sub SetStatus(ByVal eRcpStat As eRcpStat)
     m_eRcpStat = eRcpStat
@@ -166,7 +166,7 @@ Public Class cRcpClntBqaBase
   Private Sub Disconnect()
     TcpDisconnect()
     If (m_eRcpStat = eRcpStat.RS_END) Then
-      RalvibexVb_Terminate("Kommando End empfangen")
+      AccVb_Terminate("Kommando End empfangen")
     Else
       SetStatus(eRcpStat.RS_DISCONNECTED)
     End If
@@ -174,7 +174,7 @@ Public Class cRcpClntBqaBase
   Private Sub ErrorHandler(ByVal sModule As String, ByVal sMsg As String)
     '.trace BQA_RCP Error aufgetreten
     LogMgr.LogMsg(Me, p_sLocalRcpEndpoint & ".OnErr: Status=" & GetStatus(-1) & ", Module=" & sModule & ", Msg=" & sMsg, cLogMgr.eLOGMSGLEVEL.CURTRCKNT)
-    RalvibexVb_Msg(Me, cTelveRen.MSGLEVEL, "VI_RCP", sMsg, "", Nothing, "", "", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
+    AccVb_Msg(Me, cTelveRen.MSGLEVEL, "VI_RCP", sMsg, "", Nothing, "", "", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
     Disconnect()
   End Sub
 End Class

@@ -4,8 +4,8 @@ Option Infer Off
 
 Imports System.Text
 Imports LorvoRiaGlobal
-Imports RalvibexVbLib
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
 Imports TelveRen
 Imports TelveRen.cRcpBase
 Imports TelveRen.cTcpBase
@@ -144,7 +144,7 @@ Public Class cRcpClntEitp
         Dim sSo As String = oLi.GetValue("so", "")
         Dim sBq As String = oLi.GetValue("bq", "")
         Dim sTc As String = oLi.GetValue("time", "")
-        Dim eType As VIDEOWINTYP = CType(RalvibexVb_String2Int32(oLi.GetValue("type", "")), VIDEOWINTYP)
+        Dim eType As VIDEOWINTYP = CType(AccVb_String2Int32(oLi.GetValue("type", "")), VIDEOWINTYP)
         Dim sImg As String = sSo & ":" & sBq & ":" & sTc & "->" & CInt(eType)
         ' check whether the ack is for the image, which was sent
         If (sImg = m_sSentImg) Then
@@ -178,7 +178,7 @@ Public Class cRcpClntEitp
   Private Sub ErrorHandler(ByVal sModule As String, ByVal sMsg As String)
     If Len(sModule) <> 0 Then sModule = sModule & ": "
     LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " connected to " & RemoteRcpEndpointDescription & " receives TcpError: Status=" & GetStatus(-1) & ", Msg=" & sModule & sMsg, cLogMgr.eLOGMSGLEVEL.CURTRCKNT)
-    RalvibexVb_Msg(Me, cTelveRen.MSGLEVEL, MultiLang_Row(1290, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg, "", Nothing, "", "RcpErrClntEitp", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
+    AccVb_Msg(Me, cTelveRen.MSGLEVEL, MultiLang_Row(1290, "Protokoll-Modul") & " " & p_sLocalRcpEndpoint, sModule & sMsg, "", Nothing, "", "RcpErrClntEitp", MSG_ACCEPTSTAT.MSGACCEPT_SRCHERR, True, True)
     RaiseEvent evError(sModule & sMsg)
   End Sub
 End Class
