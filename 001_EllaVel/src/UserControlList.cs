@@ -177,6 +177,12 @@ namespace EllaVel
 			Rebuild();
 		}
 
+		protected override void OnVisibleChanged(EventArgs e)
+		{
+			base.OnVisibleChanged(e);
+			Rebuild();
+		}
+
 		/// <summary>
 		/// Calls may nest; layout and selection are deferred until the outermost EndUpdate.
 		/// </summary>
@@ -241,6 +247,11 @@ namespace EllaVel
 				panelControls.Controls.Clear();
 			if (m_iUpdating > 0)
 				return;
+			// After Remove, RemoveAt or Clear: the top item stays in the list, a removed selection is deselected.
+			if (m_iTopItem >= m_loctlItems.Count)
+				m_iTopItem = Math.Max(0, m_loctlItems.Count - 1);
+			if (m_ctlSelected != null && !m_loctlItems.Contains(m_ctlSelected))
+				SelectControl(null);
 			if (!this.Visible || panelControls.Width < 1 || panelControls.Height < 1)
 				return;
 
@@ -353,17 +364,17 @@ namespace EllaVel
 
 		private void vScrollBar_Scroll(object sender, System.Windows.Forms.ScrollEventArgs e)
 		{
-			if (m_iTopItem == e.NewValue) return;
+			if (m_iTopItem == e.NewValue * m_iCols) return;
 			// The new value is kept even when out of range; only in-range values trigger a layout.
-			m_iTopItem = e.NewValue;
+			m_iTopItem = e.NewValue * m_iCols;
 			if (m_iTopItem > -1 && m_iTopItem < m_loctlItems.Count)
 				Rebuild();
 		}
 
 		private void hScrollBar_Scroll(object sender, ScrollEventArgs e)
 		{
-			if (m_iTopItem == e.NewValue) return;
-			m_iTopItem = e.NewValue;
+			if (m_iTopItem == e.NewValue * m_iRows) return;
+			m_iTopItem = e.NewValue * m_iRows;
 			if (m_iTopItem > -1 && m_iTopItem < m_loctlItems.Count)
 				Rebuild();
 		}
@@ -417,29 +428,34 @@ namespace EllaVel
 				if (C != null)
 				{
 					int iN = m_loctlItems.IndexOf(C);
-					if (!panelControls.Contains(C))
+					// Scroll steps are rows (columns when horizontal), so the top item starts one.
+					bool bVert = m_eorientation == eOrientation.Vertical;
+					int iStep = bVert ? m_iCols : m_iRows;
+					// An item cut off at the panel's edge is brought wholly into view too.
+					if (!panelControls.Contains(C) || C.Bottom > panelControls.Height || C.Right > panelControls.Width)
 					{
 						if (m_iTopItem > iN)
 							m_iTopItem = iN;
 						else
 						{
-							// Walks back from the item, summing heights until the panel is full,
-							// so the item ends up in the last visible row. With 50 high items, a
-							// 120 high panel and iN 5, the top item becomes 3.
+							// Walks back from the item row by row, summing heights (widths when horizontal)
+							// while they fit in the panel, so the item ends up in the last visible row. With
+							// 50 high items, a 120 high panel and iN 5, the top item becomes 4.
 							int iY = 0;
 							m_iTopItem = iN;
-							while (iY < panelControls.Height && m_iTopItem >= 0)
+							while (m_iTopItem >= 0 && iY + (bVert ? m_loctlItems[m_iTopItem].Height : m_loctlItems[m_iTopItem].Width) <= (bVert ? panelControls.Height : panelControls.Width))
 							{
-								iY += m_loctlItems[m_iTopItem].Height;
-								m_iTopItem--;
+								iY += bVert ? m_loctlItems[m_iTopItem].Height : m_loctlItems[m_iTopItem].Width;
+								m_iTopItem -= iStep;
 							}
-							m_iTopItem++;
+							m_iTopItem += iStep;
 						}
+						m_iTopItem -= m_iTopItem % iStep;
 						Rebuild();
 					}
-					if (iN >= vScrollBar.Minimum && iN <= vScrollBar.Maximum)
+					if (m_iTopItem / iStep <= (bVert ? vScrollBar.Maximum : hScrollBar.Maximum))
 					{
-						vScrollBar.Value = iN;
+						if (bVert) vScrollBar.Value = m_iTopItem / iStep; else hScrollBar.Value = m_iTopItem / iStep;
 					}
 				}
                 
