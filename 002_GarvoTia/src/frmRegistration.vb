@@ -1003,7 +1003,7 @@ ErrorHandler:
         sValue = Guid.NewGuid.ToString
         oSec.Encode(sValue)
         ' SoftID verschlüsselt in Datei restreiben
-        AccVb_StoreStringIntoFile(sValue, sFilePath, False)
+        AccVb_StoreStringIntoFile(sValue, sFilePath, bWriteBom:=False)
     End Sub
 
     Private Sub GetHddSerialNumber(ByRef sHdSerNo As String, ByRef sErrorText As String)
@@ -1040,7 +1040,14 @@ ErrorHandler:
         ' This is a buffer of 2^20 = 1,048,576 NUL characters for the native call to write into.
         ' Its length is passed along with it.
         sResponse = New String(Chr(0), CInt(2 ^ 20))
-        i32GetNumberRet = DAT_GetNumber(sRequest, sResponse, Len(sResponse))
+        ' A DLL that cannot be bound (missing, other bitness, or no marshalling of its ByRef ANSI strings, as
+        ' under Mono) ends as an unknown error (0) instead of an exception out of Init.
+        Try
+            i32GetNumberRet = DAT_GetNumber(sRequest, sResponse, Len(sResponse))
+        Catch ex As Exception
+            LogMgr.LogMsg(Me, "frmRegistration.GetHddSerialNumber: " & ex.ToString, cLogMgr.eLogTopicStati.LOG_ERR)
+            i32GetNumberRet = 0
+        End Try
         Select Case i32GetNumberRet
             Case cnst_DAT_GetNumberOK
                 Dim abResponse() As Byte

@@ -701,7 +701,7 @@ Partial Class frmUsrMgr
             Exit Sub
         End If
 
-        sKey = f_oRegistration.GetParamValue(sKey:="usrmgrkey")
+        sKey = f_oRegistration.GetParamValue(sParamName:="usrmgrkey")
 
         If Len(sKey) < 6 Then
             ' Es liegt kein gültiger Benutzerklassenschlüssel vor.\nDaher ist zur Zeit keine Benutzerverwaltung möglich. 
@@ -771,7 +771,7 @@ Partial Class frmUsrMgr
         End If
 
         If Len(sSelUsrClass) > 0 Then
-            sKey = f_oRegistration.GetParamValue(sKey:="usrmgrkey")
+            sKey = f_oRegistration.GetParamValue(sParamName:="usrmgrkey")
 
             If Len(sKey) < 6 Then
                 ' Es liegt kein gültiger Benutzerklassenschlüssel vor.\nDaher ist zur Zeit keine Benutzerverwaltung möglich. 
@@ -845,7 +845,7 @@ Partial Class frmUsrMgr
 
         If Len(sActUsr) Then
 
-            sKey = f_oRegistration.GetParamValue(sKey:="usrmgrkey")
+            sKey = f_oRegistration.GetParamValue(sParamName:="usrmgrkey")
 
             If Len(sKey) < 6 Then
                 ' Es liegt kein gültiger Benutzerklassenschlüssel vor.\nDaher ist zur Zeit keine Benutzerverwaltung möglich. 
@@ -883,7 +883,7 @@ Partial Class frmUsrMgr
 
         If Len(sUsrClassName) Then
             ' Create cSec object:
-            sKey = f_oRegistration.GetParamValue(sKey:="usrmgrkey")
+            sKey = f_oRegistration.GetParamValue(sParamName:="usrmgrkey")
 
             If Len(sKey) < 6 Then
                 ' Es liegt kein gültiger Benutzerklassenschlüssel vor.\nDaher ist zur Zeit keine Benutzerverwaltung möglich. 

@@ -189,15 +189,14 @@ Public Class HttpRequestClient
         '-----------------------------------------------------------------------------------------------
         Dim aSettings As SettingsSection = New SettingsSection()
         ' SetAllowUnsafeHeaderParsing20 reads an internal .NET Framework type and field by name
-        ' through reflection. If either name is absent, the resulting exception makes SendHttpReq
-        ' return False before any request is created.
+        ' through reflection. A runtime without the field (Mono) is left as it is.
         Dim t As Type = Assembly.GetAssembly(aSettings.GetType()).GetType("System.Net.Configuration.SettingsSectionInternal")
         Dim oParams() As Object = Nothing
         Dim oSection As Object = t.InvokeMember("Section", BindingFlags.GetProperty Or BindingFlags.Static Or BindingFlags.NonPublic, Nothing, Nothing, oParams)
         Dim aElement As FieldInfo = t.GetField("useUnsafeHeaderParsing", BindingFlags.NonPublic Or BindingFlags.Instance)
         ' The flag is written on the static configuration section, so it affects every
         ' HttpWebRequest in the process, not only this client's.
-        aElement.SetValue(oSection, True)
+        If aElement IsNot Nothing Then aElement.SetValue(oSection, True)
     End Sub
 
     Private Sub GetRequestStreamCallback(ByVal asynchronousResult As IAsyncResult)

@@ -44,7 +44,7 @@ Partial Class SmtpConfigForm
         Me.cbSendEmail = New System.Windows.Forms.Button()
         Me.progress = New AccVbLib.ctlProgressBar()
         Me.labOpenTasks = New System.Windows.Forms.Label()
-        Me.SecurityProtocolTypeSelector = New TelveRen.ctlSecurityProtocolTypeSelector()
+        Me.SecurityProtocolTypeSelector = New Global.TelveRen.ctlSecurityProtocolTypeSelector()
         Me.chbAcceptAllServerCertificates = New System.Windows.Forms.CheckBox()
         CType(Me.NudSmtpPort, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()

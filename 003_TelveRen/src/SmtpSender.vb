@@ -61,6 +61,23 @@ Public Class SmtpSender
 	Public Event evLineReceived(sLine As String)
 	Public Event evStatusChanged(eStat As SMTP_STATUS, eMode As SMTP_MODE, ByRef sStatus As String)
 
+	Public Sub New()
+
+		MyBase.New(cnstLocalRcpEndpoint, cnstRcpName, True)
+		m_iMyStatusIdx = p_losStatus.Count
+		p_losStatus.Add("")
+		m_oDefragLines = New cDefragLines
+		AddHandler evTcpConnected, AddressOf EventhandlerTcpConnected
+		AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+		AddHandler evNetworkError, AddressOf EventhandlerNetworkError
+		AddHandler evTcpClosed, AddressOf EventhandlerTcpClosed
+		AddHandler Me.evDispose, AddressOf EventhandlerDispose
+		AddHandler Me.evDispose, AddressOf SmtpSender_evDispose
+		AddHandler Me.evTimer, AddressOf Me_evTimer
+		TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_TYPE_SECONDLY_TASK, frmTimerMgr.eTimerEventsDependingOnAppStatus.Always)
+
+	End Sub
+
 	Private Sub SmtpSender_evDispose()
 
 		RemoveHandler evTcpConnected, AddressOf EventhandlerTcpConnected

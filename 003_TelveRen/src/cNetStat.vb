@@ -6,13 +6,15 @@ Imports AccVbLib
 Imports AccVbLib.AccVbLib
 
 ''' <summary>
-''' Runs "netstat -ano", keeps the lines whose local port and protocol match, and reports them
-''' through evPortInfo on the thread that owns the control passed to the constructor.
+''' Runs "netstat -ano" (on Linux net-tools' "netstat -tuanp"), keeps the lines whose local port and
+''' protocol match, and reports them through evPortInfo on the thread that owns the control passed
+''' to the constructor.
 ''' </summary>
 Public Class cNetStat
     Inherits cAccVbClass
 
     Private ReadOnly m_oGuiControl As Control
+    Private ReadOnly m_bUnix As Boolean = Environment.OSVersion.Platform = PlatformID.Unix
     ''' <summary>
     ''' loci is empty, not Nothing, when no line matches.
     ''' </summary>
@@ -70,6 +72,8 @@ Public Class cNetStat
             ' Drops blank and title lines. The column header line has enough words to pass
             ' here, but its "Local" cell has no colon and is dropped at the port check.
             If cols.Length <= 3 Then Continue For
+            ' net-tools: "tcp Recv-Q Send-Q Local Foreign [State] PID/Program" gives the Windows columns
+            If m_bUnix Then cols = {UCase(cols(0))}.Concat(cols.Skip(3)).ToArray() : cols(cols.Length - 1) = cols(cols.Length - 1).Split("/"c)(0)
             Dim sCep As String = cols(eNetStatCols.LocalCep)
             Dim portIp() As String = sCep.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
             If portIp.Length <> 2 Then Continue For
@@ -98,7 +102,7 @@ Public Class cNetStat
     Private Async Function RunNetStatAsync() As Task(Of String)
         Dim psi As New ProcessStartInfo With {
             .FileName = "netstat",
-            .Arguments = "-ano",
+            .Arguments = If(m_bUnix, "-tuanp", "-ano"),
             .StandardOutputEncoding = Text.Encoding.GetEncoding("IBM850"),
             .RedirectStandardOutput = True,
             .RedirectStandardError = True,

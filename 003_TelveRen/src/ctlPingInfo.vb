@@ -258,9 +258,9 @@ Inherits AccVbLib.AccVbUserControl
             stat = PINGINFOSTAT.PIS_Cancelled
             sPingInfo = "cancelled"
 
-        ElseIf Not e.Error Is Nothing Then
+        ElseIf Not e.Error Is Nothing OrElse e.Reply Is Nothing Then ' Mono reports a failed send with neither error nor reply
             stat = PINGINFOSTAT.PIS_AnErrorOccured
-            sPingInfo = "PingError: " + e.Error.ToString()
+            sPingInfo = "PingError: " + If(e.Error Is Nothing, "no reply", e.Error.ToString())
 
         ElseIf e.Reply.Status = IPStatus.Success Then
             stat = PINGINFOSTAT.PIS_ReplyOK

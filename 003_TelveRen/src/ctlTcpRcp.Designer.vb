@@ -6,7 +6,7 @@ Partial Class ctlTcpRcp
     Private components As System.ComponentModel.IContainer
 
     Public ToolTip1 As System.Windows.Forms.ToolTip
-    Friend WithEvents ctlTcpSock1 As TelveRen.ctlTcpSock
+    Friend WithEvents ctlTcpSock1 As Global.TelveRen.ctlTcpSock
     Friend WithEvents labIndex As System.Windows.Forms.Label
     Friend WithEvents labStatus As System.Windows.Forms.Label
 
@@ -20,7 +20,7 @@ Partial Class ctlTcpRcp
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
         Me.labIndex = New System.Windows.Forms.Label()
         Me.labStatus = New System.Windows.Forms.Label()
-        Me.ctlTcpSock1 = New TelveRen.ctlTcpSock()
+        Me.ctlTcpSock1 = New Global.TelveRen.ctlTcpSock()
         Me.SuspendLayout()
         '
         'labIndex

@@ -387,7 +387,7 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
             LogMgr.LogMsg(Me, "TCP[" & m_lIdx & "].Listen on port " & sTcpPort & ", IP address from TCP/IP socket: " & ctlTcpSock1.LocalCep.Address.ToString() & If(ctlTcpSock1.LocalCepError Is Nothing, "", " " & ctlTcpSock1.LocalCepError) & ", windows machine name: " & Environment.MachineName, 13)
             Return True
         Else
-            ErrorHandler(Me, New cNetworkError(cNetworkError.eNetworkError.es_prot_LISTEN_FAILED, 0, sTcpPort, "TcpRcp.Listen", "Listen failed on Port '" & sTcpPort & "'", cNetworkError.eOsiLayer4Protocol.TCP, cNetworkError.eOsiLayer3Protocol.IP))
+            ErrorHandler(Me, New cNetworkError(cNetworkError.eNetworkError.ListenFailed_OnPort, 0, sTcpPort, "TcpRcp.Listen", "Listen failed on Port '" & sTcpPort & "'", cNetworkError.eOsiLayer4Protocol.TCP, cNetworkError.eOsiLayer3Protocol.IP))
             Return False
         End If
     End Function
@@ -412,7 +412,7 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
             Return True
         Else
             Dim sRemote As String = Me.RemoteIP & ":" & Me.RemotePort
-            ErrorHandler(Me, New cNetworkError(cNetworkError.eNetworkError.es_prot_ACCEPT_FAILED, 0, sRemote, "TcpRcp.Accept", "Accept from '" & sRemote & "' failed", cNetworkError.eOsiLayer4Protocol.TCP, cNetworkError.eOsiLayer3Protocol.IP))
+            ErrorHandler(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptFailed, 0, sRemote, "TcpRcp.Accept", "Accept from '" & sRemote & "' failed", cNetworkError.eOsiLayer4Protocol.TCP, cNetworkError.eOsiLayer3Protocol.IP))
             Return False
         End If
     End Function

@@ -14,8 +14,8 @@ Partial Class ctlTcpSock
         Me.labLocalAddress = New System.Windows.Forms.Label()
         Me.labDirection = New System.Windows.Forms.Label()
         Me.labRemoteAddress = New System.Windows.Forms.Label()
-        Me.ctlDnsRemote = New TelveRen.ctlDnsHostName()
-        Me.ctlDnsLocal = New TelveRen.ctlDnsHostName()
+        Me.ctlDnsRemote = New Global.TelveRen.ctlDnsHostName()
+        Me.ctlDnsLocal = New Global.TelveRen.ctlDnsHostName()
         Me.labLastActivityTime = New System.Windows.Forms.Label()
         Me.labStatus = New System.Windows.Forms.Label()
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
@@ -117,8 +117,8 @@ Partial Class ctlTcpSock
     Friend WithEvents labLocalAddress As System.Windows.Forms.Label
     Friend WithEvents labDirection As System.Windows.Forms.Label
     Friend WithEvents labRemoteAddress As System.Windows.Forms.Label
-    Friend WithEvents ctlDnsLocal As TelveRen.ctlDnsHostName
-    Friend WithEvents ctlDnsRemote As TelveRen.ctlDnsHostName
+    Friend WithEvents ctlDnsLocal As Global.TelveRen.ctlDnsHostName
+    Friend WithEvents ctlDnsRemote As Global.TelveRen.ctlDnsHostName
     Friend WithEvents labLastActivityTime As System.Windows.Forms.Label
     Friend WithEvents labStatus As System.Windows.Forms.Label
     Friend WithEvents timBlockingTime As System.Windows.Forms.Timer

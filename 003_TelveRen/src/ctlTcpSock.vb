@@ -95,18 +95,18 @@ Public Class ctlTcpSock
             (ByVal sTcpPort As String, Optional ByVal sHostNameOrAddress As String = "", Optional ByVal bNoDelay As Boolean = True _
             ) As Boolean
         If Me.IsHandleCreated = False Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ListenCalledWithoutCtlHandle, 0, "", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ListenFailed_SocketNotCreated, 0, "", _
                                                 "TcpSocket.Listen", "Cannot listen while handle for usercontrol 'TcpSocket' isn't created"))
             Return (False)
         End If
 
-        Dim cep As IPEndPoint = GetCEP(sHostNameOrAddress, sTcpPort, "Listen")
+        Dim cep As IPEndPoint = GetCEP(If(Len(sHostNameOrAddress) = 0, IPAddress.Any.ToString, sHostNameOrAddress), sTcpPort, "Listen") ' no address: all interfaces
         If cep Is Nothing Then
             ' GetCEP() on failure has already raised the evNetworkError event
             Return (False)
         End If
         If IsBusy Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ListenCalledWhileBusy, 0, "", "TcpSocket.Listen", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ListenFailed_SocketIsBusy, 0, "", "TcpSocket.Listen", _
                                                             "Cannot listen while socket is busy"))
             Return (False)
         End If
@@ -148,19 +148,19 @@ Public Class ctlTcpSock
         ' initial checks
         If Me.IsHandleCreated = False Then
             cObjectMgr.DisposeObj(sbc)
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptCalledWithoutCtlHandle, 0, "", "TcpSocket.Accept", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptFailed_SocketNotCreated, 0, "", "TcpSocket.Accept", _
                                                             "Cannot accept while handle for usercontrol 'TcpSocket' isn't created"))
             Return (False)
         End If
 
         If sbc Is Nothing Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptCalledWithNullSocket, 0, "", "TcpSocket.Accept", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptFailed_SocketIsNothing, 0, "", "TcpSocket.Accept", _
                                                 "Cannot accept because assigned socket is nothing"))
             Return (False)
         End If
 
         If sbc.Cep Is Nothing Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptCalledWithNullCep, 0, "", "TcpSocket.Accept", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.AcceptFailed_SocketHasNoCEP, 0, "", "TcpSocket.Accept", _
                                                 "Cannot accept because assigned socket has no cep"))
             Return (False)
         End If
@@ -204,20 +204,20 @@ Public Class ctlTcpSock
         InitConnection()
 
         If Me.IsHandleCreated = False Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectCalledWithoutCtlHandle, 0, "", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_SocketNotCreated, 0, "", _
                                                             "TcpSocket.Connect", "Cannot connect while handle for usercontrol 'TcpSocket' isn't created"))
             Return (False)
         End If
 
         Dim cep As IPEndPoint = GetCEP(sHostNameOrAddress, sTcpPort, "Connect")
         If cep Is Nothing Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectCalledWithNullCep, 0, _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_CannotCreateCEP, 0, _
                                                             sHostNameOrAddress & ":" & sTcpPort, "TcpSocket.Connect", _
                                                             "Cannot create CEP from parameters " & sHostNameOrAddress & ":" & sTcpPort))
             Return (False)
         End If
         If IsBusy Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectCalledWhileBusy, 0, "", "TcpSocket.Connect", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_SocketIsBusy, 0, "", "TcpSocket.Connect", _
                                                             "Cannot connect while socket is busy"))
             Return (False)
         End If
@@ -249,19 +249,19 @@ Public Class ctlTcpSock
 
     Public Function Send(ByVal aby As Byte()) As Boolean
         If aby.Length = 0 Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendCalledWithoutBytes, 0, "", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendFailed_NoBytesToSend, 0, "", _
                                                 "TcpSocket.Send", "No bytes to send"))
             Return (False)
         End If
 
         If m_sbc Is Nothing Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendCalledWithNullSocket, 0, "", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendFailed_SocketIsNothing, 0, "", _
                                                 "TcpSocket.Send", "Socket is nothing"))
             Return (False)
         End If
 
         If m_sbc.Socket.Connected = False Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendCalledWithDisconnectedSocket, 0, "", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendFailed_SocketIsNotConnected, 0, "", _
                                     "TcpSocket.Send", "Socket is not connected"))
             Return (False)
         End If
@@ -275,7 +275,7 @@ Public Class ctlTcpSock
                 BitConverter.GetBytes(iBytesEnc).CopyTo(aby, 0)
                 abyEnc.CopyTo(aby, 4)
             Else
-                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendCalledWithFailedAesEncryption, 0, _
+                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.SendFailed_AESencryptFailed, 0, _
                     m_aes.LastError, "TcpSocket.Send", "AES Encrypt failed: " & m_aes.LastError))
                 Return (False)
             End If
@@ -833,7 +833,7 @@ Public Class ctlTcpSock
             Dim ofs As Int32 = 0
             Do While ofs + m_iAesBytesToRead <= m_abyAesBuf.Length
                 If m_iAesBytesToRead < 0 Then
-                    RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.Receive_got_invalid_byte_to_read, m_iAesBytesToRead, _
+                    RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ReceiveFailed_AESbytesToReadAreNegative, m_iAesBytesToRead, _
                             "", "TcpSocket.ReceiveHandler.AesDecode", "AES Decrypt failed: BytesToRead is " & m_iAesBytesToRead))
                     m_iAesBytesToRead = 0
                     Exit Do
@@ -849,7 +849,7 @@ Public Class ctlTcpSock
                         ReDim Preserve aby(0 To i0_Msg + abyMsgDec.Length - 1)
                         abyMsgDec.CopyTo(aby, i0_Msg)
                     Else
-                        RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.Receive_got_invalid_msg_to_aes_decrypt, m_iAesBytesToRead, _
+                        RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ReceiveFailed_AESdecryptFailed, m_iAesBytesToRead, _
                                     m_aes.LastError, "TcpSocket.ReceiveHandler.AesDecode", "AES Decrypt failed: " & m_aes.LastError))
                     End If
                 End If
@@ -858,7 +858,7 @@ Public Class ctlTcpSock
                 If m_abyAesBuf.Length - ofs >= 4 Then
                     m_iAesBytesToRead = BitConverter.ToInt32(m_abyAesBuf, ofs)
                     If m_iAesBytesToRead < 1 Then
-                        RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.Receive_got_invalid_length_to_aes_decrypt, m_iAesBytesToRead, _
+                        RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ReceiveFailed_AESbytesToReadInvalidValue, m_iAesBytesToRead, _
                             "", "TcpSocket.ReceiveHandler.AesDecode", "AES Decrypt failed: Invalid value " & m_iAesBytesToRead & " received for BytesToRead"))
                         m_iAesBytesToRead = 0
                         Exit Do
@@ -967,6 +967,8 @@ Public Class ctlTcpSock
 
         ' cleanup
         cObjectMgr.DisposeObj(sender)
+        ' a slot that serves another connection by now must not take this error: the owners only go to the log
+        If m_sbc IsNot Nothing Then LogMgr.LogMsg(Me, sCaller & ": " & sCaption, eLogLevel.LL_ERROR) : Exit Sub
 
         Dim et As New cNetworkError(eErrCode, iWinsockErr, sWinsockErr, sCaller, sCaption, cNetworkError.eOsiLayer4Protocol.TCP)
         RaiseEvent evNetworkError(Me, et)
@@ -1012,6 +1014,7 @@ Public Class ctlTcpSock
                     labStatus.Text = "Connect OK"
                     labDirection.Text = "-" & sDirSep & ">"
                     bSendLocalStr = True
+                    ctlDnsLocal.SetIpAddress(LocalCep.Address)          ' known only now, Connect had 0.0.0.0
                     RaiseEvent evTcpConnected(Me)
                 End If
             Case TCP_SOCKET_STATUS.TSS_RECEIVED
@@ -1198,24 +1201,24 @@ Public Class ctlTcpSock
             If IsNumeric(sTcpPort) Then
                 iTcpPort = CType(sTcpPort, Integer)
             Else
-                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.IsNotNumeric, 0, sTcpPort, sCaller, "TCP-Port '" & sTcpPort & "' is not numeric", _
+                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.TcpPortIsNotNumeric, 0, sTcpPort, sCaller, "TCP-Port '" & sTcpPort & "' is not numeric", _
                                                     cNetworkError.eOsiLayer4Protocol.TCP))
                 Return (Nothing)
             End If
         Catch ex As Exception
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.InvalidTcpPort, 0, sTcpPort, sCaller, "Invalid TCP-Port format '" & sTcpPort & "'", _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.TcpPortInvalidFormat, 0, sTcpPort, sCaller, "Invalid TCP-Port format '" & sTcpPort & "'", _
                                                     cNetworkError.eOsiLayer4Protocol.TCP))
             Return (Nothing)
         End Try
         If iTcpPort < 1 Or iTcpPort > 65535 Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.TcpPort_out_of_limits, iTcpPort, "", sCaller, _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.TcpPortInvalidNumber, iTcpPort, "", sCaller, _
                                                             "Invalid TCP-Port number " & iTcpPort, cNetworkError.eOsiLayer4Protocol.TCP))
             Return (Nothing)
         End If
 
         ' validate host name or address
         If Len(sHostNameOrAddress) = 0 Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.HostNameOrAddressAreBlank, 0, "", sCaller, _
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.NoIPaddressSpecified, 0, "", sCaller, _
                                     "No IP address specified", cNetworkError.eOsiLayer4Protocol.TCP))
             Return (Nothing)
         End If
@@ -1243,7 +1246,7 @@ Public Class ctlTcpSock
                 Next
                 If bHasBeenSet = False Then
                     ' no ipv4-address entry found
-                    RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.NoSuitableIPAddressEntryFound, 0, sHostNameOrAddress, sCaller, _
+                    RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.NoSuitableIPaddressEntryFoundInDNS, 0, sHostNameOrAddress, sCaller, _
                               "No suitable IP address entry found in DNS for host '" & sHostNameOrAddress & "'", cNetworkError.eOsiLayer4Protocol.TCP))
                     Return (Nothing)
                 ElseIf bHasMultiplicities Then
@@ -1252,7 +1255,7 @@ Public Class ctlTcpSock
                 End If
             Catch ex As Exception
                 ' seems to be an invalid host name or IP address
-                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.InvalidHostNameAddress, 0, sHostNameOrAddress, sCaller, _
+                RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.InvalidHostNameOrIPaddress, 0, sHostNameOrAddress, sCaller, _
                                           "Invalid host name or IP address '" & sHostNameOrAddress & "': " & ex.ToString, cNetworkError.eOsiLayer4Protocol.TCP))
                 Return (Nothing)
             End Try

@@ -17,7 +17,7 @@ Partial Class ctlUdpSock
         Me.labLocalAddress = New System.Windows.Forms.Label()
         Me.labDirection = New System.Windows.Forms.Label()
         Me.labRemoteAddress = New System.Windows.Forms.Label()
-        Me.ctlDnsRemote = New TelveRen.ctlDnsHostName()
+        Me.ctlDnsRemote = New Global.TelveRen.ctlDnsHostName()
         Me.labLastActivityTime = New System.Windows.Forms.Label()
         Me.labStatus = New System.Windows.Forms.Label()
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)

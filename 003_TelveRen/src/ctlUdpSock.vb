@@ -398,8 +398,10 @@ Enqueue:
     Public Function Receive(iUdpPort As Integer,
                             Optional sHostName As String = Nothing) As Boolean
 
-        ' Closing first also clears the send queue and all counters.
+        ' Closing first also clears the send queue and all counters; the control stays claimed.
+        Dim bBusy As Boolean = m_bBusy
         StopUdp()
+        m_bBusy = bBusy
 
         Dim iNetworkInterface As IPAddress = IPAddress.Any
         ' Only an IP literal is accepted here, with no DNS lookup. TryParse leaves Nothing on

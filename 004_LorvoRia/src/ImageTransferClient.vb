@@ -24,6 +24,19 @@ Public Class ImageTransferClient
     Public Event evImgSent(sSo As String, sBq As String, sTc As String, eType As VIDEOWINTYP)
     Public Event evError(ByVal sMsg As String)
 
+    Public Sub New()
+        MyBase.New(cnstLocalEndpoint, cnstRcpName, True)
+        ' The count taken before the Add is the index of this class's own status entry.
+        m_iMyStatusIdx = p_losStatus.Count
+        p_losStatus.Add("")
+        m_oDefragLines = New cDefragLines
+        ' Me_evDispose removes exactly these handlers.
+        AddHandler MyBase.evTcpConnected, AddressOf EventhandlerTcpConnected
+        AddHandler MyBase.evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+        AddHandler MyBase.evNetworkError, AddressOf EventhandlerNetworkError
+        AddHandler MyBase.evTcpClosed, AddressOf EventhandlerTcpClosed
+        AddHandler MyBase.evDispose, AddressOf Me_evDispose
+    End Sub
 
     '----------------<Public Methods and Properties>------------------------------------------
 

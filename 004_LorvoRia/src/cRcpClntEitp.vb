@@ -45,6 +45,18 @@ Public Class cRcpClntEitp
   Public Shadows Event evConnected()
   Public Shadows Event evImgSent(ByVal sSo As String, ByVal sBq As String, ByVal sTc As String, ByVal eType As VIDEOWINTYP)
   Public Shadows Event evError(ByVal sMsg As String)
+  Public Sub New()
+    MyBase.New(cnstLocalEndpoint, cnstRcpName, True)
+    ' The count taken before the Add is the index of this class's own status entry.
+    m_iMyStatusIdx = p_losStatus.Count
+    p_losStatus.Add("")
+    ' Me_evDispose removes exactly these handlers.
+    AddHandler evTcpConnected, AddressOf EventhandlerTcpConnected
+    AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+    AddHandler evNetworkError, AddressOf EventhandlerNetworkError
+    AddHandler evTcpClosed, AddressOf EventhandlerClosed
+    AddHandler evDispose, AddressOf Me_evDispose
+  End Sub
   ''' <summary>
   ''' This only opens TCP. IsConnected becomes True once "connect OK" has arrived.
   ''' </summary>

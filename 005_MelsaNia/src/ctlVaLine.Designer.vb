@@ -4,6 +4,23 @@ Option Explicit On
 Partial Friend Class ctlVaLine
     Inherits AccVbLib.AccVbUserControlX
 
+    Public Sub New()
+        MyBase.New()
+        'Dieser Aufruf ist für den Windows Form-Designer erforderlich.
+        InitializeComponent()
+    End Sub
+
+    'Das Steuerelement überschreibt den Löschvorgang, um die Komponentenliste zu bereinigen.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal Disposing As Boolean)
+        If Disposing Then
+            If Not components Is Nothing Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(Disposing)
+    End Sub
+
     Private components As System.ComponentModel.IContainer
     Public ToolTip1 As System.Windows.Forms.ToolTip
     Friend WithEvents Timer2 As System.Windows.Forms.Timer

@@ -1,0 +1,177 @@
+' One test per job of GarvoTia as a host program joins it (LAUM_* and the dialogs' buttons), under Mono in Xvfb.
+Imports AccVbLib.AccVbLib
+Imports GarvoTia
+
+Public Class GarvoTiaTests
+
+    <Fact>
+    Public Sub RegistrationCheck_WithoutKey_ShowsRequestAndRefusesTextThatIsNoKey()
+        UiThread.Run(Sub()
+                         Start()
+                         Dim o As cRegCheck = RegistrationCheck()
+                         ' request data as found here: no dongle, a soft ID, no disk serial (the service refuses)
+                         Assert.Contains("dongle=" & vbCrLf, o.sRequest)
+                         Assert.Matches("sid=[0-9a-f]{8}-[0-9a-f]{4}-", o.sRequest)
+                         Assert.Contains("hdsn=" & vbCrLf, o.sRequest)
+                         Assert.Equal(o.sRequest, o.sClipboard)
+                         Assert.Contains(o.lsMsgs, Function(s) s.Contains("Kein gültiger Schlüssel!"))
+                         Assert.True(o.bShownAgain)
+                         Assert.False(o.bRegistrationOk)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Login_FromAccountFile_WithTriesClassOptionsAutoLoginAndLogout()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#", "#2#", "#3#")
+                         AddUser("anna", "geheim1", "Service", "#1#", "#2#")
+                         ' auto-login from the command line (first LAUM_Login only); a failure would show the modal dialog
+                         AccVb_CmdLineArgs.sList = "usr=anna,pwd=geheim1"
+                         Dim oGuard As New Timer With {.Interval = 500}
+                         AddHandler oGuard.Tick, Sub() If f_oLogin.Visible Then f_oLogin.Hide()
+                         oGuard.Start()
+                         LAUM_Login()
+                         oGuard.Dispose()
+                         AccVb_CmdLineArgs.sList = ""
+                         Assert.True(LAUM_AutoLogin)
+                         Assert.Equal("anna", LAUM_UsrName)
+                         Assert.Equal("Service", LAUM_UsrClass)
+                         Assert.True(LAUM_IsUsrOptEnabledIdx(2))
+                         Assert.False(LAUM_IsUsrOptEnabledIdx(3))
+
+                         LAUM_Logout()
+                         Assert.False(LAUM_IsUsrLoggedIn)
+                         Assert.Equal("anna", LAUM_LastUsrName)
+
+                         f_oLogin.ResetAnmeldeversuche()
+                         f_oLogin.tbUsername.Text = "anna"
+                         f_oLogin.tbPassword.Text = "falsch"
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(f_oLogin.Login()))
+                         Assert.Contains(lsMsgs, Function(s) s.Contains("Sie haben noch 2 Versuche frei."))
+                         f_oLogin.tbPassword.Text = "geheim1"
+                         Assert.True(f_oLogin.Login())
+                         Assert.True(LAUM_IsUsrLoggedIn)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ChangePwd_ChecksOldPasswordLengthAndRepetition_ThenSaves()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#", "#2#", "#3#")
+                         AddUser("bert", "geheim2", "Buero", "#1#")
+                         Assert.True(Login("bert", "geheim2"))
+                         Dim frm As frmChaPwd = f_oChaPwd
+                         Dim Apply = Function(sOld As String, sNew As String, sRpt As String) As String
+                                         LAUM_ChangePwd()
+                                         ' activation comes from the window manager; none runs in Xvfb
+                                         GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
+                                         frm.tbPwdOld.Text = sOld
+                                         frm.tbPwdNew.Text = sNew
+                                         frm.tbPwdRpt.Text = sRpt
+                                         Return String.Join("|", Answering(DialogResult.OK, Sub() frm.cbApply.PerformClick()))
+                                     End Function
+                         Assert.Contains("Passwortänderung verweigert", Apply("falsch", "neues12", "neues12"))
+                         Assert.Contains("zu kurz", Apply("geheim2", "kurz", "kurz"))
+                         Assert.Contains("stimmt nicht", Apply("geheim2", "neues12", "anderes"))
+                         Assert.Equal("", Apply("geheim2", "neues12", "neues12"))
+                         frm.Hide()
+                         Assert.False(Login("bert", "geheim2"))
+                         Assert.True(Login("bert", "neues12"))
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UsrMgr_AddsAndDeletesAccountsAndClasses_AndChecksBeforeClosing()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#", "#2#", "#3#")
+                         AddUser("dora", "geheim4", "Technik", "#2#")
+                         Assert.True(Login("dora", "geheim4"))
+                         Assert.True(LAUM_IsUsrOptEnabledIdx(2))
+                         Assert.False(LAUM_IsUsrOptEnabledIdx(1))
+
+                         Dim frm As frmUsrMgr = f_oUsrMgr
+                         LAUM_ShowUsrMgr()
+                         frm.tbNewUsrAccount.Text = "emil"
+                         frm.cbAddUsrAccount.PerformClick()
+                         Assert.Contains("emil", LAUM_GetUsrList())
+                         frm.lbUsrClasses.SelectedItem = "Technik"
+                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrClass.PerformClick())
+                         Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
+                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrAccount.PerformClick())
+                         Assert.DoesNotContain("emil", LAUM_GetUsrList())
+                         Assert.False(IO.Directory.Exists(m_sUsrData & "emil"))
+
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() frm.cbQuit.PerformClick())
+                         Assert.Contains(lsMsgs, Function(s) s.Contains("Die Benutzerklasse 'Technik' für Benutzer 'dora' wurde gelöscht."))
+                         Assert.True(frm.Visible)
+                         frm.Hide()
+                         Assert.False(Login("dora", "geheim4"))
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OptionChecks_LicenceAndUserOptions_WithNames()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#", "#3#")
+                         Assert.True(LAUM_IsLicOptEnabledIdx(3))
+                         Assert.False(LAUM_IsLicOptEnabledIdx(2))
+                         Assert.Equal("Löschen", LAUM_GetOptionNameByIdx(3))
+                         Assert.Equal("Löschen", LAUM_GetOptionNameByIdx("#3#"))
+                         Assert.Equal("#7#", LAUM_GetOptionNameByIdx(7))
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(LAUM_IsLicOptEnabledIdx(2, True)))
+                         Assert.Contains(lsMsgs, Function(s) s.Contains("Die Funktion 'Exportieren' ist auf diesem PC nicht freigeschaltet."))
+
+                         ' a class option that the licence no longer has is dropped at login
+                         SetLicence("#1#", "#2#", "#3#")
+                         AddUser("carl", "geheim5", "Lager", "#1#", "#3#")
+                         SetLicence("#3#")
+                         Assert.True(Login("carl", "geheim5"))
+                         Assert.True(LAUM_IsUsrOptEnabledIdx(3))
+                         Assert.False(LAUM_IsUsrOptEnabledIdx(1))
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RegInfo_AndLicenceDataQueries()
+        UiThread.Run(Sub()
+                         Start()
+                         RegistrationCheck()
+                         SetLicence("#2#")
+                         Dim sInfo As String = LAUM_RegInfo()
+                         Assert.Contains("supportid=SID_test" & vbCrLf, sInfo)
+                         Assert.Contains("opt=#2# (Exportieren)" & vbCrLf, sInfo)
+                         Assert.Contains("hdsn=" & vbCrLf, sInfo)
+                         Assert.DoesNotContain("usrmgrkey", sInfo)
+                         LAUM_ShowRegInfo()
+                         Assert.True(f_oRegInfo.Visible)
+                         Assert.Equal(sInfo, f_oRegInfo.tbRegInfo.Text)
+                         f_oRegInfo.cbClose.PerformClick()
+                         Assert.False(f_oRegInfo.Visible)
+
+                         Assert.Equal("NO", LAUM_GetParamValue("expiration"))
+                         Assert.Equal("opt=#2#", LAUM_LicOpts)
+                         Assert.Contains("application=" & AccVb_AppFamily & vbTab, LAUM_AppInfo)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ShellWithUserAuthentication_PassesUserPasswordAndLanguage()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#")
+                         AddUser("fritz", "geheim7", "Leitung", "#1#")
+                         Assert.True(Login("fritz", "geheim7"))
+                         Dim sScript As String = m_sDir & "child.sh"
+                         IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "echo ""$@"" > """ & m_sDir & "child.args""" & vbLf)
+                         Process.Start("chmod", "+x " & sScript).WaitForExit()
+                         LAUM_ShellWithUserAuthentication(sScript, "mode=view")
+                         Assert.True(UiThread.WaitFor(Function() IO.File.Exists(m_sDir & "child.args") AndAlso IO.File.ReadAllText(m_sDir & "child.args").Length > 0))
+                         Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", IO.File.ReadAllText(m_sDir & "child.args").Trim())
+                     End Sub)
+    End Sub
+
+End Class

@@ -1,0 +1,191 @@
+' The host's part for the tests: starts AccVbLib and GarvoTia once per process as a program does, sets up
+' accounts in the user manager, answers message windows. No licence key is made: the jobs behind the
+' licence check get the parameters of an accepted key put in place by SetLicence.
+Imports System.Reflection
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
+Imports GarvoTia
+
+Friend Module TestHost
+
+    Friend Const USRMGRKEY As String = "usrmgr-test-key"
+
+    Friend m_sDir As String = ""        ' working folder of the host: lc1.dll, registration.log, request file
+    Friend m_sUsrData As String = ""    ' user folder given to LAUM_Init
+
+    Friend Class cRegCheck
+        Friend sRequest As String = ""
+        Friend sClipboard As String = ""
+        Friend lsMsgs As List(Of String)
+        Friend bShownAgain As Boolean = False
+        Friend bRegistrationOk As Boolean = False
+    End Class
+    Private m_oRegCheck As cRegCheck
+    Private m_bRegistrationOk As Boolean = False
+
+    Private Class StopHostException
+        Inherits Exception
+    End Class
+
+    ''' <summary>
+    ''' Starts library and GarvoTia (on the UI thread) as a host does; an options language file names the options
+    ''' #1# to #3#. The runner's arguments are no host command line: it starts empty.
+    ''' </summary>
+    Friend Sub Start()
+        If Len(m_sUsrData) Then Exit Sub
+        m_sDir = IO.Path.Combine(IO.Path.GetTempPath(), "GarvoTia.Tests." & Process.GetCurrentProcess().Id) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(m_sDir & "UsrData")
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lc1.dll"), m_sDir & "lc1.dll", True)
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() IO.Directory.Delete(m_sDir, True)
+        AccVb_Init("GarvoTia.Tests", "", "de-DE", False, ",", Nothing)
+        AccVb_SilentMode = True
+        AccVb_CmdLineArgs.sList = ""
+        AccVb_BasePathLanguageFiles = m_sDir
+        IO.File.WriteAllText(m_sDir & AccVb_AppFamily & ".001." & AccVb_Language & ".opt.lang", "1=Drucken" & vbLf & "2=Exportieren" & vbLf & "3=Löschen" & vbLf)
+        AccVb_AppIsRunning()
+        InDir(Sub()
+                  LAUM_CheckInterfaceVersion("GarvoTia.Tests", 10)
+                  LAUM_Init(m_sDir & "UsrData", "<TEST_APP_KEY>")
+              End Sub)
+        m_sUsrData = m_sDir & "UsrData" & IO.Path.DirectorySeparatorChar
+    End Sub
+
+    ''' <summary>
+    ''' Runs a in the host's working folder (cDongle, the registration log and the request file use the current one).
+    ''' </summary>
+    Friend Sub InDir(ByVal a As Action)
+        Dim sOld As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = m_sDir
+        Try
+            a()
+        Finally
+            Environment.CurrentDirectory = sOld
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Puts in place what CheckLicKey leaves after accepting a key with the licence options asOpts ("#n#"), then
+    ''' goes on as an accepted key does: f_RegistrationOK (option list of the user manager, evRegistrationOk) and
+    ''' the registration info.
+    ''' </summary>
+    Friend Sub SetLicence(ByVal ParamArray asOpts() As String)
+        Dim sOpts As String = String.Join(vbCrLf, asOpts.Select(Function(s) "opt=" & s))
+        Dim abOpts(0) As Boolean
+        f_oRegistration.LicenceKey.sList = "application=" & AccVb_AppFamily & vbCrLf & "keyversion=001" & vbCrLf & "supportid=SID_test" & vbCrLf &
+                                           "usrmgrkey=" & USRMGRKEY & vbCrLf & "expiration=NO" & vbCrLf & sOpts & vbCrLf
+        f_oRegistration.Options.sList = sOpts
+        For Each s As String In asOpts
+            f_AddOpt2IdxArray(s, abOpts)
+        Next
+        GetType(frmRegistration).GetField("m_abLicOpts", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f_oRegistration, abOpts)
+        f_RegistrationOK()
+        f_oRegInfo.RegInfoUpdate()
+    End Sub
+
+    ''' <summary>
+    ''' Sets up an account as an administrator does in the user manager: new account, new class with the options
+    ''' asOpts checked, password; then closes the user manager.
+    ''' </summary>
+    Friend Sub AddUser(ByVal sUsr As String, ByVal sPwd As String, ByVal sClass As String, ByVal ParamArray asOpts() As String)
+        Dim frm As frmUsrMgr = f_oUsrMgr
+        LAUM_ShowUsrMgr()
+        frm.tbNewUsrAccount.Text = sUsr
+        frm.cbAddUsrAccount.PerformClick()
+        For i As Integer = 0 To frm.clbOptions.Items.Count - 1
+            frm.clbOptions.SetItemChecked(i, asOpts.Contains(DirectCast(frm.clbOptions.Items(i), cTextWithIdx).sIdx))
+        Next
+        frm.tbNewUsrClass.Text = sClass
+        frm.cbAddUsrClass.PerformClick()
+        frm.tbNewPwd.Text = sPwd
+        frm.cbNewPwd.PerformClick()
+        frm.cbQuit.PerformClick()
+        frm.Hide()
+    End Sub
+
+    ''' <summary>
+    ''' Logs in through the login form's own check (frmLogin.Login), as its Login button does.
+    ''' </summary>
+    Friend Function Login(ByVal sUsr As String, ByVal sPwd As String) As Boolean
+        f_oLogin.ResetAnmeldeversuche()
+        f_oLogin.tbUsername.Text = sUsr
+        f_oLogin.tbPassword.Text = sPwd
+        Return f_oLogin.Login()
+    End Function
+
+    ''' <summary>
+    ''' Runs a with message windows on (silent mode off): each message box is answered with eAnswer, each message
+    ''' window of the library is read and hidden. Returns their texts.
+    ''' </summary>
+    Friend Function Answering(ByVal eAnswer As DialogResult, ByVal a As Action) As List(Of String)
+        Dim lsTexts As New List(Of String)
+        Dim hsDone As New HashSet(Of Form)
+        Dim oTimer As New Timer With {.Interval = 50}
+        AddHandler oTimer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                        If Not f.Visible Then Continue For
+                                        If f.GetType().Name = "MessageBoxForm" AndAlso hsDone.Add(f) Then
+                                            lsTexts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
+                                            f.DialogResult = eAnswer
+                                        ElseIf TypeOf f Is frmTextDisplay Then
+                                            lsTexts.Add(DirectCast(f, frmTextDisplay).rtb.Text)
+                                            f.Hide()
+                                        End If
+                                    Next
+                                End Sub
+        AccVb_SilentMode = False
+        oTimer.Start()
+        Try
+            a()
+            UiThread.WaitFor(Function() False, 200)
+        Finally
+            oTimer.Dispose()
+            AccVb_SilentMode = True
+        End Try
+        Return lsTexts
+    End Function
+
+    ''' <summary>
+    ''' The host's licence check (LAUM_CheckRegistration), run once: the registration dialog is read, Register is
+    ''' given a text that is no key, and when the dialog comes back the host is stopped the way End stops it
+    ''' (an exception out of the dialog; Cancel would end the test process).
+    ''' </summary>
+    Friend Function RegistrationCheck() As cRegCheck
+        If m_oRegCheck IsNot Nothing Then Return m_oRegCheck
+        Dim o As New cRegCheck
+        Dim iStep As Integer = 0
+        Dim oTimer As New Timer With {.Interval = 100}
+        AddHandler oTimer.Tick, Sub()
+                                    If Not f_oRegistration.Visible Then Exit Sub
+                                    If iStep = 0 Then
+                                        iStep = 1
+                                        o.sRequest = f_oRegistration.tbAccountRequest.Text
+                                        o.sClipboard = AccVb_GetClipboardText()
+                                        Clipboard.SetText("kein Lizenzschlüssel")
+                                        f_oRegistration.cbRegister.PerformClick()
+                                    ElseIf iStep = 1 Then
+                                        iStep = 2
+                                        o.bShownAgain = True
+                                        oTimer.Stop()
+                                        Throw New StopHostException
+                                    End If
+                                End Sub
+        m_bRegistrationOk = False
+        AddHandler evRegistrationOk, AddressOf RegistrationOkHandler
+        oTimer.Start()
+        Try
+            InDir(Sub() o.lsMsgs = Answering(DialogResult.OK, Sub() LAUM_CheckRegistration()))
+        Finally
+            oTimer.Dispose()
+            RemoveHandler evRegistrationOk, AddressOf RegistrationOkHandler
+            f_oRegistration.Hide()
+        End Try
+        o.bRegistrationOk = m_bRegistrationOk
+        m_oRegCheck = o
+        Return o
+    End Function
+
+    Private Sub RegistrationOkHandler()
+        m_bRegistrationOk = True
+    End Sub
+
+End Module

@@ -1,0 +1,102 @@
+' Stand-in (stubs/RcpPeer) for the BQA host's older EITP image receiver, as LorvoRia's cRcpClntEitp uses it: the
+' sign-on, then per image the start line, the image as text and the end code, answered by the acknowledgement
+' line that echoes so, bq, time and type.
+Imports AccVbLib
+Imports AccVbLib.AccVbLib
+Imports TelveRen
+
+Public Class cPeerEitp
+    Inherits cRcpBase
+
+    Private Const cnstLocalRcpEndpoint As String = "BqaHost ImageTransfer"
+    Private Const cnstRcpName As String = "EITP"
+    Private Const cnstMcStart As String = "magic code=EBÜS Bildübertragung Start"
+    Private Const cnstMcEnd As String = "magic code=EBÜS Bildübertragung Ende"
+    Private Const cnstMcAcknowledge As String = "magic code=EBÜS Bildübertragung bestätigt"
+
+    Private m_iMyStatusIdx As Integer
+    Private m_bConnectOK As Boolean = False
+    Private m_sBuf As String = ""
+    ''' <summary>
+    ''' Start line of the image being received (Nothing: waiting for one).
+    ''' </summary>
+    Private m_oImg As cStringList = Nothing
+    Private m_lImgCtr As Integer = 0
+
+    Public Sub New()
+        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName, True)
+        m_iMyStatusIdx = p_losStatus.Count
+        p_losStatus.Add("")
+        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+        AddHandler evTcpClosed, AddressOf EventhandlerTcpClosed
+        AddHandler evDispose, AddressOf EventhandlerDispose
+    End Sub
+
+    Private Sub EventhandlerTcpIncomingData(ByRef sData As String, ByRef bThisIsForMe As Boolean)
+        m_sBuf &= sData
+        If Not m_bConnectOK Then
+            Dim iPos As Integer = InStr(m_sBuf, vbCrLf)
+            If iPos = 0 Then Exit Sub
+            Dim sLine As String = Left(m_sBuf, iPos - 1)
+            ' the client's endpoint holds blanks and an "Ü" in the client's encoding: only the ends are compared
+            If Not (sLine.StartsWith("connect ") AndAlso sLine.EndsWith(" to " & cnstRcpName)) Then Exit Sub
+            bThisIsForMe = True
+            m_bConnectOK = True
+            m_sBuf = Mid(m_sBuf, iPos + 2)
+            p_sRemoteRcpEndpoint = Mid(sLine, 9, Len(sLine) - 8 - Len(" to " & cnstRcpName))
+            PeerOut(p_sRcpName, TcpIndex, "<--", sLine)
+            ' the client writes its lines and the image text in its ANSI code page
+            Tcp.StringEncoder = Text.Encoding.Default
+            TcpDisableLogging()
+            Send("connect OK")
+        End If
+
+        Do
+            If m_oImg Is Nothing Then
+                Dim iPos As Integer = InStr(m_sBuf, vbCrLf)
+                If iPos = 0 Then Exit Do
+                Dim sStart As String = Left(m_sBuf, iPos - 1)
+                m_sBuf = Mid(m_sBuf, iPos + 2)
+                PeerOut(p_sRcpName, TcpIndex, "<--", sStart)
+                If sStart.StartsWith(cnstMcStart & vbTab) Then m_oImg = New cStringList(sStart, vbTab, "=")
+            Else
+                ' the image text runs up to the end code
+                Dim iPos As Integer = InStr(m_sBuf, cnstMcEnd & vbCrLf)
+                If iPos = 0 Then Exit Do
+                Dim iImgLen As Integer = iPos - 1
+                m_sBuf = Mid(m_sBuf, iPos + Len(cnstMcEnd & vbCrLf))
+                m_lImgCtr += 1
+                PeerOut(p_sRcpName, TcpIndex, "<--", "(" & iImgLen & " characters of image " & m_lImgCtr & ", imglen=" & m_oImg.GetValue("imglen", "") & ")")
+                PeerOut(p_sRcpName, TcpIndex, "<--", cnstMcEnd)
+                p_losStatus(m_iMyStatusIdx) = m_lImgCtr & " images received"
+                Send(cnstMcAcknowledge & vbTab &
+                     "so=" & m_oImg.GetValue("so", "") & vbTab &
+                     "bq=" & m_oImg.GetValue("bq", "") & vbTab &
+                     "time=" & m_oImg.GetValue("time", "") & vbTab &
+                     "type=" & m_oImg.GetValue("type", ""))
+                cObjectMgr.DisposeObj(m_oImg)
+                m_oImg = Nothing
+            End If
+        Loop
+    End Sub
+
+    Private Sub Send(ByVal sLine As String)
+        PeerOut(p_sRcpName, TcpIndex, "-->", sLine)
+        TcpSend(sLine & vbCrLf)
+    End Sub
+
+    Private Sub EventhandlerTcpClosed()
+        If m_bConnectOK Then PeerOut(p_sRcpName, TcpIndex, "--", "connection closed")
+        m_bConnectOK = False
+        m_sBuf = ""
+        cObjectMgr.DisposeObj(m_oImg)
+        m_oImg = Nothing
+    End Sub
+
+    Private Sub EventhandlerDispose()
+        RemoveHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
+        RemoveHandler evTcpClosed, AddressOf EventhandlerTcpClosed
+        cObjectMgr.DisposeObj(m_oImg)
+    End Sub
+
+End Class
