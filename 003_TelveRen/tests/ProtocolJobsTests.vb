@@ -35,7 +35,7 @@ Public Class ProtocolJobsTests
     Private Class cPeer
         Implements IDisposable
         Private ReadOnly m_oProc As Process
-        Private ReadOnly m_sbOut As New Text.StringBuilder
+        Private ReadOnly m_sbOut As New System.Text.StringBuilder
 
         Public Sub New(ByVal sFile As String, ByVal sArgs As String)
             m_oProc = New Process With {.StartInfo = New ProcessStartInfo(sFile, sArgs) With {
@@ -115,7 +115,7 @@ Public Class ProtocolJobsTests
             Dim oThread As New Threading.Thread(
                 Sub()
                     Try
-                        Using oRd As New StreamReader(m_oTcp.GetStream, Text.Encoding.GetEncoding(1252))
+                        Using oRd As New StreamReader(m_oTcp.GetStream, System.Text.Encoding.GetEncoding(1252))
                             Do
                                 Dim sLine As String = oRd.ReadLine()
                                 If sLine Is Nothing Then Exit Do
@@ -132,7 +132,7 @@ Public Class ProtocolJobsTests
         End Sub
 
         Public Sub Send(ByVal sLine As String)
-            Dim aby() As Byte = Text.Encoding.ASCII.GetBytes(sLine & vbCrLf)
+            Dim aby() As Byte = System.Text.Encoding.ASCII.GetBytes(sLine & vbCrLf)
             m_oTcp.GetStream.Write(aby, 0, aby.Length)
         End Sub
 
@@ -150,9 +150,9 @@ Public Class ProtocolJobsTests
         End Function
 
         ''' <summary>Sends sLine and returns the answer that starts with sStart.</summary>
-        Public Function Ask(ByVal sLine As String, ByVal sStart As String) As String
+        Public Function Ask(ByVal sLine As String, ByVal sStart As String, Optional ByVal iMs As Integer = 5000) As String
             Send(sLine)
-            Return Expect(sStart)
+            Return Expect(sStart, iMs)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -488,7 +488,7 @@ Public Class ProtocolJobsTests
     End Sub
 
     Private Shared Sub AppPage(ByVal sender As RcpSvrHttp, ByRef sPath As String, ByRef sQuery As String, ByRef aby As Byte(), ByRef bHandled As Boolean)
-        If sPath = "app.html" Then aby = Text.Encoding.ASCII.GetBytes("app page " & sQuery)
+        If sPath = "app.html" Then aby = System.Text.Encoding.ASCII.GetBytes("app page " & sQuery)
     End Sub
 
     <Fact>
@@ -529,7 +529,7 @@ Public Class ProtocolJobsTests
         Public oHeaders As WebHeaderCollection
         Public iError As Integer = 0
         Private Sub oClnt_evDataReceived(abyHttpRsp() As Byte, sHttpRspHost As String, hHttpHeaders As WebHeaderCollection) Handles oClnt.evDataReceived
-            sBody = Text.Encoding.ASCII.GetString(abyHttpRsp)
+            sBody = System.Text.Encoding.ASCII.GetString(abyHttpRsp)
             oHeaders = hHttpHeaders
         End Sub
         Private Sub oClnt_evError(sErrMsg As String, iErrorCode As Integer) Handles oClnt.evError
@@ -564,7 +564,7 @@ Public Class ProtocolJobsTests
                 Assert.Equal("hello from python", o.sBody)
                 Assert.Equal("http_peer", o.oHeaders("X-Peer"))
                 o = NewResult()
-                Assert.True(o.oClnt.SendHttpReq(sUrl & "/echo", "a=1&b=2"))
+                Assert.True(o.oClnt.SendHttpReq(sUrl & "/echo", sPostData:="a=1&b=2"))
                 Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000))
                 Assert.Equal("got a=1&b=2", o.sBody)
                 o = NewResult()
@@ -584,7 +584,7 @@ Public Class ProtocolJobsTests
         WithHttpPeer(
             Sub(sUrl, NewResult)
                 Dim o As cHttpResult = NewResult()
-                Assert.True(o.oClnt.SendHttpReq(sUrl, "/digest", CType(Nothing, Byte()), "usr", "wrong"))
+                Assert.True(o.oClnt.SendHttpReq(sUrl, "/digest", abyPostData:=Nothing, sUsr:="usr", sPwd:="wrong"))
                 Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), "no event")
                 Assert.Equal(401, o.iError)
             End Sub)

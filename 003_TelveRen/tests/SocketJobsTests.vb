@@ -94,8 +94,8 @@ Public Class SocketJobsTests
                         oClnt.oTcp = TcpMgr.Connect(Nothing, "127.0.0.1", sPort)
                         Assert.True(UiThread.WaitFor(Function() oSvr.oTcp IsNot Nothing AndAlso oClnt.oTcp.IsConnected), "connect")
                         RemoveHandler TcpMgr.evTcpAccepted, hAccepted
-                        Assert.True(oClnt.oTcp.Send("from client" & vbCrLf) AndAlso oClnt.oTcp.Send(New Byte() {0, 1, 255, 13, 10}))
-                        Assert.True(oSvr.oTcp.Send("from server" & vbCrLf) AndAlso oSvr.oTcp.Send(New Byte() {2, 254}))
+                        Assert.True(oClnt.oTcp.Send("from client" & vbCrLf) AndAlso oClnt.oTcp.Send(New Byte() {0, 1, 255, 13, 10}), "client send " & oClnt.oTcp.Status)
+                        Assert.True(oSvr.oTcp.Send("from server" & vbCrLf) AndAlso oSvr.oTcp.Send(New Byte() {2, 254}), "server send " & oSvr.oTcp.Status)
                         Assert.True(UiThread.WaitFor(Function() oSvr.lstIn.Count = 18 AndAlso oClnt.lstIn.Count = 15), oSvr.lstIn.Count & "/" & oClnt.lstIn.Count)
                         Assert.Equal("from client" & vbCrLf & ChrW(0) & ChrW(1) & "ÿ" & vbCrLf, oSvr.sIn)
                         Assert.Equal("from server" & vbCrLf & ChrW(2) & "þ", oClnt.sIn)

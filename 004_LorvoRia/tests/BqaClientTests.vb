@@ -172,12 +172,12 @@ Public Class BqaClientTests
                 Try
                     Assert.True(oClnt.Connect("127.0.0.1", m_o.sPort))
                     Assert.True(UiThread.WaitFor(Function() oClnt.IsConnected, 10000))
-                    Assert.True(oClnt.SendImg("Obj2", "Cam2", "T1", VIDEOWINTYP.VWT_ALRM, 4, 1, {1, 2, 3, 4}))
-                    Assert.True(oClnt.SendImg("Obj2", "Cam2", "T2", VIDEOWINTYP.VWT_ALRM, 4, 1, {5, 6, 7, 8}))
+                    Assert.True(oClnt.SendImg("Obj2", "Cam2", "T1", 4, 1, VIDEOWINTYP.VWT_ALRM, {1, 2, 3, 4}))
+                    Assert.True(oClnt.SendImg("Obj2", "Cam2", "T2", 4, 1, VIDEOWINTYP.VWT_ALRM, {5, 6, 7, 8}))
                     Assert.True(UiThread.WaitFor(Function() losSent.Count > 0, 10000))
                     Assert.Equal({"T2"}, losSent)
                     Assert.Single(losError)
-                    Assert.Contains("Obj2:Cam2:T1->0", losError(0))
+                    Assert.True(losError(0).Contains("Obj2:Cam2:T1->0"), losError(0))
                 Finally
                     oClnt.Disconnect()
                     oClnt.Dispose()
