@@ -1014,7 +1014,6 @@ Public Class ctlTcpSock
                     labStatus.Text = "Connect OK"
                     labDirection.Text = "-" & sDirSep & ">"
                     bSendLocalStr = True
-                    ctlDnsLocal.SetIpAddress(LocalCep.Address)          ' known only now, Connect had 0.0.0.0
                     RaiseEvent evTcpConnected(Me)
                 End If
             Case TCP_SOCKET_STATUS.TSS_RECEIVED

@@ -140,6 +140,7 @@ Public Class ProtocolJobsTests
         Public Function Expect(ByVal sStart As String, Optional ByVal iMs As Integer = 5000) As String
             Dim sFound As String = Nothing
             UiThread.WaitFor(Function()
+                                 If sFound IsNot Nothing Then Return True
                                  SyncLock m_losLines
                                      sFound = m_losLines.Find(Function(s) s.StartsWith(sStart))
                                      If sFound IsNot Nothing Then m_losLines.Remove(sFound)

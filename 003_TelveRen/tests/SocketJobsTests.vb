@@ -47,6 +47,13 @@ Public Class SocketJobsTests
         End Sub
     End Class
 
+    ' TcpMgr serves all tests, and a slot stays blocked for 2 s after its close: waits until iFree slots are free
+    Private Shared Sub InitPool(ByVal iFree As Integer)
+        TcpMgr.Init(Nothing, cnstPool)
+        Dim miBusy As MethodInfo = GetType(ctlTcpRcp).GetMethod("IsBusy", BindingFlags.NonPublic Or BindingFlags.Instance)
+        UiThread.WaitFor(Function() TcpMgr.TcpList.Where(Function(t) Not CBool(miBusy.Invoke(t, Nothing))).Count >= iFree, 3000)
+    End Sub
+
     Private Shared Function FreePort() As String
         Dim oFree As New TcpListener(IPAddress.Loopback, 0)
         oFree.Start()
@@ -82,7 +89,7 @@ Public Class SocketJobsTests
     Public Sub TcpPoolCarriesDataAnswersAliveAndDisconnects()
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, cnstPool)
+                InitPool(5)
                 Dim sPort As String = FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort)
                 Assert.NotNull(oListen)
@@ -92,18 +99,18 @@ Public Class SocketJobsTests
                         Dim hAccepted As frmTcpMgr.evTcpAcceptedEventHandler = Sub(o) oSvr.oTcp = o
                         AddHandler TcpMgr.evTcpAccepted, hAccepted
                         oClnt.oTcp = TcpMgr.Connect(Nothing, "127.0.0.1", sPort)
-                        Assert.True(UiThread.WaitFor(Function() oSvr.oTcp IsNot Nothing AndAlso oClnt.oTcp.IsConnected), "connect")
+                        Assert.True(UiThread.WaitFor(Function() oSvr.oTcp IsNot Nothing AndAlso oClnt.oTcp.IsConnected))
                         RemoveHandler TcpMgr.evTcpAccepted, hAccepted
-                        Assert.True(oClnt.oTcp.Send("from client" & vbCrLf) AndAlso oClnt.oTcp.Send(New Byte() {0, 1, 255, 13, 10}), "client send " & oClnt.oTcp.Status)
-                        Assert.True(oSvr.oTcp.Send("from server" & vbCrLf) AndAlso oSvr.oTcp.Send(New Byte() {2, 254}), "server send " & oSvr.oTcp.Status)
-                        Assert.True(UiThread.WaitFor(Function() oSvr.lstIn.Count = 18 AndAlso oClnt.lstIn.Count = 15), oSvr.lstIn.Count & "/" & oClnt.lstIn.Count)
+                        Assert.True(oClnt.oTcp.Send("from client" & vbCrLf) AndAlso oClnt.oTcp.Send(New Byte() {0, 1, 255, 13, 10}))
+                        Assert.True(oSvr.oTcp.Send("from server" & vbCrLf) AndAlso oSvr.oTcp.Send(New Byte() {2, 254}))
+                        Assert.True(UiThread.WaitFor(Function() oSvr.lstIn.Count = 18 AndAlso oClnt.lstIn.Count = 15))
                         Assert.Equal("from client" & vbCrLf & ChrW(0) & ChrW(1) & "ÿ" & vbCrLf, oSvr.sIn)
                         Assert.Equal("from server" & vbCrLf & ChrW(2) & "þ", oClnt.sIn)
                         oClnt.oTcp.Send("cmd=alive" & vbCrLf)
-                        Assert.True(UiThread.WaitFor(Function() oClnt.sIn.EndsWith("rsp=alive OK" & vbCrLf)), oClnt.sIn)
+                        Assert.True(UiThread.WaitFor(Function() oClnt.sIn.EndsWith("rsp=alive OK" & vbCrLf)))
                         Dim oCloser As cSlotLog = If(bClientCloses, oClnt, oSvr), oPeer As cSlotLog = If(bClientCloses, oSvr, oClnt)
                         oCloser.oTcp.Disconnect()
-                        Assert.True(UiThread.WaitFor(Function() oPeer.sClosed IsNot Nothing AndAlso oCloser.sClosed IsNot Nothing), oPeer.sClosed & "/" & oCloser.sClosed)
+                        Assert.True(UiThread.WaitFor(Function() oPeer.sClosed IsNot Nothing AndAlso oCloser.sClosed IsNot Nothing))
                         Assert.StartsWith("from remote host", oPeer.sClosed)
                         Assert.StartsWith("from myself", oCloser.sClosed)
                         oClnt.oTcp = Nothing : oSvr.oTcp = Nothing
@@ -123,7 +130,7 @@ Public Class SocketJobsTests
     Public Sub TcpManagerWindowRowsAndMenu()
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, cnstPool)
+                InitPool(3)
                 Dim sPort As String = FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
                 Dim oClnt As New cSlotLog
@@ -241,7 +248,7 @@ Public Class SocketJobsTests
     Public Sub DnsNamesOfBothEndsOfAConnection()
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, cnstPool)
+                InitPool(3)
                 Dim sPort As String = FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "localhost")
                 Dim oSvr As ctlTcpRcp = Nothing
@@ -284,7 +291,7 @@ Public Class SocketJobsTests
             Try
                 UiThread.Run(
                     Sub()
-                        TcpMgr.Init(Nothing, cnstPool)
+                        InitPool(2)
                         Dim loErr As New List(Of cNetworkError), oFailed As ctlTcpRcp = Nothing
                         Dim hErr As ctlTcpRcp.evNetworkErrorEventHandler = Sub(o, e)
                                                                               e.ThisErrorWasHandledBy(loErr)
@@ -327,7 +334,7 @@ Public Class SocketJobsTests
     Public Sub SocketErrorsReachTheModule()
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, cnstPool)
+                InitPool(2)
                 Dim oMod As New cErrMod
                 Dim oPeer As New TcpListener(IPAddress.Loopback, 0)
                 Try

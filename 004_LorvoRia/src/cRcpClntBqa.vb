@@ -20,7 +20,7 @@ Partial Public Class cRcpClntBqa
     Private Sub EventhandlerCmdReceived(ByVal oRcpLine As AccVbLib.cStringList)
 
         ' An index of 0 is treated as instance 1.
-        Dim idx As Integer = CInt(oRcpLine.GetValue("idx", ""))
+        Dim idx As Integer = AccVb_String2Int32(oRcpLine.GetValue("idx", ""))
         If (idx = 0) Then
             idx = 1
         End If

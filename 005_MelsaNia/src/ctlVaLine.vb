@@ -45,7 +45,9 @@ Friend Class ctlVaLine
     End Sub
 
     Private Sub m_oRcpCmd_TaskAccepted(ByRef bCancel As Boolean) Handles m_oRcpCmd.evTaskAccepted
-        RaiseEvent evTaskAccepted(Me, New TaskAcceptedEventArgs(tbName.Text, bCancel))
+        Dim e As New TaskAcceptedEventArgs(tbName.Text, bCancel)
+        RaiseEvent evTaskAccepted(Me, e)
+        bCancel = e.bCancel
     End Sub
 
     Private Sub m_oRcpCmd_TaskFailed() Handles m_oRcpCmd.evTaskFailed

@@ -55,10 +55,10 @@ Friend Class frmCmdCtrl
 	Public Sub DisplayInfo(ByVal s As String)
 		
 		If Len(rtbInfo.Text) Then
-			rtbInfo.Text = rtbInfo.Text & vbCr
+			rtbInfo.Text = rtbInfo.Text & vbLf
 		End If
 		
-		rtbInfo.Text = rtbInfo.Text & TimeOfDay & ": " & s
+		rtbInfo.Text = rtbInfo.Text & TimeOfDay & ": " & Replace(s, vbCr, vbLf)
 		rtbInfo.SelectionStart = Len(rtbInfo.Text)
 		
 		LogMgr.LogMsg(Me, s, 4)
@@ -314,8 +314,8 @@ Friend Class frmCmdCtrl
 		Else
 			For i As Integer = 0 To m_lstVaLine.Count - 1
 				' The Lime status colour is the per-line done flag, so "control" is finished only
-				' when every line shows it.
-				If m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Lime Then
+				' when every line shows it; White lines are hosts that are no workstation.
+				If m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Lime AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.White Then
 					bFinished = False
 					Exit For
 				End If

@@ -21,7 +21,7 @@ Partial Friend Class frmMain
         ' Assigning Text replaces the whole help text, so repeated language switches never
         ' duplicate it. Each sentence is looked up by its row number, and the trailing "." ":" ","
         ' "!" are added outside the lookup, so translated rows must not end with them.
-        rtbInfo.Text = MultiLang_Text(3, "Herzlich willkommen bei %APPFAMILY%_%APPCOMPONENT%, dem Kommandointerpreter für %APPFAMILY%") & vbCr & vbCr & _
+        rtbInfo.Text = Replace(MultiLang_Text(3, "Herzlich willkommen bei %APPFAMILY%_%APPCOMPONENT%, dem Kommandointerpreter für %APPFAMILY%") & vbCr & vbCr & _
             MultiLang_Row(44, "Dieses Programm ermöglicht es, Alarminformationen per Kommandozeile an %APPFAMILY% zu übergeben") & "." & vbCr & _
             MultiLang_Row(45, "Damit kann %APPFAMILY% auf einfache Weise von vorhandener Software gesteuert werden") & vbCr & _
             MultiLang_Row(46, "und automatisch die gewünschten Bildaufschaltungen veranlassen") & "." & vbCr & vbCr & _
@@ -47,7 +47,7 @@ Partial Friend Class frmMain
             MultiLang_Row(62, "Alle Parameter werden durch Semikolon getrennt; daher darf in den Parametern kein ; vorkommen") & "!" & vbCr & _
             MultiLang_Row(63, "Bei Maßnahmentext und Daten können mit \n Zeilenvorschübe, mit \t Tabulatorsprünge definiert werden") & "." & vbCr & vbCr & _
             MultiLang_Row(64, "Bitte nehmen Sie in den nachfolgenden Feldern die Einstellungen vor, mit denen") & vbCr & _
-            MultiLang_Row(65, "der %APPFAMILY%_%APPCOMPONENT% die %APPFAMILY% Video-Arbeitsplätze erreichen kann") & ":"
+            MultiLang_Row(65, "der %APPFAMILY%_%APPCOMPONENT% die %APPFAMILY% Video-Arbeitsplätze erreichen kann") & ":", vbCr, vbLf)
     End Sub
 
 	Private Sub frmMain_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
