@@ -297,12 +297,9 @@ Public Class HttpRequestClient
             End Using
 
         Catch ex As WebException
-            If ex.Response IsNot Nothing Then
-                ' A failed retry only disposes the error response and raises no evError.
-                Using errorResponse As HttpWebResponse = ex.Response
-
-                End Using
-            End If
+            ' A failed retry is reported like a failed first request.
+            ex.Data("caller") = "HttpRequestClient.AuthenticatedResponseCallback"
+            PostErrorIfAppIsRunning(ex)
         End Try
     End Sub
 

@@ -60,6 +60,8 @@ Partial Public Class RcpSvrHttp
 
         If sMoreParams IsNot Nothing Then
             oSB.Append(sMoreParams)
+        Else
+            oSB.Append(vbNewLine)  ' the empty line that ends the header
         End If
         TcpSend(oSB.ToString)
 

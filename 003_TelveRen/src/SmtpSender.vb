@@ -314,6 +314,7 @@ Public Class SmtpSender
 		End If
 
 		lPortPos = InStrRev(m_sSmtpServer, ":")
+		m_sSmtpPort = "25"
 		If lPortPos Then
 			m_sSmtpPort = m_sSmtpServer.Substring(lPortPos)
 			m_sSmtpServer = m_sSmtpServer.Substring(0, lPortPos - 1)

@@ -745,7 +745,7 @@ Public Class ctlTcpSock
             End If
 
         Catch ex As Exception
-            If m_sbc IsNot Nothing AndAlso (Not (m_eStatus = TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_MYSELF)) AndAlso Me.IsHandleCreated Then
+            If m_sbc IsNot Nothing AndAlso m_sbc?.bDisconnecting = False AndAlso (Not (m_eStatus = TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_MYSELF)) AndAlso Me.IsHandleCreated Then ' not while I disconnect
                 Me.BeginInvoke(New delegateError(AddressOf ErrorHandler), _
                 cNetworkError.eNetworkError.ExceptionInReceiveCallback, "TcpSock.ReceiveCallback", "", ex)
             End If
@@ -1014,6 +1014,7 @@ Public Class ctlTcpSock
                     labStatus.Text = "Connect OK"
                     labDirection.Text = "-" & sDirSep & ">"
                     bSendLocalStr = True
+                    ctlDnsLocal.SetIpAddress(LocalCep.Address)          ' Connect may have set it before the socket was bound (0.0.0.0)
                     RaiseEvent evTcpConnected(Me)
                 End If
             Case TCP_SOCKET_STATUS.TSS_RECEIVED

@@ -61,12 +61,12 @@ Public Class frmTcpMgr
         ' In this branch evError is raised with a Nothing sender, because there is no slot to
         ' report.
         If oTcp Is Nothing Then
-            RaiseEvent evError(oTcp, "No more TCP sockets available to connect to " & sIpAddress & ":" & sTcpPort & " as wanted by " & oInitiator.Protocol)
+            RaiseEvent evError(oTcp, "No more TCP sockets available to connect to " & sIpAddress & ":" & sTcpPort & " as wanted by " & oInitiator?.Protocol)
         Else
             If oTcp.Connect(oInitiator, sIpAddress, sTcpPort, StringEncoder, bNoDelay) Then
                 Return oTcp
             Else
-                RaiseEvent evError(oTcp, "Could not connect TCP to " & sIpAddress & ":" & sTcpPort & " as wanted by " & oInitiator.Protocol)
+                RaiseEvent evError(oTcp, "Could not connect TCP to " & sIpAddress & ":" & sTcpPort & " as wanted by " & oInitiator?.Protocol)
             End If
         End If
         Return Nothing ' definitely an error

@@ -21,6 +21,15 @@ Public Class ProtocolJobsTests
     Private Shared ReadOnly s_sTestDir As String =
         Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(ProtocolJobsTests).Assembly.Location), "..", "..", ".."))
 
+    ''' <summary>
+    ''' The TCP pool of 8 slots (as in RcpTests); a closed slot stays blocked for 2 s, so the slots of the test
+    ''' before are free again after that.
+    ''' </summary>
+    Private Shared Sub InitPool()
+        TcpMgr.Init(Nothing, 8)
+        UiThread.WaitFor(Function() False, 2100)
+    End Sub
+
     Private Shared Function FreePort() As String
         Dim oFree As New TcpListener(IPAddress.Loopback, 0)
         oFree.Start()
@@ -218,7 +227,7 @@ Public Class ProtocolJobsTests
     Private Shared Sub WithServer(ByVal a As Action(Of String))
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, 8)
+                InitPool()
                 Dim sPort As String = FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
                 Assert.NotNull(oListen)
@@ -259,6 +268,7 @@ Public Class ProtocolJobsTests
         End Sub
         Private Sub Me_evRcpLineReceived(ByRef sLine As String, ByRef sRsp As String, ByRef sCmdId As String, ByRef bProcessed As Boolean) Handles Me.evRcpLineReceived
             losReplies.Add(sRsp & "|" & sCmdId)
+            RcpResetTimeout()
             bProcessed = True
         End Sub
         Private Sub Me_evRcpDisconnectX(ByVal eReason As DISCONNECTREASON, ByRef sReason As String) Handles Me.evRcpDisconnectX
@@ -267,7 +277,8 @@ Public Class ProtocolJobsTests
     End Class
 
     Private Shared Function RcpPeerExe() As String
-        Return Path.Combine(s_sTestDir, "..", "..", "stubs", "RcpPeer", "bin", "Debug", "net48", "RcpPeer.exe")
+        ' copied here by the test project's reference to stubs/RcpPeer
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RcpPeer.exe")
     End Function
 
 #End Region
@@ -388,7 +399,7 @@ Public Class ProtocolJobsTests
             UiThread.Run(
                 Sub()
                     Assert.True(oPeer.WaitOut("RcpPeer listens"), oPeer.Output)
-                    TcpMgr.Init(Nothing, 8)
+                    InitPool()
                     ' the CommandShell's key for the AMS_RCP password
                     Dim oClnt As New cClnt("AMS_RCP", "<RCP_PASSWORD>")
                     Try
@@ -452,7 +463,7 @@ Public Class ProtocolJobsTests
             UiThread.Run(
                 Sub()
                     Assert.True(oPeer.WaitOut("RcpPeer listens"), oPeer.Output)
-                    TcpMgr.Init(Nothing, 8)
+                    InitPool()
                     Dim oMim As New cMim
                     Dim oBad As New cMim
                     Try
@@ -492,31 +503,52 @@ Public Class ProtocolJobsTests
         If sPath = "app.html" Then aby = System.Text.Encoding.ASCII.GetBytes("app page " & sQuery)
     End Sub
 
-    <Fact>
-    Public Sub HttpServerServesFilesAndAppPages()
+    ''' <summary>Runs a on the UI thread with a listener on a free port whose connections get a RcpSvrHttp; a gets the base URL.</summary>
+    Private Shared Sub WithHttpServer(ByVal a As Action(Of String))
         Dim sRoot As String = Path.Combine(Path.GetTempPath(), "telveren-http-root")
         Directory.CreateDirectory(Path.Combine(sRoot, "sub"))
         File.WriteAllText(Path.Combine(sRoot, "index.html"), "<p>index</p>")
         File.WriteAllText(Path.Combine(sRoot, "sub", "page.html"), "<p>page</p>")
         UiThread.Run(
             Sub()
-                TcpMgr.Init(Nothing, 8)
+                InitPool()
                 Dim sPort As String = FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
+                Assert.NotNull(oListen)
                 AddHandler TcpMgr.evAddRcpModules, AddressOf AddHttp
                 AddHandler TcpMgr.evHttpRequest, AddressOf AppPage
                 Try
-                    Dim sUrl As String = "http://127.0.0.1:" & sPort
-                    Assert.Equal("<p>index</p>|200", Curl(sUrl & "/"))
-                    Assert.Equal("<p>page</p>|200", Curl(sUrl & "/sub/page.html"))
-                    Assert.Equal("app page x=1|200", Curl(sUrl & "/app.html?x=1"))
-                    Assert.EndsWith("|404", Curl(sUrl & "/missing.html"))
-                    Assert.EndsWith("|403", Curl("--path-as-is " & sUrl & "/../secret.html"))
+                    a("http://127.0.0.1:" & sPort)
                 Finally
                     RemoveHandler TcpMgr.evAddRcpModules, AddressOf AddHttp
                     RemoveHandler TcpMgr.evHttpRequest, AddressOf AppPage
                     oListen.Disconnect()
                 End Try
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub HttpServerServesFilesAndAppPages()
+        WithHttpServer(
+            Sub(sUrl)
+                Assert.Equal("<p>index</p>|200", Curl(sUrl & "/"))
+                Assert.Equal("<p>page</p>|200", Curl(sUrl & "/sub/page.html"))
+                Assert.Equal("app page x=1|200", Curl(sUrl & "/app.html?x=1"))
+                Assert.EndsWith("|404", Curl(sUrl & "/missing.html"))
+                Assert.EndsWith("|403", Curl("--path-as-is " & sUrl & "/../secret.html"))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub HttpServerErrorReplyReachesTheHttpClient()
+        ' HttpWebRequest (under Mono) reads a reply only when its header ends with the empty line
+        WithHttpServer(
+            Sub(sUrl)
+                AccVbLib.AccVbLib.AccVb_AppIsRunning()
+                Dim o As New cHttpResult With {.oClnt = New HttpRequestClient}
+                Assert.True(o.oClnt.SendHttpReq(sUrl & "/missing.html"))
+                Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000))
+                Assert.Equal(404, o.iError)
             End Sub)
     End Sub
 
@@ -595,9 +627,9 @@ Public Class ProtocolJobsTests
 
 #Region " 6. SMTP sender, 7. SMTP dialog "
 
-    ''' <summary>Starts smtp_peer.py (user u, password p) on a free port; sArgs: certificate and key for STARTTLS.</summary>
+    ''' <summary>Starts smtp_peer.py (user u, password p) on sPort (Nothing: a free one); sArgs: certificate and key for STARTTLS.</summary>
     Private Shared Function StartSmtpPeer(ByRef sPort As String, Optional ByVal sArgs As String = "") As cPeer
-        sPort = FreePort()
+        If sPort Is Nothing Then sPort = FreePort()
         Dim oPeer As New cPeer("/usr/bin/python3", """" & Path.Combine(s_sTestDir, "smtp_peer.py") & """ " & sPort & " u p " & sArgs)
         If Not UiThread.WaitFor(Function() oPeer.Output.Contains("READY"), 15000) Then
             Dim sOut As String = oPeer.Output
@@ -611,7 +643,9 @@ Public Class ProtocolJobsTests
         Public WithEvents oSmtp As New SmtpSender
         Public eStat As SmtpSender.SMTP_STATUS
         Public sStatus As String = ""
+        ' the status that ends a job (the close of the connection follows it)
         Private Sub oSmtp_evStatusChanged(eStat As SmtpSender.SMTP_STATUS, eMode As SmtpSender.SMTP_MODE, ByRef sStatus As String) Handles oSmtp.evStatusChanged
+            If eStat = SmtpSender.SMTP_STATUS.SMTPSTAT_Disconnected Then Exit Sub
             Me.eStat = eStat
             Me.sStatus = sStatus
         End Sub
@@ -626,7 +660,7 @@ Public Class ProtocolJobsTests
         Using oPeer As cPeer = StartSmtpPeer(sPort)
             UiThread.Run(
                 Sub()
-                    TcpMgr.Init(Nothing, 8)
+                    InitPool()
                     Dim o As New cSmtpResult
                     Dim sServer As String = "127.0.0.1:" & sPort
                     Try
@@ -640,7 +674,7 @@ Public Class ProtocolJobsTests
                             Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Email_was_sent_successful, o.eStat)
                             Assert.True(oPeer.WaitOut("Subject: Subject " & sUsr & "ue" & vbLf), oPeer.Output)
                         Next
-                        Assert.Contains("MAIL FROM:from@test.local TO:to@test.local", oPeer.Output)
+                        Assert.Contains("MAIL FROM:from@test.local TO:to@test.local TLS:False", oPeer.Output)
                         Assert.Contains("Body line" & vbLf & ".dot line" & vbLf, oPeer.Output.Replace(vbCr, ""))
                         ' a refused login
                         Assert.True(o.oSmtp.CheckServer(sServer, "u", "wrong"))
@@ -656,19 +690,22 @@ Public Class ProtocolJobsTests
 
     <Fact>
     Public Sub SmtpSenderWithoutPortUsesPort25()
-        UiThread.Run(
-            Sub()
-                TcpMgr.Init(Nothing, 8)
-                Dim o As New cSmtpResult
-                Try
-                    ' nothing listens on 127.0.0.1:25 here: the connection is refused and the sender is free again
-                    Assert.True(o.oSmtp.CheckServer("127.0.0.1", "", ""))
-                    Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), "still busy: " & o.sStatus)
-                    Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Error, o.eStat)
-                Finally
-                    o.oSmtp.Dispose()
-                End Try
-            End Sub)
+        ' the SMTP port 25 needs root (as on this machine)
+        Dim sPort As String = "25"
+        Using oPeer As cPeer = StartSmtpPeer(sPort)
+            UiThread.Run(
+                Sub()
+                    InitPool()
+                    Dim o As New cSmtpResult
+                    Try
+                        Assert.True(o.oSmtp.CheckServer("127.0.0.1", "", ""))
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
+                        Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Connection_to_SMTP_server_is_OK, o.eStat)
+                    Finally
+                        o.oSmtp.Dispose()
+                    End Try
+                End Sub)
+        End Using
     End Sub
 
     Private Class cFormResult
@@ -715,10 +752,12 @@ Public Class ProtocolJobsTests
                             .chbAcceptAllServerCertificates.Checked = bTls
                             .SecurityProtocolTypeSelector.Text = "Tls12"
                             .chbEnable.Checked = True
+                            .Show()
                             .cbCheckServer.PerformClick()
                             Assert.True(UiThread.WaitFor(Function() .cbCheckServer.BackColor = Color.Lime OrElse .cbCheckServer.BackColor = Color.Red, 20000), .Status)
                             Assert.Equal("Test E-Mail sent OK!", .Status)
                             Assert.True(oPeer.WaitOut("Acc Test Mail"), oPeer.Output)
+                            o.bAllSent = False
                             Assert.True(.SendEmail("First mail", "first body"))
                             Assert.True(.SendEmail("Second mail", "second body"))
                             Assert.True(.IsBusy)
@@ -727,6 +766,7 @@ Public Class ProtocolJobsTests
                             Assert.Equal(2, o.iSent)
                             Assert.Equal("E-Mail sent OK!", .Status)
                             Assert.Contains("Subject: Second mail", oPeer.Output)
+                            Assert.Contains("MAIL FROM:from@test.local TO:to@test.local TLS:" & bTls.ToString, oPeer.Output)
                         End With
                     Finally
                         o.frm.Dispose()

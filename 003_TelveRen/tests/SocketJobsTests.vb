@@ -11,11 +11,16 @@ Public Class SocketJobsTests
 
     Private Const cnstPool As Integer = 8           ' as RcpTests: TcpMgr is one for all tests
 
-    ' what one pooled TCP slot received and how it was closed
+    ' what one pooled TCP slot received, how it was closed and how many errors it had
     Private Class cSlotLog
         Public WithEvents oTcp As ctlTcpRcp
         Public lstIn As New List(Of Byte)
         Public sClosed As String = Nothing
+        Public iErr As Integer = 0
+        Private Sub oTcp_evNetworkError(Sender As Object, oNetworkError As cNetworkError) Handles oTcp.evNetworkError
+            oNetworkError.ThisErrorWasHandledBy(Me)
+            iErr += 1
+        End Sub
         Private Sub oTcp_evTcpReceive(Sender As ctlTcpRcp, ByRef aby() As Byte, ByRef oRcp As IRcp) Handles oTcp.evTcpReceive
             lstIn.AddRange(aby)
         End Sub
@@ -113,6 +118,7 @@ Public Class SocketJobsTests
                         Assert.True(UiThread.WaitFor(Function() oPeer.sClosed IsNot Nothing AndAlso oCloser.sClosed IsNot Nothing))
                         Assert.StartsWith("from remote host", oPeer.sClosed)
                         Assert.StartsWith("from myself", oCloser.sClosed)
+                        Assert.False(UiThread.WaitFor(Function() oCloser.iErr + oPeer.iErr > 0, 300))
                         oClnt.oTcp = Nothing : oSvr.oTcp = Nothing
                     Next
                 Finally
@@ -347,6 +353,7 @@ Public Class SocketJobsTests
                     Assert.False(oMod.Connect("127.0.0.1", "abc"))
                     Assert.Equal(cNetworkError.eNetworkError.TcpPortIsNotNumeric, oMod.loErr(0).ErrorCode)
                     Assert.Equal("TCP-Port 'abc' is not numeric", oMod.loErr(0).ErrorDescription)
+                    Assert.Null(TcpMgr.Connect(Nothing, "127.0.0.1", "abc"))   ' also without a module
                     oMod.loErr.Clear()
                     Assert.False(oMod.Connect("bad..address", "80"))
                     Assert.Equal(cNetworkError.eNetworkError.InvalidHostNameOrIPaddress, oMod.loErr(0).ErrorCode)

@@ -12,13 +12,13 @@ port, usr, pwd, cert, key = (sys.argv[1:] + [""] * 5)[:5]
 
 class Handler:
     async def handle_DATA(self, server, session, envelope):
-        print("MAIL FROM:%s TO:%s\n%s\n.END" % (envelope.mail_from, ",".join(envelope.rcpt_tos),
-              envelope.content.decode("utf-8", "replace")), flush=True)
+        print("MAIL FROM:%s TO:%s TLS:%s\n%s\n.END" % (envelope.mail_from, ",".join(envelope.rcpt_tos),
+              session.ssl is not None, envelope.content.decode("utf-8", "replace")), flush=True)
         return "250 OK"
 
 
 def auth(server, session, envelope, mechanism, data):
-    return AuthResult(success=data.login.decode() == usr and data.password.decode() == pwd)
+    return AuthResult(success=data.login.decode() == usr and data.password.decode() == pwd, handled=False)
 
 
 ctx = None

@@ -91,7 +91,7 @@ Public Class cBqaSession
     Public ReadOnly oClient As New cProgram("LorvoRiaExample.exe", "tcp=ipa=127.0.0.1 ipp=" & sPort & " pwd=" & cnstPwd & " bqa=1 so=Obj1 bq=Cam1")
 
     Public Sub New()
-        Assert.True(oPeer.WaitFor("typ=connect"), "no sign-on:" & vbLf & oPeer.Output & vbLf & oClient.Output)
+        Assert.True(oPeer.WaitFor("typ=connect") AndAlso oPeer.WaitFor("--> connect OK"), "no sign-on:" & vbLf & oPeer.Output & vbLf & oClient.Output)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -189,9 +189,7 @@ Public Class BqaClientTests
     Public Sub OldEitpClientSendsImageAndGetsAcknowledgement()
         UiThread.Run(
             Sub()
-#Disable Warning BC40000
                 Dim oClnt As New cRcpClntEitp
-#Enable Warning BC40000
                 Dim losSent As New List(Of String)
                 AddHandler oClnt.evImgSent, Sub(sSo, sBq, sTc, eType) losSent.Add(sSo & ":" & sBq & ":" & sTc & "->" & eType.ToString)
                 Try

@@ -265,6 +265,13 @@ Friend Class frmCmdCtrl
 		
 		Dim iInstance As Integer = m_lstVaLine.IndexOf(Sender)
 		
+		' Before any acceptance a failure counts as the job's once no line can accept any more
+		' (rejected, hung up, no workstation, or left out by va/ae).
+		If m_eStat = CISTATE.CISTATE_DISPATCH AndAlso m_bExecuteAtOnlyOneVA AndAlso m_lstVaLine.TrueForAll(Function(o) Len(o.tbName.Text) = 0 OrElse o.pbStatus.BackColor = System.Drawing.Color.Black OrElse o.pbStatus.BackColor = System.Drawing.Color.Magenta OrElse o.pbStatus.BackColor = System.Drawing.Color.White) Then
+			m_eStat = CISTATE.CISTATE_BUSY
+			m_lSelectedInstance = iInstance
+		End If
+		
 		If m_eStat = CISTATE.CISTATE_BUSY Then
 			' Only a failure of the instance chosen in TaskAccepted counts; with "control" none is
 			' chosen, so failures leave the state unchanged.
@@ -314,8 +321,9 @@ Friend Class frmCmdCtrl
 		Else
 			For i As Integer = 0 To m_lstVaLine.Count - 1
 				' The Lime status colour is the per-line done flag, so "control" is finished only
-				' when every line shows it; White lines are hosts that are no workstation.
-				If m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Lime AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.White Then
+				' when every line shows it; White lines (no workstation) and lines without a name
+				' (left out by va/ae) have nothing to do.
+				If Len(m_lstVaLine(i).tbName.Text) AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Lime AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.White Then
 					bFinished = False
 					Exit For
 				End If

@@ -2,7 +2,9 @@
 ' workstations (AMS_RCP), the BQA host (BQA_RCP, EITP2, EITP) and a Mimetra device. Built on TelveRen's own
 ' server side: TcpMgr listens on the address and port of the command line and hands each accepted connection
 ' a fresh set of protocol modules; the one that recognises the first line serves it. Every line received and
-' sent is written to the standard output; "vbr ..." lines typed on the standard input go to the BQA clients.
+' every answer of the stand-in is written to the standard output (the answers cRcpSvrNplBase gives itself in
+' the RCP handshake are in the log file's data trace); "vbr ..." lines typed on the standard input go to the
+' BQA clients.
 Imports System.Threading
 Imports AccVbLib
 Imports AccVbLib.AccVbLib
@@ -57,7 +59,7 @@ Public Module RcpPeer
         ' answers cRcpSvrNplBase gives itself (connect OK, get version OK, login OK, alive OK, logout OK)
         LogMgr.MaxLogEntryType = cLogMgr.LT_DEBUGGING_DETAILS
         AddHandler evMsg, AddressOf MsgHandler
-        TcpMgr.Init(Text.Encoding.GetEncoding(1252))
+        TcpMgr.Init(Text.Encoding.GetEncoding(1252), 25)
         AddHandler TcpMgr.evAddRcpModules, AddressOf AddRcpModulesHandler
         AddHandler TcpMgr.evError, AddressOf TcpMgrErrorHandler
         If TcpMgr.Listen(sPort, sIpa) Is Nothing Then

@@ -1,0 +1,227 @@
+Imports Xunit
+Imports AccVbLib.AccVbLib
+
+''' <summary>
+''' The CommandShell's jobs as the program runs them: cApp's last start stage reads the command line and opens
+''' the job window (frmCmdCtrl), with one line (ctlVaLine, cRcpClntShell) per host of a test host table:
+''' KI1 this PC, VA1 and VA2 stand-in workstations (stubs/RcpPeer) on 127.0.5.2 and 127.0.5.3, each test on
+''' its own port. The job window is disposed, not closed, before its end would end the process (AccVb_Terminate).
+''' </summary>
+Public Class JobTests
+
+    ''' <summary>
+    ''' A stand-in workstation (RcpPeer.exe) in its own process; its output is what it received and sent.
+    ''' </summary>
+    Private Class cPeer
+        Implements IDisposable
+        Private ReadOnly m_oProc As Process
+        Private ReadOnly m_sbOut As New Text.StringBuilder
+
+        Public Sub New(ByVal sIpa As String, ByVal iPort As Integer, Optional ByVal sArgs As String = "")
+            m_oProc = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RcpPeer.exe") & """ ipa=" & sIpa & " port=" & iPort & " " & sArgs) With {
+                .UseShellExecute = False, .RedirectStandardOutput = True})
+            AddHandler m_oProc.OutputDataReceived, Sub(s, e)
+                                                       SyncLock m_sbOut
+                                                           m_sbOut.AppendLine(e.Data)
+                                                       End SyncLock
+                                                   End Sub
+            m_oProc.BeginOutputReadLine()
+            Dim oWatch As Stopwatch = Stopwatch.StartNew
+            While Not Output.Contains("listens") AndAlso oWatch.ElapsedMilliseconds < 20000
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Contains("listens", Output)
+        End Sub
+
+        Public ReadOnly Property Output As String
+            Get
+                SyncLock m_sbOut
+                    Return m_sbOut.ToString
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>The commands received, without the handshake and alive, comma-separated.</summary>
+        Public Function Cmds() As String
+            Return String.Join(",", Output.Split(ControlChars.Lf).Where(Function(s) s.Contains("<-- cmd=")).Select(Function(s) s.Substring(s.IndexOf("cmd=") + 4).Split(ControlChars.Tab)(0)).Where(Function(s) s <> "get version" AndAlso s <> "login" AndAlso s <> "auth" AndAlso s <> "alive"))
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not m_oProc.HasExited Then m_oProc.Kill()
+            m_oProc.WaitForExit()
+        End Sub
+    End Class
+
+    Private Shared ReadOnly Property JobWindow As frmCmdCtrl
+        Get
+            Return Global.MelsaNia.My.MyProject.Forms.frmCmdCtrl
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property HelpWindow As frmMain
+        Get
+            Return Global.MelsaNia.My.MyProject.Forms.frmMain
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The program started once (as Sub Main does), the command line given and the test host table loaded:
+    ''' its evHostTabReady runs cApp's last start stage again, which opens the window the command line chooses.
+    ''' A job window left from before is disposed first, so that its lines stop calling, and the help window
+    ''' hidden (the tests leave it hidden).
+    ''' </summary>
+    Private Shared Sub LoadHosts(ByVal sCmdLine As String, ByVal iPort As Integer)
+        If Common.CommandApp Is Nothing Then
+            Common.CommandApp = New cApp()
+            Common.CommandApp.Prolog()
+            Assert.True(UiThread.WaitFor(Function() AccVb_AppStatus = APPSTATUS.APP_STATUS_STARTED, 10000))
+        End If
+        Global.MelsaNia.My.MyProject.Forms.frmCmdCtrl = Nothing
+        HelpWindow.Hide()
+        AccVb_CmdLineArgs.sList = sCmdLine
+        Dim sHostTab As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_hosts_" & iPort & ".txt")
+        IO.File.WriteAllLines(sHostTab, {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"})
+        TelveRen.HostTab.Check(sHostTab, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", "23", "")
+        Assert.True(UiThread.WaitFor(Function() If(Len(sCmdLine), CType(JobWindow, Form), HelpWindow).Visible, 10000))
+    End Sub
+
+    ''' <summary>
+    ''' Runs the job until bDone holds (at most 8 s: the window ends the program 10 s after the job's end).
+    ''' </summary>
+    Private Shared Sub RunJob(ByVal sCmdLine As String, ByVal iPort As Integer, ByVal bDone As Func(Of Boolean))
+        UiThread.Run(Sub()
+                         LoadHosts(sCmdLine, iPort)
+                         Try
+                             Assert.True(UiThread.WaitFor(bDone, 8000), JobWindow.labTitle.Text & vbLf & JobWindow.rtbInfo.Text)
+                         Finally
+                             Global.MelsaNia.My.MyProject.Forms.frmCmdCtrl = Nothing
+                         End Try
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Alarm_FirstAcceptingWorkstationDoesTheJob_TheOtherGetsCancelCall()
+        Using oVa1 As New cPeer("127.0.5.2", 10121), oVa2 As New cPeer("127.0.5.3", 10121, "delay=60")
+            Dim sInfo As String = ""
+            RunJob("alarm=Title;msg=Text;so=Object;od=Data;bq=Source;time=now;x=10", 10121,
+                   Function()
+                       sInfo = JobWindow.rtbInfo.Text
+                       Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Output.Contains("cmd=logout") AndAlso oVa2.Output.Contains("cmd=logout")
+                   End Function)
+            Assert.Equal("call,windowpos,msg,close connection,select so,set od,select bq,alarm,open connection,logout", oVa1.Cmds)
+            Assert.Equal("call,cancel call,logout", oVa2.Cmds)
+            ' one job item a line
+            Assert.Contains(vbLf & "    so=Object" & vbLf, sInfo)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Alarm_UnknownVa_FailsAtOnce()
+        RunJob("alarm=Title;so=Object;bq=Source;va=VA9", 10122, Function() JobWindow.rtbInfo.Text.Contains("Auftragsbearbeitung gescheitert: VA 'VA9' nicht gefunden!"))
+    End Sub
+
+    ' the lines of the hosts left out by ae (never started) do not keep the job from its end
+    <Fact>
+    Public Sub SwitchingOrder_OnlyTheNamedDisplayUnitIsCalled_JobEnds()
+        Using oVa1 As New cPeer("127.0.5.2", 10123), oVa2 As New cPeer("127.0.5.3", 10123)
+            RunJob("control=1;ae=VA2;so=Object;bq=Source", 10123, Function() JobWindow.labTitle.Text.Contains("erledigt"))
+            Assert.Contains("cmd=call" & vbTab & "title=" & vbTab & "type=RDI", oVa2.Output)
+            Assert.Equal("call,close connection,select so,select bq,open connection", oVa2.Cmds.Replace(",logout", ""))
+            Assert.DoesNotContain("<--", oVa1.Output)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("acceptalarm=uuid-1;mainwindow.deminimize;mainwindow.maketopmost", "cmd=accept call" & vbTab & "alarmuuid=uuid-1" & vbTab & "mainwindow.deminimize=on" & vbTab & "mainwindow.maketopmost=on" & vbTab)>
+    <InlineData("closealarm=uuid-2;accept_all_messages;mainwindow.minimize", "cmd=finish alarmhandling" & vbTab & "alarmuuid=uuid-2" & vbTab & "accept_all_messages=true" & vbTab & "mainwindow.minimize=true" & vbTab)>
+    Public Sub AcceptOrCloseAlarm_SentWithItsItems(ByVal sCmdLine As String, ByVal sExpected As String)
+        Using oVa1 As New cPeer("127.0.5.2", 10124), oVa2 As New cPeer("127.0.5.3", 10124)
+            RunJob(sCmdLine, 10124, Function() JobWindow.rtbInfo.Text.Contains("vollständig ausgeführt"))
+            Assert.Contains(sExpected, oVa1.Output & oVa2.Output)
+        End Using
+    End Sub
+
+    ' the line of the KI host (no workstation) does not keep the job from its end
+    <Fact>
+    Public Sub Control_AllWorkstationsGetTheCommands_JobEnds()
+        Using oVa1 As New cPeer("127.0.5.2", 10125), oVa2 As New cPeer("127.0.5.3", 10125)
+            RunJob("control=1;msg=Hallo;multiview=4er;fullscreen=2;ab_so=Obj1", 10125, Function() JobWindow.labTitle.Text.Contains("erledigt"))
+            For Each oVa As cPeer In {oVa1, oVa2}
+                Assert.Equal("multiview,msg,fullscreen,alarmblocker", oVa.Cmds.Replace(",logout", ""))
+            Next
+        End Using
+    End Sub
+
+    ' every workstation rejects: the job is tried once more, then aborted
+    <Fact>
+    Public Sub Alarm_RejectedEverywhere_RetriedThenAborted()
+        Using oVa1 As New cPeer("127.0.5.2", 10126, "reject"), oVa2 As New cPeer("127.0.5.3", 10126, "reject")
+            RunJob("alarm=Title;so=Object;bq=Source;retries=1", 10126, Function() JobWindow.rtbInfo.Text.Contains("Auftragsbearbeitung wird abgebrochen"))
+            Assert.Equal("call,call", oVa1.Cmds)
+            Assert.Equal("call,call", oVa2.Cmds)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Alarm_NeverAccepted_AbortedByTimeout()
+        Using oVa1 As New cPeer("127.0.5.2", 10127, "delay=60"), oVa2 As New cPeer("127.0.5.3", 10127, "delay=60")
+            RunJob("alarm=Title;so=Object;bq=Source;timeout=2", 10127, Function() JobWindow.rtbInfo.Text.Contains("Zeitüberschreitung bei Auftragsbearbeitung!") AndAlso JobWindow.labTitle.Text.Contains("abgebrochen"))
+        End Using
+    End Sub
+
+    ' a workstation whose acceptance the job window refuses (another one was first) gets "cancel call"
+    <Fact>
+    Public Sub VaLine_AcceptanceRefused_CallIsCancelled()
+        Using oVa1 As New cPeer("127.0.5.2", 10128)
+            UiThread.Run(Sub()
+                             LoadHosts("", 10128)
+                             Dim oLine As New ctlVaLine
+                             AddHandler oLine.evTaskAccepted, Sub(s, e) e.bCancel = True
+                             oLine.Init(1, New AccVbLib.cStringList("alarm=Title;msg=Text", ";", "="))
+                             Try
+                                 Assert.True(UiThread.WaitFor(Function() oVa1.Output.Contains("cmd=logout"), 8000), oVa1.Output)
+                             Finally
+                                 oLine.Dispose()
+                                 HelpWindow.Hide()
+                             End Try
+                         End Sub)
+            Assert.Equal("call,cancel call,logout", oVa1.Cmds)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Help_UsageTextHasItsLines()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10129)
+                         Try
+                             Assert.Contains("Weitere mögliche Parameter:", HelpWindow.rtbInfo.Lines)
+                         Finally
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
+    ' the values typed into the configuration window, after a restart: the host table's local port and password
+    <Fact>
+    Public Sub Config_PortAndPasswordEntered_UsedByHostTableAfterRestart()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10130)
+                         Dim sCfg As String = AccFileMgr.DynDir.GetMulPath(AccFileMgr.MPF.MPF_LOCAL_CFG, AccVb_AppFamily & "_VA.cfg")
+                         Dim bCfgExisted As Boolean = IO.File.Exists(sCfg)
+                         Try
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpListenPort.Text = "10024"
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpPwd.Text = "geheim"
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig = Nothing
+                             Common.CommandApp = New cApp()
+                             Common.CommandApp.Prolog()
+                             Assert.True(UiThread.WaitFor(Function() TelveRen.HostTab.GetTcpPortByIpa("127.0.0.1") = "10024" AndAlso TelveRen.HostTab.GetRcpPwdByIpa("127.0.0.1") = "geheim", 10000))
+                         Finally
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpListenPort.Text = "23"
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpPwd.Text = ""
+                             If Not bCfgExisted Then IO.File.Delete(sCfg)
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
+End Class
