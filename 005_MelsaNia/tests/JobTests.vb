@@ -101,7 +101,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub Alarm_FirstAcceptingWorkstationDoesTheJob_TheOtherGetsCancelCall()
-        Using oVa1 As New cPeer("127.0.5.2", 10121), oVa2 As New cPeer("127.0.5.3", 10121, "delay=60")
+        ' VA1 accepts after a second, when VA2 has the call too
+        Using oVa1 As New cPeer("127.0.5.2", 10121, "delay=1"), oVa2 As New cPeer("127.0.5.3", 10121, "delay=60")
             Dim sInfo As String = ""
             RunJob("alarm=Title;msg=Text;so=Object;od=Data;bq=Source;time=now;x=10", 10121,
                    Function()
