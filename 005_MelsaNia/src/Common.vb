@@ -66,7 +66,7 @@ Module Common
             sSpecialLinks = AccVbLib.AccVb_NormalizeLineEndingsToLf(sSpecialLinks, True)
             sSpecialLinks = Replace(sSpecialLinks, vbLf, "\par ")
 
-            sRtf = Replace(sRtf, "<appname>", AccVbLib.AccVb_GetAppName)
+            sRtf = Replace(sRtf, "<appname>", String.Concat(AccVbLib.AccVb_GetAppName.Select(Function(c) If(AscW(c) > 127, "\u" & AscW(c) & "?", CStr(c)))))
             ' The caller's text goes into the RTF as it is, so it must already be valid RTF.
             sRtf = Replace(sRtf, "<specialdocs>", sSpecialLinks)
             sRtf = Replace(sRtf, "<link_ebuesdocu>", "http://www.product.example/docu")

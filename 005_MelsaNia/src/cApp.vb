@@ -230,7 +230,7 @@ ErrHandler:
 
         Select Case sName
             Case "amsrcpport"
-                frmConfig.tbRcpListenPort.Text = AccVb_String2Int32(sValue)
+                If AccVb_String2Int32(frmConfig.tbRcpListenPort.Text) <> AccVb_String2Int32(sValue) Then frmConfig.tbRcpListenPort.Text = AccVb_String2Int32(sValue)
             Case "amsrcppwd"
                 frmConfig.tbRcpPwd.Text = sValue
         End Select

@@ -79,7 +79,7 @@ Public Class JobTests
         Global.MelsaNia.My.MyProject.Forms.frmCmdCtrl = Nothing
         HelpWindow.Hide()
         AccVb_CmdLineArgs.sList = sCmdLine
-        Dim sHostTab As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_hosts_" & iPort & ".txt")
+        Dim sHostTab As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_hosts.txt")
         IO.File.WriteAllLines(sHostTab, {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"})
         TelveRen.HostTab.Check(sHostTab, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", "23", "")
         Assert.True(UiThread.WaitFor(Function() If(Len(sCmdLine), CType(JobWindow, Form), HelpWindow).Visible, 10000))
@@ -202,6 +202,23 @@ Public Class JobTests
                      End Sub)
     End Sub
 
+    ' the support text (the help window's logo): its placeholders filled, the application name with its Ü
+    <Fact>
+    Public Sub Support_TextWithPlaceholdersFilled()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10131)
+                         Try
+                             Common.ShowHelp("http://www.vendor.example/KommandoInterpreter.pdf")
+                             Dim f As AccVbLib.frmPrintPreview = Application.OpenForms.OfType(Of AccVbLib.frmPrintPreview)().Last()
+                             Assert.StartsWith(AccVb_GetAppName() & " - Support", f.rtb.Text)
+                             Assert.Contains("Website: http://www.vendor.example", f.rtb.Text)
+                             f.Close()
+                         Finally
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
     ' the values typed into the configuration window, after a restart: the host table's local port and password
     <Fact>
     Public Sub Config_PortAndPasswordEntered_UsedByHostTableAfterRestart()
@@ -210,6 +227,10 @@ Public Class JobTests
                          Dim sCfg As String = AccFileMgr.DynDir.GetMulPath(AccFileMgr.MPF.MPF_LOCAL_CFG, AccVb_AppFamily & "_VA.cfg")
                          Dim bCfgExisted As Boolean = IO.File.Exists(sCfg)
                          Try
+                             ' emptied for typing, the field stays empty
+                             Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpListenPort.Text = ""
+                             UiThread.WaitFor(Function() False, 300)
+                             Assert.Equal("", Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpListenPort.Text)
                              Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpListenPort.Text = "10024"
                              Global.MelsaNia.My.MyProject.Forms.frmConfig.tbRcpPwd.Text = "geheim"
                              Global.MelsaNia.My.MyProject.Forms.frmConfig = Nothing
