@@ -121,7 +121,7 @@ Public Class cRcpBase
         Return True
     End Function
 
-    Protected Function TcpSend(ByVal sData As String) As Boolean
+    Protected Overridable Function TcpSend(ByVal sData As String) As Boolean
         If m_oTcp Is Nothing Then Return False
         Return m_oTcp.Send(sData)
     End Function

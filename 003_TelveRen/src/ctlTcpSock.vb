@@ -9,6 +9,7 @@ Public Class ctlTcpSock
 #Region "private stuff"
 
     Private m_sbc As cSockBufCep                                                            ' Socket, buffer  and CEP of TCP connection
+    Private m_arLastSend As IAsyncResult = Nothing                                          ' the last send, which a disconnect waits for
     Private m_eStatus As TCP_SOCKET_STATUS = TCP_SOCKET_STATUS.TSS_IDLE                     ' current socket status
     Private m_bTcpAccepted As Boolean = False                                               ' True if created with Accept method  (for analysis only)
     Private m_i64SndBytes As Long = 0, m_i64RcvBytes As Long = 0                            ' number of bytes sent and received
@@ -288,7 +289,7 @@ Public Class ctlTcpSock
                 m_i64FirstByteSent = Now.Ticks
             End If
             m_i64LastByteSent = Now.Ticks
-            m_sbc.Socket.BeginSend(aby, 0, aby.Length, SocketFlags.None, AddressOf SendCallback, m_sbc)
+            m_arLastSend = m_sbc.Socket.BeginSend(aby, 0, aby.Length, SocketFlags.None, AddressOf SendCallback, m_sbc)
         Catch ex As Exception
             ErrorHandler(cNetworkError.eNetworkError.BeginSendFailed, "TcpSock.Send", "BeginSend failed", ex)
         End Try
@@ -316,6 +317,8 @@ Public Class ctlTcpSock
         ' disconnect if connected
         Try
             If m_sbc.Socket.Connected Then
+                ' Mono may carry out a pending send after the disconnect: let the last one go out first
+                If m_arLastSend IsNot Nothing Then m_arLastSend.AsyncWaitHandle.WaitOne(1000)
                 ' disconnect socket async - BeginDisconnect raises exception if networkadapter is disabled...
                 m_sbc.Socket.BeginDisconnect(False, AddressOf DisconnectCallback, m_sbc)
                 bDisconnecting = True

@@ -1,7 +1,6 @@
 ' Stand-in (stubs/RcpPeer): common part of the two RCP servers that stand in for the video workstation (AMS_RCP)
 ' and the BQA host (BQA_RCP). The RCP handshake, login with password, alive and logout are cRcpSvrNplBase's own
-' work (its answers are in the log file); this class gives it the password of the command line and writes the
-' received lines and its own answers to stdout.
+' work; this class gives it the password of the command line and writes the received and sent lines to stdout.
 Imports AccVbLib
 Imports AccVbLib.AccVbLib
 Imports TelveRen
@@ -33,8 +32,17 @@ Public Class cPeerNplBase
     ''' Answers a command (sId: its id, or further items beginning with a TAB) and writes the answer out.
     ''' </summary>
     Protected Function Respond(ByVal sRsp As String, Optional ByVal sId As String = "") As Boolean
-        PeerOut(p_sRcpName, TcpIndex, "-->", "rsp=" & sRsp & If(Len(sId) <> 0 AndAlso Left(sId, 1) <> vbTab, vbTab & "id=" & sId, sId))
         Return RcpRespond(sRsp, sId)
+    End Function
+
+    ''' <summary>
+    ''' Writes out each line sent, also the answers that cRcpSvrNplBase gives itself.
+    ''' </summary>
+    Protected Overloads Overrides Function TcpSend(ByVal sData As String) As Boolean
+        For Each sLine As String In Split(Replace(sData, vbCrLf, vbLf), vbLf)
+            If Len(sLine) Then PeerOut(p_sRcpName, TcpIndex, "-->", sLine)
+        Next
+        Return MyBase.TcpSend(sData)
     End Function
 
     Private Sub EventhandlerTcpIncomingData(ByRef sData As String, ByRef bThisIsForMe As Boolean)
