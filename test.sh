@@ -7,7 +7,7 @@ export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 SUDO=""; [ "$(id -u)" = 0 ] || SUDO=sudo
 $SUDO apt-get update -qq >/dev/null
 DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil libgdiplus \
-  libmono-i18n-west4.0-cil xvfb xauth net-tools curl python3-aiosmtpd >/dev/null || exit 1
+  libmono-i18n-west4.0-cil xvfb xauth net-tools curl openssl gcc python3 python3-aiosmtpd >/dev/null || exit 1
 dotnet build CommandShell.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 DLLS=$(sed -nE 's#.*Path="(.*/tests)/([^/]*)\.(cs|vb)proj".*#\1/bin/Debug/net48/\2.dll#p' CommandShell.slnx)
