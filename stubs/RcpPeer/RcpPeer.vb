@@ -2,9 +2,7 @@
 ' workstations (AMS_RCP), the BQA host (BQA_RCP, EITP2, EITP) and a Mimetra device. Built on TelveRen's own
 ' server side: TcpMgr listens on the address and port of the command line and hands each accepted connection
 ' a fresh set of protocol modules; the one that recognises the first line serves it. Every line received and
-' every answer of the stand-in is written to the standard output (the answers cRcpSvrNplBase gives itself in
-' the RCP handshake are in the log file's data trace); "vbr ..." lines typed on the standard input go to the
-' BQA clients.
+' sent is written to the standard output; "vbr ..." lines typed on the standard input go to the BQA clients.
 Imports System.Threading
 Imports AccVbLib
 Imports AccVbLib.AccVbLib
@@ -55,8 +53,7 @@ Public Module RcpPeer
             Return 1
         End If
 
-        ' the log file (log/RcpPeer_<date>.log) also gets the data trace of every connection, with the
-        ' answers cRcpSvrNplBase gives itself (connect OK, get version OK, login OK, alive OK, logout OK)
+        ' the log file (log/RcpPeer_<date>.log) also gets the data trace of every connection
         LogMgr.MaxLogEntryType = cLogMgr.LT_DEBUGGING_DETAILS
         AddHandler evMsg, AddressOf MsgHandler
         TcpMgr.Init(Text.Encoding.GetEncoding(1252), 25)
@@ -109,6 +106,15 @@ Public Module RcpPeer
     ''' </summary>
     Friend Sub PeerOut(ByVal sRcpName As String, ByVal iTcpIndex As Integer, ByVal sDir As String, ByVal sLine As String)
         Console.WriteLine(sRcpName & "[" & iTcpIndex & "] " & sDir & " " & sLine.TrimEnd(ControlChars.Cr, ControlChars.Lf))
+    End Sub
+
+    ''' <summary>
+    ''' The lines of sent data, one output line each.
+    ''' </summary>
+    Friend Sub PeerOutSent(ByVal sRcpName As String, ByVal iTcpIndex As Integer, ByVal sData As String)
+        For Each sLine As String In Split(Replace(sData, vbCrLf, vbLf), vbLf)
+            If Len(sLine) Then PeerOut(sRcpName, iTcpIndex, "-->", sLine)
+        Next
     End Sub
 
     Private Sub ReadStdin()

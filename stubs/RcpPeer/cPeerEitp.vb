@@ -2,11 +2,10 @@
 ' sign-on, then per image the start line, the image as text and the end code, answered by the acknowledgement
 ' line that echoes so, bq, time and type.
 Imports AccVbLib
-Imports AccVbLib.AccVbLib
 Imports TelveRen
 
 Public Class cPeerEitp
-    Inherits cRcpBase
+    Inherits cPeerLineBase
 
     Private Const cnstLocalRcpEndpoint As String = "BqaHost ImageTransfer"
     Private Const cnstRcpName As String = "EITP"
@@ -14,9 +13,6 @@ Public Class cPeerEitp
     Private Const cnstMcEnd As String = "magic code=EBÜS Bildübertragung Ende"
     Private Const cnstMcAcknowledge As String = "magic code=EBÜS Bildübertragung bestätigt"
 
-    Private m_iMyStatusIdx As Integer
-    Private m_bConnectOK As Boolean = False
-    Private m_sBuf As String = ""
     ''' <summary>
     ''' Start line of the image being received (Nothing: waiting for one).
     ''' </summary>
@@ -24,33 +20,15 @@ Public Class cPeerEitp
     Private m_lImgCtr As Integer = 0
 
     Public Sub New()
-        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName, True)
-        m_iMyStatusIdx = p_losStatus.Count
-        p_losStatus.Add("")
-        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
-        AddHandler evTcpClosed, AddressOf EventhandlerTcpClosed
-        AddHandler evDispose, AddressOf EventhandlerDispose
+        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName)
     End Sub
 
-    Private Sub EventhandlerTcpIncomingData(ByRef sData As String, ByRef bThisIsForMe As Boolean)
-        m_sBuf &= sData
-        If Not m_bConnectOK Then
-            Dim iPos As Integer = InStr(m_sBuf, vbCrLf)
-            If iPos = 0 Then Exit Sub
-            Dim sLine As String = Left(m_sBuf, iPos - 1)
-            ' the client's endpoint holds blanks and an "Ü" in the client's encoding: only the ends are compared
-            If Not (sLine.StartsWith("connect ") AndAlso sLine.EndsWith(" to " & cnstRcpName)) Then Exit Sub
-            bThisIsForMe = True
-            m_bConnectOK = True
-            m_sBuf = Mid(m_sBuf, iPos + 2)
-            p_sRemoteRcpEndpoint = Mid(sLine, 9, Len(sLine) - 8 - Len(" to " & cnstRcpName))
-            PeerOut(p_sRcpName, TcpIndex, "<--", sLine)
-            ' the client writes its lines and the image text in its ANSI code page
-            Tcp.StringEncoder = Text.Encoding.Default
-            TcpDisableLogging()
-            Send("connect OK")
-        End If
+    Protected Overrides Function SignOn() As Boolean
+        ' the client writes its lines and the image text in its ANSI code page
+        Return ConnectLineSignOn(Text.Encoding.Default)
+    End Function
 
+    Protected Overrides Sub Analyse()
         Do
             If m_oImg Is Nothing Then
                 Dim iPos As Integer = InStr(m_sBuf, vbCrLf)
@@ -75,27 +53,11 @@ Public Class cPeerEitp
                      "time=" & m_oImg.GetValue("time", "") & vbTab &
                      "type=" & m_oImg.GetValue("type", ""))
                 cObjectMgr.DisposeObj(m_oImg)
-                m_oImg = Nothing
             End If
         Loop
     End Sub
 
-    Private Sub Send(ByVal sLine As String)
-        PeerOut(p_sRcpName, TcpIndex, "-->", sLine)
-        TcpSend(sLine & vbCrLf)
-    End Sub
-
-    Private Sub EventhandlerTcpClosed()
-        If m_bConnectOK Then PeerOut(p_sRcpName, TcpIndex, "--", "connection closed")
-        m_bConnectOK = False
-        m_sBuf = ""
-        cObjectMgr.DisposeObj(m_oImg)
-        m_oImg = Nothing
-    End Sub
-
-    Private Sub EventhandlerDispose()
-        RemoveHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
-        RemoveHandler evTcpClosed, AddressOf EventhandlerTcpClosed
+    Protected Overrides Sub Reset()
         cObjectMgr.DisposeObj(m_oImg)
     End Sub
 

@@ -6,38 +6,29 @@ Imports AccVbLib.AccVbLib
 Imports TelveRen
 
 Public Class cPeerMimetra
-    Inherits cRcpBase
+    Inherits cPeerLineBase
 
     Private Const cnstLocalRcpEndpoint As String = "Mimetra"
     Private Const cnstRcpName As String = "Mimetra"
     Private Const cnstProtocolVersion As String = "1.0"
 
-    Private m_iMyStatusIdx As Integer
-    Private m_bMine As Boolean = False
-    Private m_sBuf As String = ""
     Private m_sChallenge As String = ""
     Private m_bLoggedIn As Boolean = False
 
     Public Sub New()
-        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName, True)
-        m_iMyStatusIdx = p_losStatus.Count
-        p_losStatus.Add("")
-        AddHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
-        AddHandler evTcpClosed, AddressOf EventhandlerTcpClosed
-        AddHandler evDispose, AddressOf EventhandlerDispose
+        MyBase.New(cnstLocalRcpEndpoint, cnstRcpName)
     End Sub
 
-    Private Sub EventhandlerTcpIncomingData(ByRef sData As String, ByRef bThisIsForMe As Boolean)
-        m_sBuf &= sData
+    Protected Overrides Function SignOn() As Boolean
+        ' a Mimetra client begins with its login, it sends no connect line
+        Dim iPos As Integer = InStr(m_sBuf, vbLf)
+        Return iPos > 0 AndAlso Left(m_sBuf, iPos - 1).TrimEnd(ControlChars.Cr) = "cmd=login"
+    End Function
+
+    Protected Overrides Sub Analyse()
         Dim iPos As Integer = InStr(m_sBuf, vbLf)
         While iPos > 0
             Dim sLine As String = Left(m_sBuf, iPos - 1).TrimEnd(ControlChars.Cr)
-            ' a Mimetra client begins with its login, it sends no connect line
-            If Not m_bMine Then
-                If sLine <> "cmd=login" Then Exit Sub
-                bThisIsForMe = True
-                m_bMine = True
-            End If
             m_sBuf = Mid(m_sBuf, iPos + 1)
             LineReceived(sLine)
             iPos = InStr(m_sBuf, vbLf)
@@ -77,21 +68,8 @@ Public Class cPeerMimetra
         p_losStatus(m_iMyStatusIdx) = If(m_bLoggedIn, "logged in", "not logged in")
     End Sub
 
-    Private Sub Send(ByVal sLine As String)
-        PeerOut(p_sRcpName, TcpIndex, "-->", sLine)
-        TcpSend(sLine & vbCrLf)
-    End Sub
-
-    Private Sub EventhandlerTcpClosed()
-        If m_bMine Then PeerOut(p_sRcpName, TcpIndex, "--", "connection closed")
-        m_bMine = False
+    Protected Overrides Sub Reset()
         m_bLoggedIn = False
-        m_sBuf = ""
-    End Sub
-
-    Private Sub EventhandlerDispose()
-        RemoveHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
-        RemoveHandler evTcpClosed, AddressOf EventhandlerTcpClosed
     End Sub
 
 End Class

@@ -39,9 +39,7 @@ Public Class cPeerNplBase
     ''' Writes out each line sent, also the answers that cRcpSvrNplBase gives itself.
     ''' </summary>
     Protected Overloads Overrides Function TcpSend(ByVal sData As String) As Boolean
-        For Each sLine As String In Split(Replace(sData, vbCrLf, vbLf), vbLf)
-            If Len(sLine) Then PeerOut(p_sRcpName, TcpIndex, "-->", sLine)
-        Next
+        PeerOutSent(p_sRcpName, TcpIndex, sData)
         Return MyBase.TcpSend(sData)
     End Function
 
