@@ -30,65 +30,6 @@ Public Class ProtocolJobsTests
         UiThread.WaitFor(Function() False, 2100)
     End Sub
 
-    Private Shared Function FreePort() As String
-        Dim oFree As New TcpListener(IPAddress.Loopback, 0)
-        oFree.Start()
-        Dim sPort As String = CStr(CType(oFree.LocalEndpoint, IPEndPoint).Port)
-        oFree.Stop()
-        Return sPort
-    End Function
-
-    ''' <summary>
-    ''' A peer program started by a test; its standard output is collected line by line.
-    ''' </summary>
-    Private Class cPeer
-        Implements IDisposable
-        Private ReadOnly m_oProc As Process
-        Private ReadOnly m_sbOut As New System.Text.StringBuilder
-
-        Public Sub New(ByVal sFile As String, ByVal sArgs As String)
-            m_oProc = New Process With {.StartInfo = New ProcessStartInfo(sFile, sArgs) With {
-                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}}
-            AddHandler m_oProc.OutputDataReceived, Sub(s, e) AddOut(e.Data)
-            AddHandler m_oProc.ErrorDataReceived, Sub(s, e) AddOut(e.Data)
-            m_oProc.Start()
-            m_oProc.BeginOutputReadLine()
-            m_oProc.BeginErrorReadLine()
-        End Sub
-
-        Private Sub AddOut(ByVal sLine As String)
-            If sLine Is Nothing Then Exit Sub
-            SyncLock m_sbOut
-                m_sbOut.AppendLine(sLine)
-            End SyncLock
-        End Sub
-
-        Public ReadOnly Property Output As String
-            Get
-                SyncLock m_sbOut
-                    Return m_sbOut.ToString
-                End SyncLock
-            End Get
-        End Property
-
-        ''' <summary>Pumps messages until the output holds s.</summary>
-        Public Function WaitOut(ByVal s As String, Optional ByVal iMs As Integer = 10000) As Boolean
-            Return UiThread.WaitFor(Function() Output.Contains(s), iMs)
-        End Function
-
-        Public ReadOnly Property HasExited As Boolean
-            Get
-                Return m_oProc.HasExited
-            End Get
-        End Property
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not m_oProc.HasExited Then m_oProc.Kill()
-            m_oProc.WaitForExit(5000)
-            m_oProc.Dispose()
-        End Sub
-    End Class
-
     ''' <summary>Waits until a peer accepts connections on sPort.</summary>
     Private Shared Function PortOpen(ByVal sPort As String) As Boolean
         Return UiThread.WaitFor(Function()
@@ -104,7 +45,7 @@ Public Class ProtocolJobsTests
 
     ''' <summary>curl on the UI thread, pumping messages while it runs; returns its output and the status code.</summary>
     Private Shared Function Curl(ByVal sArgs As String) As String
-        Using o As New cPeer("curl", "-s -w ""|%{http_code}"" " & sArgs)
+        Using o As New cChildProgram("curl", "-s -w ""|%{http_code}"" " & sArgs)
             UiThread.WaitFor(Function() o.HasExited, 15000)
             Return o.Output.Trim
         End Using
@@ -228,7 +169,7 @@ Public Class ProtocolJobsTests
         UiThread.Run(
             Sub()
                 InitPool()
-                Dim sPort As String = FreePort()
+                Dim sPort As String = cChildProgram.FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
                 Assert.NotNull(oListen)
                 AddHandler TcpMgr.evAddRcpModules, AddressOf AddSvr
@@ -276,10 +217,6 @@ Public Class ProtocolJobsTests
         End Sub
     End Class
 
-    Private Shared Function RcpPeerExe() As String
-        ' copied here by the test project's reference to stubs/RcpPeer
-        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RcpPeer.exe")
-    End Function
 
 #End Region
 
@@ -394,8 +331,8 @@ Public Class ProtocolJobsTests
 
     <Fact>
     Public Sub RcpClientAgainstStandInKeepAliveAndLogout()
-        Dim sPort As String = FreePort()
-        Using oPeer As New cPeer("mono", """" & RcpPeerExe() & """ ipa=127.0.0.1 port=" & sPort & " pwd=peer-pwd")
+        Dim sPort As String = cChildProgram.FreePort()
+        Using oPeer As New cChildProgram("RcpPeer.exe", "ipa=127.0.0.1 port=" & sPort & " pwd=peer-pwd")
             UiThread.Run(
                 Sub()
                     Assert.True(oPeer.WaitOut("RcpPeer listens"), oPeer.Output)
@@ -458,8 +395,8 @@ Public Class ProtocolJobsTests
 
     <Fact>
     Public Sub MimetraClientAgainstStandIn()
-        Dim sPort As String = FreePort()
-        Using oPeer As New cPeer("mono", """" & RcpPeerExe() & """ ipa=127.0.0.1 port=" & sPort & " musr=mu mpwd=mp")
+        Dim sPort As String = cChildProgram.FreePort()
+        Using oPeer As New cChildProgram("RcpPeer.exe", "ipa=127.0.0.1 port=" & sPort & " musr=mu mpwd=mp")
             UiThread.Run(
                 Sub()
                     Assert.True(oPeer.WaitOut("RcpPeer listens"), oPeer.Output)
@@ -512,7 +449,7 @@ Public Class ProtocolJobsTests
         UiThread.Run(
             Sub()
                 InitPool()
-                Dim sPort As String = FreePort()
+                Dim sPort As String = cChildProgram.FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
                 Assert.NotNull(oListen)
                 AddHandler TcpMgr.evAddRcpModules, AddressOf AddHttp
@@ -575,8 +512,8 @@ Public Class ProtocolJobsTests
 
     ''' <summary>Runs a on the UI thread with http_peer.py on a free port; a gets the base URL and a fresh client per call.</summary>
     Private Shared Sub WithHttpPeer(ByVal a As Action(Of String, Func(Of cHttpResult)))
-        Dim sPort As String = FreePort()
-        Using oPeer As New cPeer("/usr/bin/python3", """" & Path.Combine(s_sTestDir, "http_peer.py") & """ " & sPort)
+        Dim sPort As String = cChildProgram.FreePort()
+        Using oPeer As New cChildProgram("/usr/bin/python3", """" & Path.Combine(s_sTestDir, "http_peer.py") & """ " & sPort)
             UiThread.Run(
                 Sub()
                     Assert.True(PortOpen(sPort), oPeer.Output)
@@ -605,7 +542,7 @@ Public Class ProtocolJobsTests
                 Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000))
                 Assert.Equal(404, o.iError)
                 o = NewResult()
-                Assert.True(o.oClnt.SendHttpReq("http://127.0.0.1:" & FreePort() & "/hello"))
+                Assert.True(o.oClnt.SendHttpReq("http://127.0.0.1:" & cChildProgram.FreePort() & "/hello"))
                 Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000))
                 Assert.Null(o.sBody)
                 Assert.NotEqual(0, o.iError)
@@ -628,9 +565,9 @@ Public Class ProtocolJobsTests
 #Region " 6. SMTP sender, 7. SMTP dialog "
 
     ''' <summary>Starts smtp_peer.py (user u, password p) on sPort (Nothing: a free one); sArgs: certificate and key for STARTTLS.</summary>
-    Private Shared Function StartSmtpPeer(ByRef sPort As String, Optional ByVal sArgs As String = "") As cPeer
-        If sPort Is Nothing Then sPort = FreePort()
-        Dim oPeer As New cPeer("/usr/bin/python3", """" & Path.Combine(s_sTestDir, "smtp_peer.py") & """ " & sPort & " u p " & sArgs)
+    Private Shared Function StartSmtpPeer(ByRef sPort As String, Optional ByVal sArgs As String = "") As cChildProgram
+        If sPort Is Nothing Then sPort = cChildProgram.FreePort()
+        Dim oPeer As New cChildProgram("/usr/bin/python3", """" & Path.Combine(s_sTestDir, "smtp_peer.py") & """ " & sPort & " u p " & sArgs)
         If Not UiThread.WaitFor(Function() oPeer.Output.Contains("READY"), 15000) Then
             Dim sOut As String = oPeer.Output
             oPeer.Dispose()
@@ -657,7 +594,7 @@ Public Class ProtocolJobsTests
     <Fact>
     Public Sub SmtpSenderChecksServerAndSendsMail()
         Dim sPort As String = Nothing
-        Using oPeer As cPeer = StartSmtpPeer(sPort)
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
             UiThread.Run(
                 Sub()
                     InitPool()
@@ -692,7 +629,7 @@ Public Class ProtocolJobsTests
     Public Sub SmtpSenderWithoutPortUsesPort25()
         ' the SMTP port 25 needs root (as on this machine)
         Dim sPort As String = "25"
-        Using oPeer As cPeer = StartSmtpPeer(sPort)
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
             UiThread.Run(
                 Sub()
                     InitPool()
@@ -730,13 +667,13 @@ Public Class ProtocolJobsTests
         If bTls Then
             Dim sCert As String = Path.Combine(Path.GetTempPath(), "telveren-smtp-cert.pem")
             Dim sKey As String = Path.Combine(Path.GetTempPath(), "telveren-smtp-key.pem")
-            Using oSsl As New cPeer("openssl", "req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -keyout """ & sKey & """ -out """ & sCert & """")
+            Using oSsl As New cChildProgram("openssl", "req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -keyout """ & sKey & """ -out """ & sCert & """")
                 UiThread.WaitFor(Function() oSsl.HasExited, 30000)
             End Using
             sArgs = """" & sCert & """ """ & sKey & """"
         End If
         Dim sPort As String = Nothing
-        Using oPeer As cPeer = StartSmtpPeer(sPort, sArgs)
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort, sArgs)
             UiThread.Run(
                 Sub()
                     Dim o As New cFormResult

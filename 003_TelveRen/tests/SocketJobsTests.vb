@@ -59,13 +59,6 @@ Public Class SocketJobsTests
         UiThread.WaitFor(Function() TcpMgr.TcpList.Where(Function(t) Not CBool(miBusy.Invoke(t, Nothing))).Count >= iFree, 3000)
     End Sub
 
-    Private Shared Function FreePort() As String
-        Dim oFree As New TcpListener(IPAddress.Loopback, 0)
-        oFree.Start()
-        FreePort = CStr(CType(oFree.LocalEndpoint, IPEndPoint).Port)
-        oFree.Stop()
-    End Function
-
     ' a click on ctl with the mouse button eButton (Click, then MouseClick)
     Private Shared Sub Click(ByVal ctl As Control, ByVal eButton As MouseButtons)
         Dim f As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
@@ -95,7 +88,7 @@ Public Class SocketJobsTests
         UiThread.Run(
             Sub()
                 InitPool(5)
-                Dim sPort As String = FreePort()
+                Dim sPort As String = cChildProgram.FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort)
                 Assert.NotNull(oListen)
                 Try
@@ -137,7 +130,7 @@ Public Class SocketJobsTests
         UiThread.Run(
             Sub()
                 InitPool(3)
-                Dim sPort As String = FreePort()
+                Dim sPort As String = cChildProgram.FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "127.0.0.1")
                 Dim oClnt As New cSlotLog
                 oClnt.oTcp = TcpMgr.Connect(Nothing, "127.0.0.1", sPort)
@@ -255,7 +248,7 @@ Public Class SocketJobsTests
         UiThread.Run(
             Sub()
                 InitPool(3)
-                Dim sPort As String = FreePort()
+                Dim sPort As String = cChildProgram.FreePort()
                 Dim oListen As ctlTcpRcp = TcpMgr.Listen(sPort, "localhost")
                 Dim oSvr As ctlTcpRcp = Nothing
                 Dim hAccepted As frmTcpMgr.evTcpAcceptedEventHandler = Sub(o) oSvr = o
@@ -315,7 +308,7 @@ Public Class SocketJobsTests
                             Assert.Matches("Prozess \S*python3\S* \(PID: " & oHolder.Id & "\) im Status LISTEN von 127\.0\.0\.1:" & sPort, loErr.Last.ErrorDescription)
                             ' again, and the slot serves a listener before netstat answers
                             Assert.Null(TcpMgr.Listen(sPort, "127.0.0.1"))
-                            oListen = TcpMgr.Listen(FreePort(), "127.0.0.1")
+                            oListen = TcpMgr.Listen(cChildProgram.FreePort(), "127.0.0.1")
                             Assert.Same(oFailed, oListen)
                             Dim iErr As Integer = loErr.Count
                             Assert.False(UiThread.WaitFor(Function() Not oListen.IsTcpSvr OrElse loErr.Count > iErr, 4000))
@@ -344,7 +337,7 @@ Public Class SocketJobsTests
                 Dim oMod As New cErrMod
                 Dim oPeer As New TcpListener(IPAddress.Loopback, 0)
                 Try
-                    Assert.True(oMod.Connect("127.0.0.1", FreePort()))
+                    Assert.True(oMod.Connect("127.0.0.1", cChildProgram.FreePort()))
                     Assert.True(UiThread.WaitFor(Function() oMod.loErr.Count > 0))
                     Assert.Equal(cNetworkError.eNetworkError.SocketException, oMod.loErr(0).ErrorCode)
                     Assert.Equal(10061, oMod.loErr(0).iParam)

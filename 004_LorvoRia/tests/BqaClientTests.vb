@@ -4,94 +4,21 @@ Imports Xunit
 Imports LorvoRia
 
 ''' <summary>
-''' A program of the build (stubs/RcpPeer, the example host) run by mono in its own process: its output
-''' lines (stdout and stderr) are collected, its standard input can be written.
-''' </summary>
-Public Class cProgram
-    Implements IDisposable
-
-    Private ReadOnly m_oProc As Process
-    Private ReadOnly m_losOut As New List(Of String)
-
-    Public Sub New(ByVal sExe As String, ByVal sArgs As String, Optional ByVal sReady As String = Nothing)
-        Dim oPsi As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sExe) & """ " & sArgs) With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        m_oProc = Process.Start(oPsi)
-        AddHandler m_oProc.OutputDataReceived, AddressOf OutputHandler
-        AddHandler m_oProc.ErrorDataReceived, AddressOf OutputHandler
-        m_oProc.BeginOutputReadLine()
-        m_oProc.BeginErrorReadLine()
-        If sReady IsNot Nothing Then Assert.True(WaitFor(sReady), sExe & " did not start: " & Output)
-    End Sub
-
-    Private Sub OutputHandler(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
-        If e.Data Is Nothing Then Exit Sub
-        SyncLock m_losOut
-            m_losOut.Add(e.Data)
-        End SyncLock
-    End Sub
-
-    Public ReadOnly Property Output As String
-        Get
-            SyncLock m_losOut
-                Return String.Join(vbLf, m_losOut)
-            End SyncLock
-        End Get
-    End Property
-
-    Public Function Has(ByVal sText As String) As Boolean
-        SyncLock m_losOut
-            Return m_losOut.Any(Function(s) s.Contains(sText))
-        End SyncLock
-    End Function
-
-    Public Function WaitFor(ByVal sText As String, Optional ByVal iMs As Integer = 20000) As Boolean
-        Dim oWatch As Stopwatch = Stopwatch.StartNew
-        While Not Has(sText) AndAlso oWatch.ElapsedMilliseconds < iMs
-            Threading.Thread.Sleep(50)
-        End While
-        Return Has(sText)
-    End Function
-
-    Public Sub Send(ByVal sLine As String)
-        m_oProc.StandardInput.WriteLine(sLine)
-        m_oProc.StandardInput.Flush()
-    End Sub
-
-    Public Function WaitForExit(ByVal iMs As Integer) As Boolean
-        Return m_oProc.WaitForExit(iMs)
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            If Not m_oProc.HasExited Then m_oProc.Kill()
-        Catch ex As InvalidOperationException
-        End Try
-        m_oProc.Dispose()
-    End Sub
-
-    Public Shared Function FreePort() As String
-        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
-        oListener.Start()
-        Dim sPort As String = CStr(CType(oListener.LocalEndpoint, IPEndPoint).Port)
-        oListener.Stop()
-        Return sPort
-    End Function
-End Class
-
-''' <summary>
 ''' The stand-in BQA host and the example host signed on to it, as the README starts them.
 ''' </summary>
 Public Class cBqaSession
     Implements IDisposable
 
     Public Const cnstPwd As String = "bqa-test-pwd"
-    Public ReadOnly sPort As String = cProgram.FreePort()
-    Public ReadOnly oPeer As New cProgram("RcpPeer.exe", "ipa=127.0.0.1 port=" & sPort & " pwd=" & cnstPwd, "RcpPeer listens")
-    Public ReadOnly oClient As New cProgram("LorvoRiaExample.exe", "tcp=ipa=127.0.0.1 ipp=" & sPort & " pwd=" & cnstPwd & " bqa=1 so=Obj1 bq=Cam1")
+    Public ReadOnly sPort As String = cChildProgram.FreePort()
+    Public ReadOnly oPeer As cChildProgram
+    Public ReadOnly oClient As cChildProgram
 
     Public Sub New()
-        Assert.True(oPeer.WaitFor("typ=connect") AndAlso oPeer.WaitFor("--> connect OK"), "no sign-on:" & vbLf & oPeer.Output & vbLf & oClient.Output)
+        oPeer = New cChildProgram("RcpPeer.exe", "ipa=127.0.0.1 port=" & sPort & " pwd=" & cnstPwd)
+        Assert.True(oPeer.WaitOut("RcpPeer listens", 20000), "RcpPeer.exe did not start: " & oPeer.Output)
+        oClient = New cChildProgram("LorvoRiaExample.exe", "tcp=ipa=127.0.0.1 ipp=" & sPort & " pwd=" & cnstPwd & " bqa=1 so=Obj1 bq=Cam1")
+        Assert.True(oPeer.WaitOut("typ=connect", 20000) AndAlso oPeer.WaitOut("--> connect OK", 20000), "no sign-on:" & vbLf & oPeer.Output & vbLf & oClient.Output)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -128,7 +55,7 @@ Public Class BqaClientTests
         m_o.oPeer.Send("vbr idx=2 url=http://127.0.0.1/other")
         m_o.oPeer.Send("vbr idx=1 url=http://127.0.0.1/mine")
         m_o.oPeer.Send("vbr idx=1 cmd=hello")
-        Assert.True(m_o.oClient.WaitFor("cmd hello"), m_o.oClient.Output)
+        Assert.True(m_o.oClient.WaitOut("cmd hello", 20000), m_o.oClient.Output)
         Assert.True(m_o.oClient.Has("url http://127.0.0.1/mine"), m_o.oClient.Output)
         Assert.False(m_o.oClient.Has("url http://127.0.0.1/other"), m_o.oClient.Output)
     End Sub
@@ -136,13 +63,13 @@ Public Class BqaClientTests
     <Fact>
     Public Sub StatusReachesBqaAsEvent()
         m_o.oPeer.Send("vbr idx=1 url=http://127.0.0.1/status")
-        Assert.True(m_o.oPeer.WaitFor("<-- cmd=event" & vbTab & "idx=1" & vbTab & "typ=status" & vbTab & "txt=url http://127.0.0.1/status"), m_o.oPeer.Output)
+        Assert.True(m_o.oPeer.WaitOut("<-- cmd=event" & vbTab & "idx=1" & vbTab & "typ=status" & vbTab & "txt=url http://127.0.0.1/status", 20000), m_o.oPeer.Output)
     End Sub
 
     <Fact>
     Public Sub ImageIsSentOverEitp2AndAcknowledged()
         m_o.oPeer.Send("vbr idx=1 cmd=snapshot")
-        Assert.True(m_o.oClient.WaitFor("image acknowledged: so=Obj1 bq=Cam1"), m_o.oClient.Output & vbLf & m_o.oPeer.Output)
+        Assert.True(m_o.oClient.WaitOut("image acknowledged: so=Obj1 bq=Cam1", 20000), m_o.oClient.Output & vbLf & m_o.oPeer.Output)
         Assert.True(m_o.oPeer.Has(vbTab & "type=1" & vbTab & "imglen="), m_o.oPeer.Output)
     End Sub
 
@@ -151,8 +78,8 @@ Public Class BqaClientTests
         Using oEnd As New cBqaSession
             ' without idx: the order concerns every instance
             oEnd.oPeer.Send("vbr cmd=end")
-            Assert.True(oEnd.oPeer.WaitFor("<-- cmd=logout"), oEnd.oPeer.Output)
-            Assert.True(oEnd.oClient.WaitFor("terminated"), oEnd.oClient.Output)
+            Assert.True(oEnd.oPeer.WaitOut("<-- cmd=logout", 20000), oEnd.oPeer.Output)
+            Assert.True(oEnd.oClient.WaitOut("terminated", 20000), oEnd.oClient.Output)
             Assert.True(oEnd.oClient.WaitForExit(10000), oEnd.oClient.Output)
         End Using
     End Sub

@@ -12,45 +12,16 @@ Public Class JobTests
     ''' <summary>
     ''' A stand-in workstation (RcpPeer.exe) in its own process; its output is what it received and sent.
     ''' </summary>
-    Private Class cPeer
-        Implements IDisposable
-        Private ReadOnly m_oProc As Process
-        Private ReadOnly m_sbOut As New Text.StringBuilder
+    Private Shared Function Peer(ByVal sIpa As String, ByVal iPort As Integer, Optional ByVal sArgs As String = "") As cChildProgram
+        Peer = New cChildProgram("RcpPeer.exe", "ipa=" & sIpa & " port=" & iPort & " " & sArgs)
+        Peer.WaitOut("listens", 20000)
+        Assert.Contains("listens", Peer.Output)
+    End Function
 
-        Public Sub New(ByVal sIpa As String, ByVal iPort As Integer, Optional ByVal sArgs As String = "")
-            m_oProc = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RcpPeer.exe") & """ ipa=" & sIpa & " port=" & iPort & " " & sArgs) With {
-                .UseShellExecute = False, .RedirectStandardOutput = True})
-            AddHandler m_oProc.OutputDataReceived, Sub(s, e)
-                                                       SyncLock m_sbOut
-                                                           m_sbOut.AppendLine(e.Data)
-                                                       End SyncLock
-                                                   End Sub
-            m_oProc.BeginOutputReadLine()
-            Dim oWatch As Stopwatch = Stopwatch.StartNew
-            While Not Output.Contains("listens") AndAlso oWatch.ElapsedMilliseconds < 20000
-                Threading.Thread.Sleep(50)
-            End While
-            Assert.Contains("listens", Output)
-        End Sub
-
-        Public ReadOnly Property Output As String
-            Get
-                SyncLock m_sbOut
-                    Return m_sbOut.ToString
-                End SyncLock
-            End Get
-        End Property
-
-        ''' <summary>The commands received, without the handshake and alive, comma-separated.</summary>
-        Public Function Cmds() As String
-            Return String.Join(",", Output.Split(ControlChars.Lf).Where(Function(s) s.Contains("<-- cmd=")).Select(Function(s) s.Substring(s.IndexOf("cmd=") + 4).Split(ControlChars.Tab)(0)).Where(Function(s) s <> "get version" AndAlso s <> "login" AndAlso s <> "auth" AndAlso s <> "alive"))
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not m_oProc.HasExited Then m_oProc.Kill()
-            m_oProc.WaitForExit()
-        End Sub
-    End Class
+    ''' <summary>The commands a stand-in received, without the handshake and alive, comma-separated.</summary>
+    Private Shared Function Cmds(ByVal oPeer As cChildProgram) As String
+        Return String.Join(",", oPeer.Output.Split(ControlChars.Lf).Where(Function(s) s.Contains("<-- cmd=")).Select(Function(s) s.Substring(s.IndexOf("cmd=") + 4).Split(ControlChars.Tab)(0)).Where(Function(s) s <> "get version" AndAlso s <> "login" AndAlso s <> "auth" AndAlso s <> "alive"))
+    End Function
 
     Private Shared ReadOnly Property JobWindow As frmCmdCtrl
         Get
@@ -102,15 +73,15 @@ Public Class JobTests
     <Fact>
     Public Sub Alarm_FirstAcceptingWorkstationDoesTheJob_TheOtherGetsCancelCall()
         ' VA1 accepts after a second, when VA2 has the call too
-        Using oVa1 As New cPeer("127.0.5.2", 10121, "delay=1"), oVa2 As New cPeer("127.0.5.3", 10121, "delay=60")
+        Using oVa1 = Peer("127.0.5.2", 10121, "delay=1"), oVa2 = Peer("127.0.5.3", 10121, "delay=60")
             Dim sInfo As String = ""
             RunJob("alarm=Title;msg=Text;so=Object;od=Data;bq=Source;time=now;x=10", 10121,
                    Function()
                        sInfo = JobWindow.rtbInfo.Text
                        Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Output.Contains("cmd=logout") AndAlso oVa2.Output.Contains("cmd=logout")
                    End Function)
-            Assert.Equal("call,windowpos,msg,close connection,select so,set od,select bq,alarm,open connection,logout", oVa1.Cmds)
-            Assert.Equal("call,cancel call,logout", oVa2.Cmds)
+            Assert.Equal("call,windowpos,msg,close connection,select so,set od,select bq,alarm,open connection,logout", Cmds(oVa1))
+            Assert.Equal("call,cancel call,logout", Cmds(oVa2))
             ' one job item a line
             Assert.Contains(vbLf & "    so=Object" & vbLf, sInfo)
         End Using
@@ -124,10 +95,10 @@ Public Class JobTests
     ' the lines of the hosts left out by ae (never started) do not keep the job from its end
     <Fact>
     Public Sub SwitchingOrder_OnlyTheNamedDisplayUnitIsCalled_JobEnds()
-        Using oVa1 As New cPeer("127.0.5.2", 10123), oVa2 As New cPeer("127.0.5.3", 10123)
+        Using oVa1 = Peer("127.0.5.2", 10123), oVa2 = Peer("127.0.5.3", 10123)
             RunJob("control=1;ae=VA2;so=Object;bq=Source", 10123, Function() JobWindow.labTitle.Text.Contains("erledigt"))
             Assert.Contains("cmd=call" & vbTab & "title=" & vbTab & "type=RDI", oVa2.Output)
-            Assert.Equal("call,close connection,select so,select bq,open connection", oVa2.Cmds.Replace(",logout", ""))
+            Assert.Equal("call,close connection,select so,select bq,open connection", Cmds(oVa2).Replace(",logout", ""))
             Assert.DoesNotContain("<--", oVa1.Output)
         End Using
     End Sub
@@ -136,7 +107,7 @@ Public Class JobTests
     <InlineData("acceptalarm=uuid-1;mainwindow.deminimize;mainwindow.maketopmost", "cmd=accept call" & vbTab & "alarmuuid=uuid-1" & vbTab & "mainwindow.deminimize=on" & vbTab & "mainwindow.maketopmost=on" & vbTab)>
     <InlineData("closealarm=uuid-2;accept_all_messages;mainwindow.minimize", "cmd=finish alarmhandling" & vbTab & "alarmuuid=uuid-2" & vbTab & "accept_all_messages=true" & vbTab & "mainwindow.minimize=true" & vbTab)>
     Public Sub AcceptOrCloseAlarm_SentWithItsItems(ByVal sCmdLine As String, ByVal sExpected As String)
-        Using oVa1 As New cPeer("127.0.5.2", 10124), oVa2 As New cPeer("127.0.5.3", 10124)
+        Using oVa1 = Peer("127.0.5.2", 10124), oVa2 = Peer("127.0.5.3", 10124)
             RunJob(sCmdLine, 10124, Function() JobWindow.rtbInfo.Text.Contains("vollständig ausgeführt"))
             Assert.Contains(sExpected, oVa1.Output & oVa2.Output)
         End Using
@@ -145,10 +116,10 @@ Public Class JobTests
     ' the line of the KI host (no workstation) does not keep the job from its end
     <Fact>
     Public Sub Control_AllWorkstationsGetTheCommands_JobEnds()
-        Using oVa1 As New cPeer("127.0.5.2", 10125), oVa2 As New cPeer("127.0.5.3", 10125)
+        Using oVa1 = Peer("127.0.5.2", 10125), oVa2 = Peer("127.0.5.3", 10125)
             RunJob("control=1;msg=Hallo;multiview=4er;fullscreen=2;ab_so=Obj1", 10125, Function() JobWindow.labTitle.Text.Contains("erledigt"))
-            For Each oVa As cPeer In {oVa1, oVa2}
-                Assert.Equal("multiview,msg,fullscreen,alarmblocker", oVa.Cmds.Replace(",logout", ""))
+            For Each oVa As cChildProgram In {oVa1, oVa2}
+                Assert.Equal("multiview,msg,fullscreen,alarmblocker", Cmds(oVa).Replace(",logout", ""))
             Next
         End Using
     End Sub
@@ -156,16 +127,16 @@ Public Class JobTests
     ' every workstation rejects: the job is tried once more, then aborted
     <Fact>
     Public Sub Alarm_RejectedEverywhere_RetriedThenAborted()
-        Using oVa1 As New cPeer("127.0.5.2", 10126, "reject"), oVa2 As New cPeer("127.0.5.3", 10126, "reject")
+        Using oVa1 = Peer("127.0.5.2", 10126, "reject"), oVa2 = Peer("127.0.5.3", 10126, "reject")
             RunJob("alarm=Title;so=Object;bq=Source;retries=1", 10126, Function() JobWindow.rtbInfo.Text.Contains("Auftragsbearbeitung wird abgebrochen"))
-            Assert.Equal("call,call", oVa1.Cmds)
-            Assert.Equal("call,call", oVa2.Cmds)
+            Assert.Equal("call,call", Cmds(oVa1))
+            Assert.Equal("call,call", Cmds(oVa2))
         End Using
     End Sub
 
     <Fact>
     Public Sub Alarm_NeverAccepted_AbortedByTimeout()
-        Using oVa1 As New cPeer("127.0.5.2", 10127, "delay=60"), oVa2 As New cPeer("127.0.5.3", 10127, "delay=60")
+        Using oVa1 = Peer("127.0.5.2", 10127, "delay=60"), oVa2 = Peer("127.0.5.3", 10127, "delay=60")
             RunJob("alarm=Title;so=Object;bq=Source;timeout=2", 10127, Function() JobWindow.rtbInfo.Text.Contains("Zeitüberschreitung bei Auftragsbearbeitung!") AndAlso JobWindow.labTitle.Text.Contains("abgebrochen"))
         End Using
     End Sub
@@ -173,7 +144,7 @@ Public Class JobTests
     ' a workstation whose acceptance the job window refuses (another one was first) gets "cancel call"
     <Fact>
     Public Sub VaLine_AcceptanceRefused_CallIsCancelled()
-        Using oVa1 As New cPeer("127.0.5.2", 10128)
+        Using oVa1 = Peer("127.0.5.2", 10128)
             UiThread.Run(Sub()
                              LoadHosts("", 10128)
                              Dim oLine As New ctlVaLine
@@ -186,7 +157,7 @@ Public Class JobTests
                                  HelpWindow.Hide()
                              End Try
                          End Sub)
-            Assert.Equal("call,cancel call,logout", oVa1.Cmds)
+            Assert.Equal("call,cancel call,logout", Cmds(oVa1))
         End Using
     End Sub
 
