@@ -43,15 +43,6 @@ Public Class cStringList
         End Set
     End Property
 
-    Public Property ValueSeparator() As String
-        Get
-            Return m_sValueSeparator
-        End Get
-        Set(ByVal value As String)
-            If Len(value) Then m_sValueSeparator = value
-        End Set
-    End Property
-
     ''' <summary>
     ''' Number of item separators: the last item has the index GetSeparatorCount() + 1.
     ''' </summary>
