@@ -12,8 +12,6 @@ Public NotInheritable Class DynDir
     Private Class cDir
         Public sKey As String
         Public sDefault As String
-        Public sDescription As String
-        Public eMode As DIR_CHANGE_MODE
     End Class
 
     Private Shared s_dicDirs As New Dictionary(Of Integer, cDir)
@@ -40,7 +38,7 @@ Public NotInheritable Class DynDir
     End Sub
 
     Public Shared Sub SetPath(ByVal iIndex As Integer, ByVal sKey As String, ByVal sDefaultFolder As String, ByVal sDescription As String, ByVal eMode As DIR_CHANGE_MODE)
-        s_dicDirs(iIndex) = New cDir With {.sKey = sKey, .sDefault = sDefaultFolder, .sDescription = sDescription, .eMode = eMode}
+        s_dicDirs(iIndex) = New cDir With {.sKey = sKey, .sDefault = sDefaultFolder}
     End Sub
 
     ''' <summary>The folder registered under iIndex, with a trailing separator; created if missing.</summary>

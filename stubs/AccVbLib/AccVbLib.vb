@@ -162,8 +162,8 @@ Partial Public Module AccVbLib
     ''' <summary>
     ''' Initialises the library: component name, minimum version of the language files, language,
     ''' log file on/off, separator of the command line items and (optional) a control of the UI thread
-    ''' through which messages from other threads are shown. "lang=", "loglevel=" and "silent" on the
-    ''' command line override the language, the log level and the silent mode.
+    ''' through which messages from other threads are shown. "lang=" and "loglevel=" on the command
+    ''' line override the language and the log level.
     ''' </summary>
     Public Sub AccVb_Init(ByVal sAppComponent As String, ByVal sMinVerLanguageFile As String, ByVal sLanguage As String,
                           Optional ByVal bLogFile As Boolean = True, Optional ByVal sCmdLineSeparator As String = ";",
@@ -181,7 +181,6 @@ Partial Public Module AccVbLib
         If Len(sFamily) Then m_sAppFamily = sFamily
 
         If AccVb_CmdLineArgs.ExistValue("loglevel") Then LogMgr.MaxLogEntryType = AccVb_String2Int32(AccVb_CmdLineArgs.GetValue("loglevel"))
-        If AccVb_CmdLineArgs.ExistItem("silent") Then m_bSilentMode = True
         If AccVb_CmdLineArgs.ExistValue("lang") Then sLanguage = AccVb_CmdLineArgs.GetValue("lang")
         If Len(sLanguage) Then AccVb_Language = sLanguage
 

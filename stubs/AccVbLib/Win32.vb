@@ -1,5 +1,5 @@
-' Stand-in for the maker's shared library (AccVbLib): the Windows API calls the parts use. On Windows they call
-' the API; elsewhere (Mono on Linux) they do the same with .NET means or, for device contexts, nothing.
+' Stand-in for the maker's shared library (AccVbLib): the Windows API calls the parts use, done with .NET means
+' or, for device contexts, nothing.
 Imports System.Runtime.InteropServices
 
 Public Class Win32
@@ -18,22 +18,6 @@ Public Class Win32
         Public wProcessorRevision As Short
     End Structure
 
-    <DllImport("kernel32.dll", EntryPoint:="GetSystemInfo")>
-    Private Shared Sub ApiGetSystemInfo(ByRef si As SYSTEM_INFO)
-    End Sub
-    <DllImport("user32.dll", EntryPoint:="GetDC")>
-    Private Shared Function ApiGetDC(ByVal hWnd As IntPtr) As IntPtr
-    End Function
-    <DllImport("user32.dll", EntryPoint:="ReleaseDC")>
-    Private Shared Function ApiReleaseDC(ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As Integer
-    End Function
-
-    Private Shared ReadOnly Property IsWindows() As Boolean
-        Get
-            Return Environment.OSVersion.Platform = PlatformID.Win32NT
-        End Get
-    End Property
-
     ''' <summary>
     ''' Sets the working folder; False when it does not exist.
     ''' </summary>
@@ -51,10 +35,6 @@ Public Class Win32
     ''' Processor and memory data of the machine.
     ''' </summary>
     Public Shared Sub GetSystemInfo(ByRef si As SYSTEM_INFO)
-        If IsWindows Then
-            ApiGetSystemInfo(si)
-            Exit Sub
-        End If
         si = New SYSTEM_INFO
         si.dwPageSize = Environment.SystemPageSize
         si.dwAllocationGranularity = Environment.SystemPageSize
@@ -64,16 +44,14 @@ Public Class Win32
     End Sub
 
     ''' <summary>
-    ''' Device context of a window; IntPtr.Zero where there is no Windows API.
+    ''' Device context of a window: IntPtr.Zero, there is no Windows API.
     ''' </summary>
     Public Shared Function GetDC(ByVal hWnd As IntPtr) As IntPtr
-        If Not IsWindows Then Return IntPtr.Zero
-        Return ApiGetDC(hWnd)
+        Return IntPtr.Zero
     End Function
 
     Public Shared Function ReleaseDC(ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As Integer
-        If Not IsWindows OrElse hDC = IntPtr.Zero Then Return 0
-        Return ApiReleaseDC(hWnd, hDC)
+        Return 0
     End Function
 
 End Class

@@ -12,14 +12,10 @@ Public Class cLogMgr
     Public Const LT_ERROR As Integer = 3
     Public Const LT_FATAL As Integer = 4
     Public Const LT_NOTICE As Integer = 5               ' user actions
-    Public Const LT_CHANGE As Integer = 6               ' changes by the user (settings, files)
-    Public Const LT_STATUS As Integer = 10              ' status of connections
     Public Const LT_DEBUGGING As Integer = 13
     Public Const LT_DEBUGGING_DETAILS As Integer = 14   ' data trace
-    Public Const LT_HTTP As Integer = 15                ' HTTP trace
     Public Const LT_TRACE As Integer = 16
     Public Const LT_CURTRCKNT As Integer = 17           ' trace of counters
-    Public Const LT_AES As Integer = 18                 ' AES trace
 
     Public Enum LOGLEVEL
         WARN = LT_WARNING
