@@ -48,10 +48,6 @@ Public Class cRcpBase
     Protected Event evNetworkError(ByVal Sender As Object, ByVal oNetworkError As cNetworkError)
     Protected Event evTcpClosed()
 
-    Public Sub New()
-        MyBase.New()
-    End Sub
-
     Public Sub New(ByVal sLocalRcpEndpoint As String, ByVal sRcpName As String, ByVal bDisconnectTcpAtDispose As Boolean)
         MyBase.New()
         p_sLocalRcpEndpoint = sLocalRcpEndpoint

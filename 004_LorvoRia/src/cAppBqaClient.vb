@@ -12,12 +12,11 @@ Public Class cAppBqaClient
     Private ReadOnly m_oRcpClntEitp As ImageTransferClient
 
     ''' <summary>
-    ''' sDevType is the device type the BQA sees (connect line, login name). Without bImageTransfer
-    ''' there is no EITP2 client and SendImg reports an error.
+    ''' sDevType is the device type the BQA sees (connect line, login name).
     ''' </summary>
-    Public Sub New(ByVal sDevType As String, Optional ByVal bImageTransfer As Boolean = True)
+    Public Sub New(ByVal sDevType As String)
         m_oRcpClntBqa = New cRcpClntBqa(sDevType)
-        If bImageTransfer Then m_oRcpClntEitp = New ImageTransferClient
+        m_oRcpClntEitp = New ImageTransferClient
     End Sub
 
     Public ReadOnly Property RcpClntBqa As cRcpClntBqa
@@ -26,9 +25,6 @@ Public Class cAppBqaClient
         End Get
     End Property
 
-    ''' <summary>
-    ''' Nothing when the program sends no images.
-    ''' </summary>
     Public ReadOnly Property RcpClntEitp As ImageTransferClient
         Get
             Return m_oRcpClntEitp

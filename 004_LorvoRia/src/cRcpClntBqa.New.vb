@@ -4,14 +4,12 @@
 ''' </summary>
 Partial Public Class cRcpClntBqa
 
-    Private Const cnstMinRemoteVersion As String = "1.12.0"
-
     ''' <summary>
     ''' sLocalRcpEndpoint is the device type of this client: the BQA receives it in the connect line
     ''' ("connect &lt;devtype&gt; to BQA_RCP"), as login name and as devtype.
     ''' </summary>
     Public Sub New(ByVal sLocalRcpEndpoint As String)
-        MyBase.New(sLocalRcpEndpoint, cnstMinRemoteVersion)
+        MyBase.New(sLocalRcpEndpoint, MINVER_BQA_RCP)
         ' Without this no vbr push reaches evBqaClntCmd or evBqaClntUrl.
         AddHandler evCmdReceived, AddressOf EventhandlerCmdReceived
     End Sub

@@ -16,7 +16,7 @@ Imports TelveRen.cTcpMgr
 Public Class cRcpClntBqaBase
   Inherits cRcpClntNplBase
   ' Base class for all RCP clients, which connect to a BQA
-  Private Const MINVER_BQA_RCP As String = "1.12.0"
+  Protected Const MINVER_BQA_RCP As String = "1.12.0"
   Private Const cnstRcpName As String = "BQA_RCP"
   Private Const RCPKEY As String = "<RCP_KEY>" ' the key is different sign than local ENDPOINT, because the connected endpoint must proof, that the local side is allowed to connect to the remote endpoint
   Private m_lBqaIndex As Integer
