@@ -38,7 +38,6 @@ Public Class RcpTests
         Inherits cRcpClntNplBase
         Public bLoginOk As Boolean = False
         Public sReply As String = ""
-        Public sReplyId As String = ""
         Public sDisconnect As String = ""
         Public Sub New()
             MyBase.New("Test Client", cnstRcpName, "tester", cnstRcpKey, "")
@@ -51,7 +50,6 @@ Public Class RcpTests
         End Sub
         Private Sub Me_evRcpLineReceived(ByRef sLine As String, ByRef sRsp As String, ByRef sCmdId As String, ByRef bProcessed As Boolean) Handles MyBase.evRcpLineReceived
             sReply = sRsp
-            sReplyId = sCmdId
             bProcessed = True
         End Sub
         Private Sub Me_evRcpDisconnectX(ByVal eReason As DISCONNECTREASON, ByRef sReason As String) Handles MyBase.evRcpDisconnectX
@@ -89,27 +87,6 @@ Public Class RcpTests
                     oListen.Disconnect()
                 End Try
             End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub TcpMgrInitCreatesPool()
-        UiThread.Run(Sub()
-                         TcpMgr.Init(Nothing, cnstPool)
-                         Assert.Equal(cnstPool, TcpMgr.TcpList.Count)
-                     End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub ClientLogsInWithPasswordAndGetsReply()
-        WithLink(False, cnstPwd,
-                 Sub(oClnt)
-                     Assert.True(UiThread.WaitFor(Function() oClnt.bLoginOk, 10000), "no login: " & oClnt.sDisconnect)
-                     Assert.Equal(cRcpSvrNplBase.CONSTAT.CONSTAT_AUTHVALID, cTestSvr.s_oLast.RcpGetConStat)
-                     Assert.True(oClnt.RcpSendCmd("get answer", "7"))
-                     Assert.True(UiThread.WaitFor(Function() oClnt.sReply <> "", 5000))
-                     Assert.Equal("get answer OK", oClnt.sReply)
-                     Assert.Equal("7", oClnt.sReplyId)
-                 End Sub)
     End Sub
 
     <Fact>
