@@ -271,6 +271,9 @@ namespace EllaVel
 					m_iCols = 1;
 				// One scroll step per row, e.g. 10 items in 3 columns give Maximum 2.
 				vScrollBar.Maximum = m_loctlItems.Count > 0 ? (m_loctlItems.Count / m_iCols) - 1 : 0;
+				// The top item starts a row (the column count may have changed) and the bar shows that row.
+				m_iTopItem -= m_iTopItem % m_iCols;
+				vScrollBar.Value = Math.Min(m_iTopItem / m_iCols, vScrollBar.Maximum);
 
 				// loop through items, setting locations and sizes
 				iYoffset = 0;
@@ -328,6 +331,8 @@ namespace EllaVel
 				if (m_iRows < 1)
 					m_iRows = 1;
 				hScrollBar.Maximum = m_loctlItems.Count > 0 ? (m_loctlItems.Count / m_iRows) - 1 : 0;
+				m_iTopItem -= m_iTopItem % m_iRows;
+				hScrollBar.Value = Math.Min(m_iTopItem / m_iRows, hScrollBar.Maximum);
 
 				// loop through items, setting locations and sizes
 				iXoffset = 0;

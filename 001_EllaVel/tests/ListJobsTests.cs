@@ -150,6 +150,41 @@ namespace EllaVel.Tests
 			}
 		}
 
+		/// <summary>
+		/// Scrolled in one column (one row), then shown in four columns (ten rows): the top item starts a row and the
+		/// bar shows that row, so the first items can be scrolled to.
+		/// </summary>
+		[Fact]
+		public void TopStartsRowAfterColumnsChange()
+		{
+			using (Form frm = new Form())
+			{
+				ctlUserControlList lst = NewList(frm, 40);
+				VScrollBar bar = Bar<VScrollBar>(lst);
+				DragBar(bar, 3);
+				lst.AdaptControlWidth = false;
+				foreach (Control c in lst.Items)
+					c.Width = 50;
+				lst.Rebuild();
+				Assert.Equal(0, TopItem(lst));
+				Assert.Equal(0, bar.Value);
+			}
+			using (Form frm = new Form())
+			{
+				ctlUserControlList lst = NewList(frm, 60, true, ctlUserControlList.eOrientation.Horizontal);
+				HScrollBar bar = Bar<HScrollBar>(lst);
+				lst.AdaptControlHeight = true;
+				lst.Rebuild();
+				DragBar(bar, 13);
+				lst.AdaptControlHeight = false;
+				foreach (Control c in lst.Items)
+					c.Height = 20;
+				lst.Rebuild();
+				Assert.Equal(10, TopItem(lst));
+				Assert.Equal(1, bar.Value);
+			}
+		}
+
 		[Fact]
 		public void RemovesAndClears()
 		{
