@@ -62,7 +62,7 @@ Public Class cRcpClntEitp
   ''' </summary>
   Public Function Connect(ByVal sIpAddress As String, ByVal sTcpPort As String) As Boolean
     ' Login
-    Return TcpConnect(sIpAddress, sTcpPort, System.Text.Encoding.Default, True)
+    Return TcpConnect(sIpAddress, sTcpPort, AccVb_Encoding, True)
   End Function
   Public Sub Disconnect()
     m_bRcpConnected = False
@@ -81,7 +81,7 @@ Public Class cRcpClntEitp
       Return False
     End If
     ' convert the picture bytes to a string
-    If (Not (aby Is Nothing)) Then sImg = Encoding.Default.GetString(aby)
+    If (Not (aby Is Nothing)) Then sImg = AccVb_Encoding.GetString(aby)
     ' send picture header (on error exit rutine with return false)
     sMsg = cnstMcStart & _
               vbTab & "so=" & sSo & _

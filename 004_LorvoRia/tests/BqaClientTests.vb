@@ -132,4 +132,47 @@ Public Class BqaClientTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The old EITP carries the image as text: against a listener of the test, every byte value arrives unchanged
+    ''' and imglen counts the bytes.
+    ''' </summary>
+    <Fact>
+    Public Sub OldEitpClientSendsEveryByteValueUnchanged()
+        Dim abyImg() As Byte = Enumerable.Range(0, 768).Select(Function(i) CByte(i Mod 256)).ToArray
+        ' one character per byte
+        Dim oLatin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        UiThread.Run(
+            Sub()
+                Dim oLsn As New TcpListener(IPAddress.Loopback, 0)
+                oLsn.Start()
+                Dim oAccept As Threading.Tasks.Task(Of TcpClient) = oLsn.AcceptTcpClientAsync()
+                Dim oClnt As New cRcpClntEitp
+                Try
+                    Assert.True(oClnt.Connect("127.0.0.1", CStr(CType(oLsn.LocalEndpoint, IPEndPoint).Port)))
+                    Assert.True(UiThread.WaitFor(Function() oAccept.IsCompleted, 10000))
+                    Dim oStream As NetworkStream = oAccept.Result.GetStream
+                    Dim sIn As String = ""
+                    Dim Received As Func(Of String) =
+                        Function()
+                            Dim ab(4095) As Byte
+                            Do While oStream.DataAvailable
+                                sIn &= oLatin1.GetString(ab, 0, oStream.Read(ab, 0, ab.Length))
+                            Loop
+                            Return sIn
+                        End Function
+                    Assert.True(UiThread.WaitFor(Function() Received().EndsWith(" to EITP" & vbCrLf), 10000), sIn)
+                    oStream.Write(oLatin1.GetBytes("connect OK" & vbCrLf), 0, 12)
+                    Assert.True(UiThread.WaitFor(Function() oClnt.IsConnected, 10000))
+                    Assert.True(oClnt.SendImg("Obj4", "Cam4", "T4", VIDEOWINTYP.VWT_LIVE, abyImg))
+                    Dim sEnd As String = "magic code=EBÜS Bildübertragung Ende" & vbCrLf
+                    Assert.True(UiThread.WaitFor(Function() Received().EndsWith(sEnd), 10000), sIn)
+                    Assert.EndsWith(vbTab & "imglen=768" & vbCrLf & oLatin1.GetString(abyImg) & sEnd, sIn)
+                Finally
+                    oClnt.Disconnect()
+                    oClnt.Dispose()
+                    oLsn.Stop()
+                End Try
+            End Sub)
+    End Sub
+
 End Class

@@ -24,8 +24,8 @@ Public Class cPeerEitp
     End Sub
 
     Protected Overrides Function SignOn() As Boolean
-        ' the client writes its lines and the image text in its ANSI code page
-        Return ConnectLineSignOn(Text.Encoding.Default)
+        ' the client writes its lines and the image text in Windows-1252, one character per byte
+        Return ConnectLineSignOn(Text.Encoding.GetEncoding(1252))
     End Function
 
     Protected Overrides Sub Analyse()
