@@ -132,7 +132,7 @@ Public Module RcpPeer
             Case "vbr"
                 cPeerBqaRcp.SendVbr(String.Join(vbTab, asItems, 1, asItems.Length - 1))
             Case "quit"
-                Application.Exit()
+                AccVb_Terminate("quit")
             Case Else
                 Console.WriteLine("RcpPeer does not know '" & CStr(oLine) & "'" & vbLf & cnstUsage)
         End Select
