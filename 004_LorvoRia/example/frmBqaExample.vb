@@ -52,7 +52,10 @@ Public Class frmBqaExample
     Private Sub SendSnapshot()
         Dim abyImg() As Byte
         Using bmp As New Bitmap(ClientSize.Width, ClientSize.Height)
-            DrawToBitmap(bmp, New Rectangle(Point.Empty, ClientSize))
+            ' the window's area as the screen shows it (under Mono, DrawToBitmap draws only the background)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.CopyFromScreen(PointToScreen(Point.Empty), Point.Empty, ClientSize)
+            End Using
             Using ms As New MemoryStream
                 bmp.Save(ms, Imaging.ImageFormat.Png)
                 abyImg = ms.ToArray()
