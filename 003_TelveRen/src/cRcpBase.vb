@@ -201,6 +201,8 @@ Public Class cRcpBase
 
     Private Sub TcpNetworkErrorHandler(ByVal Sender As Object, ByVal oNetworkError As cNetworkError)
         RaiseEvent evNetworkError(Sender, oNetworkError)
+        ' a connection that failed (e.g. refused) frees the slot as a close does
+        If Not IsTcpConnected() Then DetachTcp()
     End Sub
 
     Private Sub TcpClosedHandler(ByVal Sender As ctlTcpRcp)

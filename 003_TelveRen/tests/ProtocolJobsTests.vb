@@ -626,6 +626,31 @@ Public Class ProtocolJobsTests
     End Sub
 
     <Fact>
+    Public Sub SmtpSenderAfterARefusedConnectLeavesTheSlot()
+        ' the next sender gets the same pool slot and runs its dialogue alone
+        Dim sPort As String = Nothing
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
+            UiThread.Run(
+                Sub()
+                    InitPool()
+                    Dim oRefused As New cSmtpResult, o As New cSmtpResult
+                    Try
+                        Assert.True(oRefused.oSmtp.SendEmail("from@test.local", "to@test.local", "127.0.0.1:" & cChildProgram.FreePort(), "", "", "Refused", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf oRefused.Done, 10000), oRefused.sStatus)
+                        Assert.Contains("10061", oRefused.sStatus)
+                        Assert.True(o.oSmtp.SendEmail("from@test.local", "to@test.local", "127.0.0.1:" & sPort, "", "", "Second", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
+                        Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Email_was_sent_successful, o.eStat)
+                        Assert.True(oPeer.WaitOut("Subject: Second"), oPeer.Output)
+                    Finally
+                        oRefused.oSmtp.Dispose()
+                        o.oSmtp.Dispose()
+                    End Try
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SmtpSenderWithoutPortUsesPort25()
         ' the SMTP port 25 needs root (as on this machine)
         Dim sPort As String = "25"
