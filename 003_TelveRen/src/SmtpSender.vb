@@ -276,7 +276,7 @@ Public Class SmtpSender
 			".")
 
 		ElseIf lLineResponse >= 400 AndAlso lLineResponse <= 599 Then
-			SetStatus(SMTP_STATUS.SMTPSTAT_Error, sLine)
+			ErrorHandler("", sLine)
 
 		End If
 
@@ -392,6 +392,11 @@ Public Class SmtpSender
 	Private Sub ErrorHandler(ByVal sModule As String, ByVal sMsg As String)
 
 		If Len(sModule) Then sModule = sModule & ": "
+		' the session ends, so that its connection is free again
+		If IsTcpConnected() Then
+			TcpSend("QUIT" & vbCrLf)
+			TcpDisconnect()
+		End If
 		SetStatus(SMTP_STATUS.SMTPSTAT_Error, sModule & sMsg)
 
 	End Sub

@@ -651,6 +651,27 @@ Public Class ProtocolJobsTests
     End Sub
 
     <Fact>
+    Public Sub SmtpSenderEndsTheSessionOnAnErrorReply()
+        ' a refused recipient (550) ends the session and its connection
+        Dim sPort As String = Nothing
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
+            UiThread.Run(
+                Sub()
+                    InitPool()
+                    Dim o As New cSmtpResult
+                    Try
+                        Assert.True(o.oSmtp.SendEmail("from@test.local", "refused@test.local", "127.0.0.1:" & sPort, "", "", "Refused", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
+                        Assert.StartsWith("Error: 550", o.sStatus)
+                        Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
+                    Finally
+                        o.oSmtp.Dispose()
+                    End Try
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SmtpSenderWithoutPortUsesPort25()
         ' the SMTP port 25 needs root (as on this machine)
         Dim sPort As String = "25"
