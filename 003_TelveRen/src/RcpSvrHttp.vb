@@ -173,8 +173,7 @@ Partial Public Class RcpSvrHttp
                     End If
                     Dim oSB As New System.Text.StringBuilder
 
-                    ' The length is the byte count of the body. The trailing vbNewLine sent after
-                    ' the body is not counted.
+                    ' The length is the byte count of the body, which ends the reply.
                     oSB.Append("Content-Length: " & oFileData.Length & vbNewLine)
                     oSB.Append("Content-Language: de" & vbNewLine)
 
@@ -200,7 +199,6 @@ Partial Public Class RcpSvrHttp
                     ' open (Keep-Alive).
                     SendHttpStatus("200 OK", False, oSB.ToString)
                     TcpSend(oFileData)
-                    TcpSend(vbNewLine)
 
                     AccVbLib.LogMgr.LogMsg(Me, "cRcpSvrHttp: data sent!", 15)
 

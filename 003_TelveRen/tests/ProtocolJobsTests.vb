@@ -477,6 +477,15 @@ Public Class ProtocolJobsTests
     End Sub
 
     <Fact>
+    Public Sub HttpServerKeepsTheConnectionForTheNextRequest()
+        ' Keep-Alive: curl asks twice on one connection (num_connects 1, then 0)
+        WithHttpServer(
+            Sub(sUrl)
+                Assert.Equal("<p>index</p>|200|1<p>page</p>|200|0", Curl("-w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/sub/page.html"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub HttpServerErrorReplyReachesTheHttpClient()
         ' HttpWebRequest (under Mono) reads a reply only when its header ends with the empty line
         WithHttpServer(
