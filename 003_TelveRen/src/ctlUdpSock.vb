@@ -435,7 +435,9 @@ Enqueue:
         m_us.iep = iep
 
         Try
-            m_us.uc = New UdpClient(iep)
+            ' without address reuse (Mono's default), so that a port in use fails with 10048
+            m_us.uc = New UdpClient(iep.AddressFamily) With {.ExclusiveAddressUse = True}
+            m_us.uc.Client.Bind(iep)
         Catch ex As SocketException
             Select Case ex.ErrorCode
                 Case 10048

@@ -211,6 +211,27 @@ Public Class SocketJobsTests
     End Sub
 
     ''' <summary>
+    ''' Job 2: Receive on a port that another row receives on fails with the row's "already in use" text.
+    ''' </summary>
+    <Fact>
+    Public Sub UdpReceiveOnAPortInUseFails()
+        UiThread.Run(
+            Sub()
+                UdpMgr.Init(Nothing, 3)
+                Dim oA As ctlUdpSock = UdpMgr.Connect("127.0.0.1", "0")
+                Dim oB As ctlUdpSock = UdpMgr.Connect("127.0.0.1", "0")
+                Try
+                    Assert.True(oA.Receive(0, "127.0.0.1"))
+                    Assert.False(oB.Receive(oA.LocalPort, "127.0.0.1"))
+                    Assert.Equal("UDP 127.0.0.1:" & oA.LocalPort & " is already in use. Only one usage of each socket address (protocol/network address/port) is normally permitted!", Child(oB, "labStatus").Text)
+                Finally
+                    oA.StopUdp()
+                    oB.StopUdp()
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
     ''' Job 3: ping on 127.0.0.1 answers (again with an interval); 127.255.255.255, the loopback net's
     ''' broadcast, is the only loopback address that ICMP does not reach here (every other 127.x answers).
     ''' </summary>
