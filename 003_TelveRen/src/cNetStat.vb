@@ -73,7 +73,15 @@ Public Class cNetStat
             ' here, but its "Local" cell has no colon and is dropped at the port check.
             If cols.Length <= 3 Then Continue For
             ' net-tools: "tcp Recv-Q Send-Q Local Foreign [State] PID/Program" gives the Windows columns
-            If m_bUnix Then cols = {UCase(cols(0))}.Concat(cols.Skip(3)).ToArray() : cols(cols.Length - 1) = cols(cols.Length - 1).Split("/"c)(0)
+            If m_bUnix Then
+                Dim sWinCols(cols.Length - 3) As String
+                sWinCols(0) = UCase(cols(0))
+                For jj As Integer = 3 To cols.Length - 1
+                    sWinCols(jj - 2) = cols(jj)
+                Next jj
+                sWinCols(sWinCols.Length - 1) = sWinCols(sWinCols.Length - 1).Split("/"c)(0)
+                cols = sWinCols
+            End If
             Dim sCep As String = cols(eNetStatCols.LocalCep)
             Dim portIp() As String = sCep.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
             If portIp.Length <> 2 Then Continue For
