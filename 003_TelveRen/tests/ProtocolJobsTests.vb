@@ -477,6 +477,15 @@ Public Class ProtocolJobsTests
     End Sub
 
     <Fact>
+    Public Sub HttpServerKeepsTheConnectionForTheNextRequest()
+        ' Keep-Alive: curl asks twice on one connection (num_connects 1, then 0)
+        WithHttpServer(
+            Sub(sUrl)
+                Assert.Equal("<p>index</p>|200|1<p>page</p>|200|0", Curl("-w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/sub/page.html"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub HttpServerErrorReplyReachesTheHttpClient()
         ' HttpWebRequest (under Mono) reads a reply only when its header ends with the empty line
         WithHttpServer(
@@ -618,6 +627,52 @@ Public Class ProtocolJobsTests
                         Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
                         Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Error, o.eStat)
                         Assert.StartsWith("Error: 535", o.sStatus)
+                    Finally
+                        o.oSmtp.Dispose()
+                    End Try
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SmtpSenderAfterARefusedConnectLeavesTheSlot()
+        ' the next sender gets the same pool slot and runs its dialogue alone
+        Dim sPort As String = Nothing
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
+            UiThread.Run(
+                Sub()
+                    InitPool()
+                    Dim oRefused As New cSmtpResult, o As New cSmtpResult
+                    Try
+                        Assert.True(oRefused.oSmtp.SendEmail("from@test.local", "to@test.local", "127.0.0.1:" & cChildProgram.FreePort(), "", "", "Refused", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf oRefused.Done, 10000), oRefused.sStatus)
+                        Assert.Contains("10061", oRefused.sStatus)
+                        Assert.True(o.oSmtp.SendEmail("from@test.local", "to@test.local", "127.0.0.1:" & sPort, "", "", "Second", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
+                        Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Email_was_sent_successful, o.eStat)
+                        Assert.True(oPeer.WaitOut("Subject: Second"), oPeer.Output)
+                    Finally
+                        oRefused.oSmtp.Dispose()
+                        o.oSmtp.Dispose()
+                    End Try
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SmtpSenderEndsTheSessionOnAnErrorReply()
+        ' a refused recipient (550) ends the session and its connection
+        Dim sPort As String = Nothing
+        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
+            UiThread.Run(
+                Sub()
+                    InitPool()
+                    Dim o As New cSmtpResult
+                    Try
+                        Assert.True(o.oSmtp.SendEmail("from@test.local", "refused@test.local", "127.0.0.1:" & sPort, "", "", "Refused", "Body"))
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
+                        Assert.StartsWith("Error: 550", o.sStatus)
+                        Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
                     Finally
                         o.oSmtp.Dispose()
                     End Try
