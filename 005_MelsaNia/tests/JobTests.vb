@@ -35,6 +35,10 @@ Public Class JobTests
         End Get
     End Property
 
+    Private Shared Function HostLines(ByVal iPort As Integer) As String()
+        Return {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"}
+    End Function
+
     ''' <summary>
     ''' The program started once (as Sub Main does), the command line given and the test host table loaded:
     ''' its evHostTabReady runs cApp's last start stage again, which opens the window the command line chooses.
@@ -51,7 +55,7 @@ Public Class JobTests
         HelpWindow.Hide()
         AccVb_CmdLineArgs.sList = sCmdLine
         Dim sHostTab As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_hosts.txt")
-        IO.File.WriteAllLines(sHostTab, {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"})
+        IO.File.WriteAllLines(sHostTab, HostLines(iPort))
         TelveRen.HostTab.Check(sHostTab, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", "23", "")
         Assert.True(UiThread.WaitFor(Function() If(Len(sCmdLine), CType(JobWindow, Form), HelpWindow).Visible, 10000))
     End Sub
@@ -85,6 +89,28 @@ Public Class JobTests
             ' one job item a line
             Assert.Contains(vbLf & "    so=Object" & vbLf, sInfo)
         End Using
+    End Sub
+
+    ' the program started as a user starts it: a comma in the job text stays in its item
+    <Fact>
+    Public Sub Alarm_CommaInJobText_StaysInItsItem()
+        Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+        Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_" & Guid.NewGuid.ToString("N")) & IO.Path.DirectorySeparatorChar
+        ' a copy of the program with the test host table
+        For Each sFile As String In IO.Directory.GetFiles(sBase, "*.dll").Concat({sBase & "MelsaNia.exe"}).Concat(IO.Directory.GetFiles(sBase & "Acc", "*", IO.SearchOption.AllDirectories))
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sDir & sFile.Substring(sBase.Length)))
+            IO.File.Copy(sFile, sDir & sFile.Substring(sBase.Length))
+        Next
+        IO.Directory.CreateDirectory(sDir & "Network")
+        IO.File.WriteAllLines(sDir & "Network/hosts.txt", HostLines(10133))
+        Using oVa1 = Peer("127.0.5.2", 10133), oVa2 = Peer("127.0.5.3", 10133),
+              oProgram As New cChildProgram(sDir & "MelsaNia.exe", """alarm=Einbruch;msg=Hallo, bitte Tor 1 pruefen;so=Lager;bq=Tor1;va=VA1""")
+            Assert.True(oVa1.WaitOut("cmd=logout", 20000), oVa1.Output & oProgram.Output)
+            Assert.Contains("cmd=msg" & vbTab & "msg=Hallo, bitte Tor 1 pruefen" & vbTab, oVa1.Output)
+            Assert.Equal("call,msg,close connection,select so,select bq,open connection,logout", Cmds(oVa1))
+            Assert.DoesNotContain("<--", oVa2.Output)
+        End Using
+        IO.Directory.Delete(sDir, True)
     End Sub
 
     <Fact>

@@ -341,15 +341,19 @@ Partial Public Module AccVbLib
     End Property
 
     ''' <summary>
-    ''' The process arguments joined by the separator given to AccVb_Init; the value of an item is the text after its first "=".
+    ''' The process arguments, an item each; within an argument the separator given to AccVb_Init starts another item
+    ''' only before "key=", so that a value keeps its separators. The value of an item is the text after its first "=".
     ''' </summary>
     Public ReadOnly Property AccVb_CmdLineArgs() As cStringList
         Get
             If m_oCmdLineArgs Is Nothing Then
                 Dim asArgs() As String = Environment.GetCommandLineArgs()
-                Dim sList As String = ""
-                If asArgs.Length > 1 Then sList = String.Join(m_sCmdLineSeparator, asArgs, 1, asArgs.Length - 1)
-                m_oCmdLineArgs = New cStringList(sList, m_sCmdLineSeparator, "=")
+                m_oCmdLineArgs = New cStringList("", m_sCmdLineSeparator, "=")
+                For i As Integer = 1 To asArgs.Length - 1
+                    For Each sItem As String In Regex.Split(asArgs(i), Regex.Escape(m_sCmdLineSeparator) & "(?=\w+=)")
+                        m_oCmdLineArgs.AddItem(sItem)
+                    Next
+                Next
             End If
             Return m_oCmdLineArgs
         End Get
