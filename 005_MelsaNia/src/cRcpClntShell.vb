@@ -116,9 +116,9 @@ Inherits cRcpClntNplBase
 
     Public Sub Disconnect()
         TcpDisconnect()
-        ' This keeps a finished task reported as successful after the logout reply disconnects.
-        ' Every other state ends as idle.
-        If m_eRcpStat <> eRcpStat.RS_task_finished_successful Then
+        ' A finished task stays reported as successful and a cancelled one as cancelled, so the
+        ' line is not dialled again. Every other state ends as idle.
+        If m_eRcpStat <> eRcpStat.RS_task_finished_successful AndAlso m_eRcpStat <> eRcpStat.RS_another_PC_was_selected Then
             SetStatus(eRcpStat.RS_idle)
         End If
     End Sub

@@ -187,6 +187,26 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' a line cancelled before it is connected (another workstation was first) is not dialled
+    <Fact>
+    Public Sub VaLine_CancelledBeforeConnected_NotDialled()
+        Using oVa1 = Peer("127.0.5.2", 10135)
+            UiThread.Run(Sub()
+                             LoadHosts("", 10135)
+                             Dim oLine As New ctlVaLine
+                             oLine.Init(1, New AccVbLib.cStringList("alarm=Title;msg=Text", ";", "="))
+                             oLine.CancelTask()
+                             Try
+                                 Assert.False(UiThread.WaitFor(Function() oVa1.Has("<--"), 2000), oVa1.Output)
+                                 Assert.Equal("another PC was selected", oLine.tbStatus.Text)
+                             Finally
+                                 oLine.Dispose()
+                                 HelpWindow.Hide()
+                             End Try
+                         End Sub)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Help_UsageTextHasItsLines()
         UiThread.Run(Sub()
