@@ -337,11 +337,17 @@ Inherits cRcpClntNplBase
     End Sub
 
     Private Sub EventhandlerRcpDisconnect(ByVal eReason As DISCONNECTREASON, ByRef sReason As String)
+        ' A connection that ends while the task is pending fails the line as a hung-up call does.
+        ' Idle, finished, cancelled and failed lines are left as they are.
+        Select Case m_eRcpStat
+            Case eRcpStat.RS_connect_TCP To eRcpStat.RS_call_sent, eRcpStat.RS_set_window_pos To eRcpStat.RS_establish_live_connection
+                SetStatus(eRcpStat.RS_call_terminated, "Verbindung wurde beendet: " & sReason)
+        End Select
     End Sub
 
     ' ------------- Privat methods -------------
 
-    Private Sub SetStatus(ByVal eNewStat As eRcpStat)
+    Private Sub SetStatus(ByVal eNewStat As eRcpStat, Optional ByVal sCmt As String = "Anruf wurde aufgelegt")
         ' Static, so the colour persists across calls. RS_idle and the states not listed below
         ' keep the previous colour.
         Static col As Drawing.Color = Drawing.Color.Gray
@@ -387,7 +393,7 @@ Inherits cRcpClntNplBase
                 RaiseEvent evNewStatus(GetStatusTxt, col)
                 RaiseEvent evTaskFailed()
             Case eRcpStat.RS_call_terminated
-                RaiseEvent evNewComment("Anruf wurde aufgelegt")
+                RaiseEvent evNewComment(sCmt)
                 col = Drawing.Color.Magenta
                 RaiseEvent evNewStatus(GetStatusTxt, col)
                 RaiseEvent evTaskFailed()

@@ -160,6 +160,29 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' VA1 ends (killed) while its call is pending, VA2 rejects: VA1's line fails, so the job is tried again
+    <Fact>
+    Public Sub Alarm_ConnectionEndsWhileCallPending_LineFails_Retried()
+        Dim oVa1 As cChildProgram = Peer("127.0.5.2", 10132, "delay=60")
+        Using oVa2 = Peer("127.0.5.3", 10132, "reject")
+            Dim sInfo As String = ""
+            Try
+                RunJob("alarm=Title;so=Object;bq=Source;retries=1", 10132,
+                       Function()
+                           If oVa1 IsNot Nothing AndAlso oVa1.Has("<-- cmd=call") Then
+                               oVa1.Dispose()
+                               oVa1 = Nothing
+                           End If
+                           sInfo = JobWindow.rtbInfo.Text
+                           Return Cmds(oVa2) = "call,call"
+                       End Function)
+            Finally
+                If oVa1 IsNot Nothing Then oVa1.Dispose()
+            End Try
+            Assert.Contains("Auftragsbearbeitung an VA1 gescheitert: Verbindung wurde beendet", sInfo)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Alarm_NeverAccepted_AbortedByTimeout()
         Using oVa1 = Peer("127.0.5.2", 10127, "delay=60"), oVa2 = Peer("127.0.5.3", 10127, "delay=60")
