@@ -127,7 +127,8 @@ Inherits cRcpClntNplBase
         If m_eRcpStat = eRcpStat.RS_call_sent Then
             SendCmd("cancel call", eRcpStat.RS_another_PC_was_selected)
         ElseIf m_eRcpStat >= eRcpStat.RS_authenticate And m_eRcpStat < eRcpStat.RS_another_PC_was_selected Then
-            SendCmd("logout", eRcpStat.RS_another_PC_was_selected)
+            SetStatus(eRcpStat.RS_another_PC_was_selected)
+            RcpLogout()
         Else
             SetStatus(eRcpStat.RS_another_PC_was_selected)
             Disconnect()
@@ -170,10 +171,10 @@ Inherits cRcpClntNplBase
                         ErrorHandler("", "'rsp=call accepted' without 'cmd=call'")
                     End If
                 Case "call canceled"
-                    ' A cancelled call still needs a logout. The status stays
-                    ' RS_another_PC_was_selected so that "logout ok" is accepted afterwards.
+                    ' A cancelled call still needs a logout, after which the base closes the
+                    ' connection. The status stays RS_another_PC_was_selected.
                     If m_eRcpStat = eRcpStat.RS_another_PC_was_selected Then
-                        SendCmd("logout", eRcpStat.RS_another_PC_was_selected)
+                        RcpLogout()
                     Else
                         ErrorHandler("", "'rsp=call canceled' without 'cmd=cancel call'")
                     End If
@@ -676,10 +677,10 @@ Inherits cRcpClntNplBase
             If m_oTask.ExistValue("selectcam") Then
                 SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection)
             End If
-            ' Success is set before logout is sent so that "logout ok" passes its state check and
-            ' Disconnect keeps this final status.
+            ' Success is set before the logout, so the close that follows it keeps this final
+            ' status.
             SetStatus(eRcpStat.RS_task_finished_successful)
-            SendCmd("logout")
+            RcpLogout()
         End If
     End Sub
 

@@ -76,13 +76,13 @@ Public Class JobTests
 
     <Fact>
     Public Sub Alarm_FirstAcceptingWorkstationDoesTheJob_TheOtherGetsCancelCall()
-        ' VA1 accepts after a second, when VA2 has the call too
+        ' VA1 accepts after a second, when VA2 has the call too; each connection closes after its logout
         Using oVa1 = Peer("127.0.5.2", 10121, "delay=1"), oVa2 = Peer("127.0.5.3", 10121, "delay=60")
             Dim sInfo As String = ""
             RunJob("alarm=Title;msg=Text;so=Object;od=Data;bq=Source;time=now;x=10", 10121,
                    Function()
                        sInfo = JobWindow.rtbInfo.Text
-                       Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Output.Contains("cmd=logout") AndAlso oVa2.Output.Contains("cmd=logout")
+                       Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Has("connection closed") AndAlso oVa2.Has("connection closed")
                    End Function)
             Assert.Equal("call,windowpos,msg,close connection,select so,set od,select bq,alarm,open connection,logout", Cmds(oVa1))
             Assert.Equal("call,cancel call,logout", Cmds(oVa2))
