@@ -7,8 +7,9 @@ Partial Friend Class frmMain
 
     Public Sub Msg(ByVal sMsg As String)
         With rtbMsg
-            ' Appends with no separator, so callers must supply their own line breaks. The text
-            ' grows for the life of the window.
+            ' Each message starts on a line of its own (LF, as in the help text, for Mono). The
+            ' text grows for the life of the window.
+            If Len(.Text) Then .Text = .Text & vbLf
             .Text = .Text & sMsg
         End With
     End Sub

@@ -242,6 +242,21 @@ Public Class JobTests
                      End Sub)
     End Sub
 
+    <Fact>
+    Public Sub Help_MessagesOnLinesOfTheirOwn()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10134)
+                         Try
+                             HelpWindow.rtbMsg.Text = ""
+                             AccVb_Msg(Nothing, MSGLEVEL.MSG_LEVEL_ERRORS, "HostTab", "Eins")
+                             AccVb_Msg(Nothing, MSGLEVEL.MSG_LEVEL_ERRORS, "HostTab", "Zwei")
+                             Assert.Equal(2, HelpWindow.rtbMsg.Lines.Count(Function(s) s.StartsWith(AccVb_AppComponent & " - ")))
+                         Finally
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
     ' the support text (the help window's logo): its placeholders filled, the application name with its Ü
     <Fact>
     Public Sub Support_TextWithPlaceholdersFilled()
