@@ -66,7 +66,16 @@ Module Common
             sSpecialLinks = AccVbLib.AccVb_NormalizeLineEndingsToLf(sSpecialLinks, True)
             sSpecialLinks = Replace(sSpecialLinks, vbLf, "\par ")
 
-            sRtf = Replace(sRtf, "<appname>", String.Concat(AccVbLib.AccVb_GetAppName.Select(Function(c) If(AscW(c) > 127, "\u" & AscW(c) & "?", CStr(c)))))
+            ' Characters beyond ASCII go into the RTF as \uN? escapes.
+            Dim sAppName As String = ""
+            For Each c As Char In AccVbLib.AccVb_GetAppName
+                If AscW(c) > 127 Then
+                    sAppName &= "\u" & AscW(c) & "?"
+                Else
+                    sAppName &= c
+                End If
+            Next
+            sRtf = Replace(sRtf, "<appname>", sAppName)
             ' The caller's text goes into the RTF as it is, so it must already be valid RTF.
             sRtf = Replace(sRtf, "<specialdocs>", sSpecialLinks)
             sRtf = Replace(sRtf, "<link_ebuesdocu>", "http://www.product.example/docu")

@@ -267,9 +267,18 @@ Friend Class frmCmdCtrl
 		
 		' Before any acceptance a failure counts as the job's once no line can accept any more
 		' (rejected, hung up, no workstation, or left out by va/ae).
-		If m_eStat = CISTATE.CISTATE_DISPATCH AndAlso m_bExecuteAtOnlyOneVA AndAlso m_lstVaLine.TrueForAll(Function(o) Len(o.tbName.Text) = 0 OrElse o.pbStatus.BackColor = System.Drawing.Color.Black OrElse o.pbStatus.BackColor = System.Drawing.Color.Magenta OrElse o.pbStatus.BackColor = System.Drawing.Color.White) Then
-			m_eStat = CISTATE.CISTATE_BUSY
-			m_lSelectedInstance = iInstance
+		If m_eStat = CISTATE.CISTATE_DISPATCH AndAlso m_bExecuteAtOnlyOneVA Then
+			Dim bAllFailed As Boolean = True
+			For i As Integer = 0 To m_lstVaLine.Count - 1
+				If Len(m_lstVaLine(i).tbName.Text) AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Black AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.Magenta AndAlso m_lstVaLine(i).pbStatus.BackColor <> System.Drawing.Color.White Then
+					bAllFailed = False
+					Exit For
+				End If
+			Next
+			If bAllFailed Then
+				m_eStat = CISTATE.CISTATE_BUSY
+				m_lSelectedInstance = iInstance
+			End If
 		End If
 		
 		If m_eStat = CISTATE.CISTATE_BUSY Then
