@@ -116,9 +116,9 @@ Inherits cRcpClntNplBase
 
     Public Sub Disconnect()
         TcpDisconnect()
-        ' This keeps a finished task reported as successful after the logout reply disconnects.
-        ' Every other state ends as idle.
-        If m_eRcpStat <> eRcpStat.RS_task_finished_successful Then
+        ' A finished task stays reported as successful and a cancelled one as cancelled, so the
+        ' line is not dialled again. Every other state ends as idle.
+        If m_eRcpStat <> eRcpStat.RS_task_finished_successful AndAlso m_eRcpStat <> eRcpStat.RS_another_PC_was_selected Then
             SetStatus(eRcpStat.RS_idle)
         End If
     End Sub
@@ -127,7 +127,8 @@ Inherits cRcpClntNplBase
         If m_eRcpStat = eRcpStat.RS_call_sent Then
             SendCmd("cancel call", eRcpStat.RS_another_PC_was_selected)
         ElseIf m_eRcpStat >= eRcpStat.RS_authenticate And m_eRcpStat < eRcpStat.RS_another_PC_was_selected Then
-            SendCmd("logout", eRcpStat.RS_another_PC_was_selected)
+            SetStatus(eRcpStat.RS_another_PC_was_selected)
+            RcpLogout()
         Else
             SetStatus(eRcpStat.RS_another_PC_was_selected)
             Disconnect()
@@ -170,10 +171,10 @@ Inherits cRcpClntNplBase
                         ErrorHandler("", "'rsp=call accepted' without 'cmd=call'")
                     End If
                 Case "call canceled"
-                    ' A cancelled call still needs a logout. The status stays
-                    ' RS_another_PC_was_selected so that "logout ok" is accepted afterwards.
+                    ' A cancelled call still needs a logout, after which the base closes the
+                    ' connection. The status stays RS_another_PC_was_selected.
                     If m_eRcpStat = eRcpStat.RS_another_PC_was_selected Then
-                        SendCmd("logout", eRcpStat.RS_another_PC_was_selected)
+                        RcpLogout()
                     Else
                         ErrorHandler("", "'rsp=call canceled' without 'cmd=cancel call'")
                     End If
@@ -337,11 +338,17 @@ Inherits cRcpClntNplBase
     End Sub
 
     Private Sub EventhandlerRcpDisconnect(ByVal eReason As DISCONNECTREASON, ByRef sReason As String)
+        ' A connection that ends while the task is pending fails the line as a hung-up call does.
+        ' Idle, finished, cancelled and failed lines are left as they are.
+        Select Case m_eRcpStat
+            Case eRcpStat.RS_connect_TCP To eRcpStat.RS_call_sent, eRcpStat.RS_set_window_pos To eRcpStat.RS_establish_live_connection
+                SetStatus(eRcpStat.RS_call_terminated, "Verbindung wurde beendet: " & sReason)
+        End Select
     End Sub
 
     ' ------------- Privat methods -------------
 
-    Private Sub SetStatus(ByVal eNewStat As eRcpStat)
+    Private Sub SetStatus(ByVal eNewStat As eRcpStat, Optional ByVal sCmt As String = "Anruf wurde aufgelegt")
         ' Static, so the colour persists across calls. RS_idle and the states not listed below
         ' keep the previous colour.
         Static col As Drawing.Color = Drawing.Color.Gray
@@ -387,7 +394,7 @@ Inherits cRcpClntNplBase
                 RaiseEvent evNewStatus(GetStatusTxt, col)
                 RaiseEvent evTaskFailed()
             Case eRcpStat.RS_call_terminated
-                RaiseEvent evNewComment("Anruf wurde aufgelegt")
+                RaiseEvent evNewComment(sCmt)
                 col = Drawing.Color.Magenta
                 RaiseEvent evNewStatus(GetStatusTxt, col)
                 RaiseEvent evTaskFailed()
@@ -670,10 +677,10 @@ Inherits cRcpClntNplBase
             If m_oTask.ExistValue("selectcam") Then
                 SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection)
             End If
-            ' Success is set before logout is sent so that "logout ok" passes its state check and
-            ' Disconnect keeps this final status.
+            ' Success is set before the logout, so the close that follows it keeps this final
+            ' status.
             SetStatus(eRcpStat.RS_task_finished_successful)
-            SendCmd("logout")
+            RcpLogout()
         End If
     End Sub
 

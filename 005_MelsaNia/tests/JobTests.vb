@@ -35,6 +35,10 @@ Public Class JobTests
         End Get
     End Property
 
+    Private Shared Function HostLines(ByVal iPort As Integer) As String()
+        Return {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"}
+    End Function
+
     ''' <summary>
     ''' The program started once (as Sub Main does), the command line given and the test host table loaded:
     ''' its evHostTabReady runs cApp's last start stage again, which opens the window the command line chooses.
@@ -51,7 +55,7 @@ Public Class JobTests
         HelpWindow.Hide()
         AccVb_CmdLineArgs.sList = sCmdLine
         Dim sHostTab As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_hosts.txt")
-        IO.File.WriteAllLines(sHostTab, {"KI1;127.0.0.1;KI;;", "VA1;127.0.5.2;VA;" & iPort & ";", "VA2;127.0.5.3;VA,AE;" & iPort & ";"})
+        IO.File.WriteAllLines(sHostTab, HostLines(iPort))
         TelveRen.HostTab.Check(sHostTab, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", "23", "")
         Assert.True(UiThread.WaitFor(Function() If(Len(sCmdLine), CType(JobWindow, Form), HelpWindow).Visible, 10000))
     End Sub
@@ -72,19 +76,41 @@ Public Class JobTests
 
     <Fact>
     Public Sub Alarm_FirstAcceptingWorkstationDoesTheJob_TheOtherGetsCancelCall()
-        ' VA1 accepts after a second, when VA2 has the call too
+        ' VA1 accepts after a second, when VA2 has the call too; each connection closes after its logout
         Using oVa1 = Peer("127.0.5.2", 10121, "delay=1"), oVa2 = Peer("127.0.5.3", 10121, "delay=60")
             Dim sInfo As String = ""
             RunJob("alarm=Title;msg=Text;so=Object;od=Data;bq=Source;time=now;x=10", 10121,
                    Function()
                        sInfo = JobWindow.rtbInfo.Text
-                       Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Output.Contains("cmd=logout") AndAlso oVa2.Output.Contains("cmd=logout")
+                       Return sInfo.Contains("vollständig ausgeführt von VA1") AndAlso oVa1.Has("connection closed") AndAlso oVa2.Has("connection closed")
                    End Function)
             Assert.Equal("call,windowpos,msg,close connection,select so,set od,select bq,alarm,open connection,logout", Cmds(oVa1))
             Assert.Equal("call,cancel call,logout", Cmds(oVa2))
             ' one job item a line
             Assert.Contains(vbLf & "    so=Object" & vbLf, sInfo)
         End Using
+    End Sub
+
+    ' the program started as a user starts it: a comma in the job text stays in its item
+    <Fact>
+    Public Sub Alarm_CommaInJobText_StaysInItsItem()
+        Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+        Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "JobTests_" & Guid.NewGuid.ToString("N")) & IO.Path.DirectorySeparatorChar
+        ' a copy of the program with the test host table
+        For Each sFile As String In IO.Directory.GetFiles(sBase, "*.dll").Concat({sBase & "MelsaNia.exe"}).Concat(IO.Directory.GetFiles(sBase & "Acc", "*", IO.SearchOption.AllDirectories))
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sDir & sFile.Substring(sBase.Length)))
+            IO.File.Copy(sFile, sDir & sFile.Substring(sBase.Length))
+        Next
+        IO.Directory.CreateDirectory(sDir & "Network")
+        IO.File.WriteAllLines(sDir & "Network/hosts.txt", HostLines(10133))
+        Using oVa1 = Peer("127.0.5.2", 10133), oVa2 = Peer("127.0.5.3", 10133),
+              oProgram As New cChildProgram(sDir & "MelsaNia.exe", """alarm=Einbruch;msg=Hallo, bitte Tor 1 pruefen;so=Lager;bq=Tor1;va=VA1""")
+            Assert.True(oVa1.WaitOut("cmd=logout", 20000), oVa1.Output & oProgram.Output)
+            Assert.Contains("cmd=msg" & vbTab & "msg=Hallo, bitte Tor 1 pruefen" & vbTab, oVa1.Output)
+            Assert.Equal("call,msg,close connection,select so,select bq,open connection,logout", Cmds(oVa1))
+            Assert.DoesNotContain("<--", oVa2.Output)
+        End Using
+        IO.Directory.Delete(sDir, True)
     End Sub
 
     <Fact>
@@ -134,6 +160,29 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' VA1 ends (killed) while its call is pending, VA2 rejects: VA1's line fails, so the job is tried again
+    <Fact>
+    Public Sub Alarm_ConnectionEndsWhileCallPending_LineFails_Retried()
+        Dim oVa1 As cChildProgram = Peer("127.0.5.2", 10132, "delay=60")
+        Using oVa2 = Peer("127.0.5.3", 10132, "reject")
+            Dim sInfo As String = ""
+            Try
+                RunJob("alarm=Title;so=Object;bq=Source;retries=1", 10132,
+                       Function()
+                           If oVa1 IsNot Nothing AndAlso oVa1.Has("<-- cmd=call") Then
+                               oVa1.Dispose()
+                               oVa1 = Nothing
+                           End If
+                           sInfo = JobWindow.rtbInfo.Text
+                           Return Cmds(oVa2) = "call,call"
+                       End Function)
+            Finally
+                If oVa1 IsNot Nothing Then oVa1.Dispose()
+            End Try
+            Assert.Contains("Auftragsbearbeitung an VA1 gescheitert: Verbindung wurde beendet", sInfo)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Alarm_NeverAccepted_AbortedByTimeout()
         Using oVa1 = Peer("127.0.5.2", 10127, "delay=60"), oVa2 = Peer("127.0.5.3", 10127, "delay=60")
@@ -161,12 +210,47 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' a line cancelled before it is connected (another workstation was first) is not dialled
+    <Fact>
+    Public Sub VaLine_CancelledBeforeConnected_NotDialled()
+        Using oVa1 = Peer("127.0.5.2", 10135)
+            UiThread.Run(Sub()
+                             LoadHosts("", 10135)
+                             Dim oLine As New ctlVaLine
+                             oLine.Init(1, New AccVbLib.cStringList("alarm=Title;msg=Text", ";", "="))
+                             oLine.CancelTask()
+                             Try
+                                 Assert.False(UiThread.WaitFor(Function() oVa1.Has("<--"), 2000), oVa1.Output)
+                                 Assert.Equal("another PC was selected", oLine.tbStatus.Text)
+                             Finally
+                                 oLine.Dispose()
+                                 HelpWindow.Hide()
+                             End Try
+                         End Sub)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Help_UsageTextHasItsLines()
         UiThread.Run(Sub()
                          LoadHosts("", 10129)
                          Try
                              Assert.Contains("Weitere mögliche Parameter:", HelpWindow.rtbInfo.Lines)
+                         Finally
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Help_MessagesOnLinesOfTheirOwn()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10134)
+                         Try
+                             HelpWindow.rtbMsg.Text = ""
+                             AccVb_Msg(Nothing, MSGLEVEL.MSG_LEVEL_ERRORS, "HostTab", "Eins")
+                             AccVb_Msg(Nothing, MSGLEVEL.MSG_LEVEL_ERRORS, "HostTab", "Zwei")
+                             Assert.Equal(2, HelpWindow.rtbMsg.Lines.Count(Function(s) s.StartsWith(AccVb_AppComponent & " - ")))
                          Finally
                              HelpWindow.Hide()
                          End Try
