@@ -28,8 +28,9 @@ Public Class GarvoTiaTests
                          AddUser("anna", "geheim1", "Service", "#1#", "#2#")
                          ' auto-login from the command line (first LAUM_Login only); a failure would show the modal dialog
                          AccVb_CmdLineArgs.sList = "usr=anna,pwd=geheim1"
+                         Dim frmLogin As Form = Garvo("f_oLogin")
                          Dim oGuard As New Timer With {.Interval = 500}
-                         AddHandler oGuard.Tick, Sub() If f_oLogin.Visible Then f_oLogin.Hide()
+                         AddHandler oGuard.Tick, Sub() If frmLogin.Visible Then frmLogin.Hide()
                          oGuard.Start()
                          LAUM_Login()
                          oGuard.Dispose()
@@ -44,13 +45,13 @@ Public Class GarvoTiaTests
                          Assert.False(LAUM_IsUsrLoggedIn)
                          Assert.Equal("anna", LAUM_LastUsrName)
 
-                         f_oLogin.ResetAnmeldeversuche()
-                         f_oLogin.tbUsername.Text = "anna"
-                         f_oLogin.tbPassword.Text = "falsch"
-                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(f_oLogin.Login()))
+                         Member(frmLogin, "ResetAnmeldeversuche")
+                         Member(frmLogin, "tbUsername").Text = "anna"
+                         Member(frmLogin, "tbPassword").Text = "falsch"
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(Member(frmLogin, "Login")))
                          Assert.Contains(lsMsgs, Function(s) s.Contains("Sie haben noch 2 Versuche frei."))
-                         f_oLogin.tbPassword.Text = "geheim1"
-                         Assert.True(f_oLogin.Login())
+                         Member(frmLogin, "tbPassword").Text = "geheim1"
+                         Assert.True(Member(frmLogin, "Login"))
                          Assert.True(LAUM_IsUsrLoggedIn)
                      End Sub)
     End Sub
@@ -62,15 +63,15 @@ Public Class GarvoTiaTests
                          SetLicence("#1#", "#2#", "#3#")
                          AddUser("bert", "geheim2", "Buero", "#1#")
                          Assert.True(Login("bert", "geheim2"))
-                         Dim frm As frmChaPwd = f_oChaPwd
+                         Dim frm As Form = Garvo("f_oChaPwd")
                          Dim Apply = Function(sOld As String, sNew As String, sRpt As String) As String
                                          LAUM_ChangePwd()
                                          ' activation comes from the window manager; none runs in Xvfb
                                          GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
-                                         frm.tbPwdOld.Text = sOld
-                                         frm.tbPwdNew.Text = sNew
-                                         frm.tbPwdRpt.Text = sRpt
-                                         Return String.Join("|", Answering(DialogResult.OK, Sub() frm.cbApply.PerformClick()))
+                                         Member(frm, "tbPwdOld").Text = sOld
+                                         Member(frm, "tbPwdNew").Text = sNew
+                                         Member(frm, "tbPwdRpt").Text = sRpt
+                                         Return String.Join("|", Answering(DialogResult.OK, Sub() Member(frm, "cbApply").PerformClick()))
                                      End Function
                          Assert.Contains("Passwortänderung verweigert", Apply("falsch", "neues12", "neues12"))
                          Assert.Contains("zu kurz", Apply("geheim2", "kurz", "kurz"))
@@ -92,19 +93,19 @@ Public Class GarvoTiaTests
                          Assert.True(LAUM_IsUsrOptEnabledIdx(2))
                          Assert.False(LAUM_IsUsrOptEnabledIdx(1))
 
-                         Dim frm As frmUsrMgr = f_oUsrMgr
+                         Dim frm As Form = Garvo("f_oUsrMgr")
                          LAUM_ShowUsrMgr()
-                         frm.tbNewUsrAccount.Text = "emil"
-                         frm.cbAddUsrAccount.PerformClick()
+                         Member(frm, "tbNewUsrAccount").Text = "emil"
+                         Member(frm, "cbAddUsrAccount").PerformClick()
                          Assert.Contains("emil", LAUM_GetUsrList())
-                         frm.lbUsrClasses.SelectedItem = "Technik"
-                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrClass.PerformClick())
+                         Member(frm, "lbUsrClasses").SelectedItem = "Technik"
+                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrClass").PerformClick())
                          Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
-                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrAccount.PerformClick())
+                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick())
                          Assert.DoesNotContain("emil", LAUM_GetUsrList())
                          Assert.False(IO.Directory.Exists(m_sUsrData & "emil"))
 
-                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() frm.cbQuit.PerformClick())
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Member(frm, "cbQuit").PerformClick())
                          Assert.Contains(lsMsgs, Function(s) s.Contains("Die Benutzerklasse 'Technik' für Benutzer 'dora' wurde gelöscht."))
                          Assert.True(frm.Visible)
                          frm.Hide()
@@ -146,11 +147,12 @@ Public Class GarvoTiaTests
                          Assert.Contains("opt=#2# (Exportieren)" & vbCrLf, sInfo)
                          Assert.Contains("hdsn=" & vbCrLf, sInfo)
                          Assert.DoesNotContain("usrmgrkey", sInfo)
+                         Dim frm As Form = Garvo("f_oRegInfo")
                          LAUM_ShowRegInfo()
-                         Assert.True(f_oRegInfo.Visible)
-                         Assert.Equal(sInfo, f_oRegInfo.tbRegInfo.Text)
-                         f_oRegInfo.cbClose.PerformClick()
-                         Assert.False(f_oRegInfo.Visible)
+                         Assert.True(frm.Visible)
+                         Assert.Equal(sInfo, Member(frm, "tbRegInfo").Text)
+                         Member(frm, "cbClose").PerformClick()
+                         Assert.False(frm.Visible)
 
                          Assert.Equal("NO", LAUM_GetParamValue("expiration"))
                          Assert.Equal("opt=#2#", LAUM_LicOpts)

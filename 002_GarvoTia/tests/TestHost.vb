@@ -1,6 +1,7 @@
 ' The host's part for the tests: starts AccVbLib and GarvoTia once per process as a program does, sets up
 ' accounts in the user manager, answers message windows. No licence key is made: the jobs behind the
-' licence check get the parameters of an accepted key put in place by SetLicence.
+' licence check get the parameters of an accepted key put in place by SetLicence. GarvoTia's own members, which
+' a host does not see (Friend), are reached by reflection (Garvo, Member).
 Imports System.Reflection
 Imports AccVbLib
 Imports AccVbLib.AccVbLib
@@ -26,6 +27,24 @@ Friend Module TestHost
     Private Class StopHostException
         Inherits Exception
     End Class
+
+    Private Const ANY_MEMBER As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or
+                                                BindingFlags.InvokeMethod Or BindingFlags.GetField Or BindingFlags.GetProperty
+
+    ''' <summary>
+    ''' Field, property or method sName of o (a Type: its shared one), called with aoArgs; ByRef arguments come back in aoArgs.
+    ''' </summary>
+    Friend Function Member(ByVal o As Object, ByVal sName As String, ByVal ParamArray aoArgs() As Object) As Object
+        Dim t As Type = If(TypeOf o Is Type, DirectCast(o, Type), o.GetType())
+        Return t.InvokeMember(sName, ANY_MEMBER, Nothing, If(TypeOf o Is Type, Nothing, o), aoArgs)
+    End Function
+
+    ''' <summary>
+    ''' Member sName of the module GarvoTia (f_oLogin, f_RegistrationOK, ...).
+    ''' </summary>
+    Friend Function Garvo(ByVal sName As String, ByVal ParamArray aoArgs() As Object) As Object
+        Return Member(GetType(Global.GarvoTia.GarvoTia), sName, aoArgs)
+    End Function
 
     ''' <summary>
     ''' Starts library and GarvoTia (on the UI thread) as a host does; an options language file names the options
@@ -70,16 +89,18 @@ Friend Module TestHost
     ''' </summary>
     Friend Sub SetLicence(ByVal ParamArray asOpts() As String)
         Dim sOpts As String = String.Join(vbCrLf, asOpts.Select(Function(s) "opt=" & s))
-        Dim abOpts(0) As Boolean
-        f_oRegistration.LicenceKey.sList = "application=" & AccVb_AppFamily & vbCrLf & "keyversion=001" & vbCrLf & "supportid=SID_test" & vbCrLf &
-                                           "usrmgrkey=" & USRMGRKEY & vbCrLf & "expiration=NO" & vbCrLf & sOpts & vbCrLf
-        f_oRegistration.Options.sList = sOpts
+        Dim aoArgs() As Object = {"", New Boolean(0) {}}
+        Dim frm As Form = Garvo("f_oRegistration")
+        Member(frm, "LicenceKey").sList = "application=" & AccVb_AppFamily & vbCrLf & "keyversion=001" & vbCrLf & "supportid=SID_test" & vbCrLf &
+                                          "usrmgrkey=" & USRMGRKEY & vbCrLf & "expiration=NO" & vbCrLf & sOpts & vbCrLf
+        Member(frm, "Options").sList = sOpts
         For Each s As String In asOpts
-            f_AddOpt2IdxArray(s, abOpts)
+            aoArgs(0) = s
+            Garvo("f_AddOpt2IdxArray", aoArgs)
         Next
-        GetType(frmRegistration).GetField("m_abLicOpts", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f_oRegistration, abOpts)
-        f_RegistrationOK()
-        f_oRegInfo.RegInfoUpdate()
+        frm.GetType().GetField("m_abLicOpts", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(frm, aoArgs(1))
+        Garvo("f_RegistrationOK")
+        Member(Garvo("f_oRegInfo"), "RegInfoUpdate")
     End Sub
 
     ''' <summary>
@@ -87,18 +108,19 @@ Friend Module TestHost
     ''' asOpts checked, password; then closes the user manager.
     ''' </summary>
     Friend Sub AddUser(ByVal sUsr As String, ByVal sPwd As String, ByVal sClass As String, ByVal ParamArray asOpts() As String)
-        Dim frm As frmUsrMgr = f_oUsrMgr
+        Dim frm As Form = Garvo("f_oUsrMgr")
+        Dim clbOptions As CheckedListBox = Member(frm, "clbOptions")
         LAUM_ShowUsrMgr()
-        frm.tbNewUsrAccount.Text = sUsr
-        frm.cbAddUsrAccount.PerformClick()
-        For i As Integer = 0 To frm.clbOptions.Items.Count - 1
-            frm.clbOptions.SetItemChecked(i, asOpts.Contains(DirectCast(frm.clbOptions.Items(i), cTextWithIdx).sIdx))
+        Member(frm, "tbNewUsrAccount").Text = sUsr
+        Member(frm, "cbAddUsrAccount").PerformClick()
+        For i As Integer = 0 To clbOptions.Items.Count - 1
+            clbOptions.SetItemChecked(i, asOpts.Contains(DirectCast(clbOptions.Items(i), cTextWithIdx).sIdx))
         Next
-        frm.tbNewUsrClass.Text = sClass
-        frm.cbAddUsrClass.PerformClick()
-        frm.tbNewPwd.Text = sPwd
-        frm.cbNewPwd.PerformClick()
-        frm.cbQuit.PerformClick()
+        Member(frm, "tbNewUsrClass").Text = sClass
+        Member(frm, "cbAddUsrClass").PerformClick()
+        Member(frm, "tbNewPwd").Text = sPwd
+        Member(frm, "cbNewPwd").PerformClick()
+        Member(frm, "cbQuit").PerformClick()
         frm.Hide()
     End Sub
 
@@ -106,10 +128,11 @@ Friend Module TestHost
     ''' Logs in through the login form's own check (frmLogin.Login), as its Login button does.
     ''' </summary>
     Friend Function Login(ByVal sUsr As String, ByVal sPwd As String) As Boolean
-        f_oLogin.ResetAnmeldeversuche()
-        f_oLogin.tbUsername.Text = sUsr
-        f_oLogin.tbPassword.Text = sPwd
-        Return f_oLogin.Login()
+        Dim frm As Form = Garvo("f_oLogin")
+        Member(frm, "ResetAnmeldeversuche")
+        Member(frm, "tbUsername").Text = sUsr
+        Member(frm, "tbPassword").Text = sPwd
+        Return Member(frm, "Login")
     End Function
 
     ''' <summary>
@@ -152,16 +175,17 @@ Friend Module TestHost
     Friend Function RegistrationCheck() As cRegCheck
         If m_oRegCheck IsNot Nothing Then Return m_oRegCheck
         Dim o As New cRegCheck
+        Dim frm As Form = Garvo("f_oRegistration")
         Dim iStep As Integer = 0
         Dim oTimer As New Timer With {.Interval = 100}
         AddHandler oTimer.Tick, Sub()
-                                    If Not f_oRegistration.Visible Then Exit Sub
+                                    If Not frm.Visible Then Exit Sub
                                     If iStep = 0 Then
                                         iStep = 1
-                                        o.sRequest = f_oRegistration.tbAccountRequest.Text
+                                        o.sRequest = Member(frm, "tbAccountRequest").Text
                                         o.sClipboard = AccVb_GetClipboardText()
                                         Clipboard.SetText("kein Lizenzschlüssel")
-                                        f_oRegistration.cbRegister.PerformClick()
+                                        Member(frm, "cbRegister").PerformClick()
                                     ElseIf iStep = 1 Then
                                         iStep = 2
                                         o.bShownAgain = True
@@ -177,7 +201,7 @@ Friend Module TestHost
         Finally
             oTimer.Dispose()
             RemoveHandler evRegistrationOk, AddressOf RegistrationOkHandler
-            f_oRegistration.Hide()
+            frm.Hide()
         End Try
         o.bRegistrationOk = m_bRegistrationOk
         m_oRegCheck = o
