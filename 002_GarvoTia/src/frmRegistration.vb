@@ -260,6 +260,8 @@ Friend Class frmRegistration
 					f_RegistrationOK()
 				Else
 					CreateAccountRequest(True)
+					' Under Mono a showing that begins with the last one's result ends with FormClosed (program end).
+					Me.DialogResult = System.Windows.Forms.DialogResult.None
 					ShowDialog()
 				End If
 			Loop Until bLicKeyFileLoaded

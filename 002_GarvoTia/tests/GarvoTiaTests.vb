@@ -15,8 +15,18 @@ Public Class GarvoTiaTests
                          Assert.Contains("hdsn=" & vbCrLf, o.sRequest)
                          Assert.Equal(o.sRequest, o.sClipboard)
                          Assert.Contains(o.lsMsgs, Function(s) s.Contains("Kein gültiger Schlüssel!"))
-                         Assert.True(o.bShownAgain)
+                         Assert.True(o.iShown > 1)
                          Assert.False(o.bRegistrationOk)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RegistrationCheck_TwoRefusedKeysInARow_DialogStaysUntilTheUserEndsIt()
+        UiThread.Run(Sub()
+                         Start()
+                         Dim o As cRegCheck = RegistrationCheck()
+                         Assert.Equal(3, o.iShown)
+                         Assert.False(o.bClosedByItself)
                      End Sub)
     End Sub
 
@@ -53,6 +63,32 @@ Public Class GarvoTiaTests
                          Member(frmLogin, "tbPassword").Text = "geheim1"
                          Assert.True(Member(frmLogin, "Login"))
                          Assert.True(LAUM_IsUsrLoggedIn)
+
+                         ' the dialog twice in a row: after LAUM_Logout(True) and at LAUM_Login (here, as the command
+                         ' line is read at the first LAUM_Login of the process only)
+                         Dim iShown As Integer = 0
+                         Dim oTimer As New Timer With {.Interval = 100}
+                         AddHandler oTimer.Tick, Sub()
+                                                     If Not frmLogin.Visible Then Exit Sub
+                                                     iShown += 1
+                                                     Member(frmLogin, "tbUsername").Text = "anna"
+                                                     Member(frmLogin, "tbPassword").Text = "geheim1"
+                                                     Member(frmLogin, "cbOK").PerformClick()
+                                                 End Sub
+                         oTimer.Start()
+                         Dim bClosed As Boolean = ClosesByItself(frmLogin, Sub()
+                                                                               LAUM_Logout(True)
+                                                                               LAUM_Login()
+                                                                           End Sub)
+                         oTimer.Dispose()
+                         ' Mono enables the windows that a dialog disabled only when it raises FormClosed, which a dialog
+                         ' that ends hidden does not: the next tests need them
+                         For Each f As Form In Application.OpenForms
+                             f.Enabled = True
+                         Next
+                         Assert.False(bClosed)
+                         Assert.Equal(2, iShown)
+                         Assert.Equal("anna", LAUM_UsrName)
                      End Sub)
     End Sub
 

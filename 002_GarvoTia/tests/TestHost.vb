@@ -18,7 +18,8 @@ Friend Module TestHost
         Friend sRequest As String = ""
         Friend sClipboard As String = ""
         Friend lsMsgs As List(Of String)
-        Friend bShownAgain As Boolean = False
+        Friend iShown As Integer = 0                ' showings of the dialog
+        Friend bClosedByItself As Boolean = False   ' see ClosesByItself
         Friend bRegistrationOk As Boolean = False
     End Class
     Private m_oRegCheck As cRegCheck
@@ -169,35 +170,34 @@ Friend Module TestHost
 
     ''' <summary>
     ''' The host's licence check (LAUM_CheckRegistration), run once: the registration dialog is read, Register is
-    ''' given a text that is no key, and when the dialog comes back the host is stopped the way End stops it
-    ''' (an exception out of the dialog; Cancel would end the test process).
+    ''' given two texts in a row that are no key (no hex, then hex), and when the dialog comes back once more the
+    ''' host is stopped the way End stops it (an exception out of the dialog; Cancel would end the test process).
+    ''' A close that nobody asked for is noted.
     ''' </summary>
     Friend Function RegistrationCheck() As cRegCheck
         If m_oRegCheck IsNot Nothing Then Return m_oRegCheck
         Dim o As New cRegCheck
         Dim frm As Form = Garvo("f_oRegistration")
-        Dim iStep As Integer = 0
+        Dim asTexts() As String = {"kein Lizenzschlüssel", "4B65696E"}
         Dim oTimer As New Timer With {.Interval = 100}
         AddHandler oTimer.Tick, Sub()
                                     If Not frm.Visible Then Exit Sub
-                                    If iStep = 0 Then
-                                        iStep = 1
+                                    o.iShown += 1
+                                    If o.iShown = 1 Then
                                         o.sRequest = Member(frm, "tbAccountRequest").Text
                                         o.sClipboard = AccVb_GetClipboardText()
-                                        Clipboard.SetText("kein Lizenzschlüssel")
-                                        Member(frm, "cbRegister").PerformClick()
-                                    ElseIf iStep = 1 Then
-                                        iStep = 2
-                                        o.bShownAgain = True
+                                    ElseIf o.iShown > asTexts.Length Then
                                         oTimer.Stop()
                                         Throw New StopHostException
                                     End If
+                                    Clipboard.SetText(asTexts(o.iShown - 1))
+                                    Member(frm, "cbRegister").PerformClick()
                                 End Sub
         m_bRegistrationOk = False
         AddHandler evRegistrationOk, AddressOf RegistrationOkHandler
         oTimer.Start()
         Try
-            InDir(Sub() o.lsMsgs = Answering(DialogResult.OK, Sub() LAUM_CheckRegistration()))
+            o.bClosedByItself = ClosesByItself(frm, Sub() InDir(Sub() o.lsMsgs = Answering(DialogResult.OK, Sub() LAUM_CheckRegistration())))
         Finally
             oTimer.Dispose()
             RemoveHandler evRegistrationOk, AddressOf RegistrationOkHandler
@@ -206,6 +206,27 @@ Friend Module TestHost
         o.bRegistrationOk = m_bRegistrationOk
         m_oRegCheck = o
         Return o
+    End Function
+
+    ''' <summary>
+    ''' Runs a and tells whether the dialog frm closed in a way that Mono follows with FormClosed, whose handlers
+    ''' end the program: such a close is cancelled instead.
+    ''' </summary>
+    Friend Function ClosesByItself(ByVal frm As Form, ByVal a As Action) As Boolean
+        Dim bClosed As Boolean = False
+        Dim oClosing As FormClosingEventHandler = Sub(sender, e)
+                                                      ' Mono raises FormClosed after a dialog's closing with a result
+                                                      If frm.DialogResult = DialogResult.None Then Exit Sub
+                                                      bClosed = True
+                                                      e.Cancel = True
+                                                  End Sub
+        AddHandler frm.FormClosing, oClosing
+        Try
+            a()
+        Finally
+            RemoveHandler frm.FormClosing, oClosing
+        End Try
+        Return bClosed
     End Function
 
     Private Sub RegistrationOkHandler()
