@@ -31,6 +31,16 @@ Public Class GarvoTiaTests
     End Sub
 
     <Fact>
+    Public Sub RegistrationCheck_TextThatIsNoHex_RefusedWithoutErrorWindow()
+        UiThread.Run(Sub()
+                         Start()
+                         Dim o As cRegCheck = RegistrationCheck()
+                         Assert.Equal(2, o.lsMsgs.Where(Function(s) s.Contains("Kein gültiger Schlüssel!")).Count())
+                         Assert.DoesNotContain(o.lsMsgs, Function(s) s.Contains("Unexpected error"))
+                     End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Login_FromAccountFile_WithTriesClassOptionsAutoLoginAndLogout()
         UiThread.Run(Sub()
                          Start()

@@ -644,7 +644,7 @@ Partial Public Module AccVbLib
     End Function
 
     ''' <summary>
-    ''' Bytes of a hex text. Blanks, line ends and trailing NULs are skipped; Nothing when the text holds anything else
+    ''' Bytes of a hex text. Blanks, line ends and trailing NULs are skipped; no bytes when the text holds anything else
     ''' or an odd number of digits (bLogErrors: such a text is logged).
     ''' </summary>
     Public Function AccVb_Hex2aByte(ByVal sHex As String, Optional ByVal bLogErrors As Boolean = False) As Byte()
@@ -652,13 +652,13 @@ Partial Public Module AccVbLib
         Dim s As String = sHex.TrimEnd(ControlChars.NullChar).Replace(" ", "").Replace(vbCr, "").Replace(vbLf, "").Replace(vbTab, "")
         If s.Length Mod 2 <> 0 Then
             If bLogErrors Then LogMgr.LogMsg("AccVbLib", "AccVb_Hex2aByte: odd number of hex digits in '" & AccVb_Substring(s, 0, 80) & "'", cLogMgr.LT_WARNING)
-            Return Nothing
+            Return New Byte() {}
         End If
         Dim aby(s.Length \ 2 - 1) As Byte
         For i As Integer = 0 To aby.Length - 1
             If Not Byte.TryParse(s.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber, Globalization.CultureInfo.InvariantCulture, aby(i)) Then
                 If bLogErrors Then LogMgr.LogMsg("AccVbLib", "AccVb_Hex2aByte: no hex text: '" & AccVb_Substring(s, 0, 80) & "'", cLogMgr.LT_WARNING)
-                Return Nothing
+                Return New Byte() {}
             End If
         Next
         Return aby
