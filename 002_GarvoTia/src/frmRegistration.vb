@@ -1005,7 +1005,7 @@ ErrorHandler:
         sValue = Guid.NewGuid.ToString
         oSec.Encode(sValue)
         ' SoftID verschlüsselt in Datei restreiben
-        AccVb_StoreStringIntoFile(sValue, sFilePath, bWriteBom:=False)
+        AccVb_StoreStringIntoFile(sValue, sFilePath, False)
     End Sub
 
     Private Sub GetHddSerialNumber(ByRef sHdSerNo As String, ByRef sErrorText As String)
