@@ -57,7 +57,7 @@ Friend Class frmRegInfo
 
     Private Sub frmRegInfo_evLanguage() Handles Me.evLanguage
         f_ml.Translate(Controls, ToolTip1)
-        Text = " " & AccVb_AppFamily & " - Lizenzinformationen"
+        Text = " " & AccVb_AppFamily & " - " & f_ml.GetRow(199, "Lizenzinformationen")
     End Sub
 
     Private Sub frmRegInfo_evNewFontSize() Handles Me.evNewFontSize
