@@ -110,6 +110,8 @@ Friend Class frmChaPwd
         cSEC.Encode(usrData)
 
         AccVbLib.AccVbLib.AccVb_StoreStringIntoFile(usrData, pwdfile)
+        ' programs started logged in get the new password
+        f_oLogin.PwdChanged(tbPwdNew.Text)
 
         AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "ChaPwd: New password was accepted!", cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_INFO_2)
         ClosePwdDialog()

@@ -244,6 +244,10 @@ L0:
 
     End Sub
 
+    Friend Sub PwdChanged(ByVal sNewPwd As String)
+        m_sCurPwd = sNewPwd
+    End Sub
+
     Friend Sub ResetAnmeldeversuche()
         cObjectMgr.DisposeObj(m_oUserAccount)
         ReDim m_abUsrOpts(0)

@@ -109,21 +109,11 @@ Public Class GarvoTiaTests
                          SetLicence("#1#", "#2#", "#3#")
                          AddUser("bert", "geheim2", "Buero", "#1#")
                          Assert.True(Login("bert", "geheim2"))
-                         Dim frm As Form = Garvo("f_oChaPwd")
-                         Dim Apply = Function(sOld As String, sNew As String, sRpt As String) As String
-                                         LAUM_ChangePwd()
-                                         ' activation comes from the window manager; none runs in Xvfb
-                                         GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
-                                         Member(frm, "tbPwdOld").Text = sOld
-                                         Member(frm, "tbPwdNew").Text = sNew
-                                         Member(frm, "tbPwdRpt").Text = sRpt
-                                         Return String.Join("|", Answering(DialogResult.OK, Sub() Member(frm, "cbApply").PerformClick()))
-                                     End Function
-                         Assert.Contains("Passwortänderung verweigert", Apply("falsch", "neues12", "neues12"))
-                         Assert.Contains("zu kurz", Apply("geheim2", "kurz", "kurz"))
-                         Assert.Contains("stimmt nicht", Apply("geheim2", "neues12", "anderes"))
-                         Assert.Equal("", Apply("geheim2", "neues12", "neues12"))
-                         frm.Hide()
+                         Assert.Contains("Passwortänderung verweigert", ChangePwd("falsch", "neues12", "neues12"))
+                         Assert.Contains("zu kurz", ChangePwd("geheim2", "kurz", "kurz"))
+                         Assert.Contains("stimmt nicht", ChangePwd("geheim2", "neues12", "anderes"))
+                         Assert.Equal("", ChangePwd("geheim2", "neues12", "neues12"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.False(Login("bert", "geheim2"))
                          Assert.True(Login("bert", "neues12"))
                      End Sub)
@@ -213,12 +203,20 @@ Public Class GarvoTiaTests
                          SetLicence("#1#")
                          AddUser("fritz", "geheim7", "Leitung", "#1#")
                          Assert.True(Login("fritz", "geheim7"))
-                         Dim sScript As String = m_sDir & "child.sh"
-                         IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "echo ""$@"" > """ & m_sDir & "child.args""" & vbLf)
-                         Process.Start("chmod", "+x " & sScript).WaitForExit()
-                         LAUM_ShellWithUserAuthentication(sScript, "mode=view")
-                         Assert.True(UiThread.WaitFor(Function() IO.File.Exists(m_sDir & "child.args") AndAlso IO.File.ReadAllText(m_sDir & "child.args").Length > 0))
-                         Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", IO.File.ReadAllText(m_sDir & "child.args").Trim())
+                         Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", ChildArgs("mode=view"))
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ShellWithUserAuthentication_AfterOwnPasswordChange_PassesTheNewOne()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#")
+                         AddUser("berta", "Berta!pw1", "Einkauf", "#1#")
+                         Assert.True(Login("berta", "Berta!pw1"))
+                         Assert.Equal("", ChangePwd("Berta!pw1", "Berta#neu22", "Berta#neu22"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
+                         Assert.Equal("usr=berta,pwd=Berta#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
                      End Sub)
     End Sub
 

@@ -137,6 +137,35 @@ Friend Module TestHost
     End Function
 
     ''' <summary>
+    ''' The logged-in user changes their password in the password dialog (LAUM_ChangePwd, Apply); returns the texts
+    ''' of the messages shown.
+    ''' </summary>
+    Friend Function ChangePwd(ByVal sOld As String, ByVal sNew As String, ByVal sRpt As String) As String
+        Dim frm As Form = Garvo("f_oChaPwd")
+        LAUM_ChangePwd()
+        ' activation comes from the window manager; none runs in Xvfb
+        GetType(Form).GetMethod("OnActivated", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
+        Member(frm, "tbPwdOld").Text = sOld
+        Member(frm, "tbPwdNew").Text = sNew
+        Member(frm, "tbPwdRpt").Text = sRpt
+        Return String.Join("|", Answering(DialogResult.OK, Sub() Member(frm, "cbApply").PerformClick()))
+    End Function
+
+    ''' <summary>
+    ''' Starts a child program logged in (LAUM_ShellWithUserAuthentication with sCmdLine); returns the command line
+    ''' it got.
+    ''' </summary>
+    Friend Function ChildArgs(ByVal sCmdLine As String) As String
+        Dim sScript As String = m_sDir & "child.sh"
+        IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "echo ""$@"" > """ & m_sDir & "child.args""" & vbLf)
+        IO.File.Delete(m_sDir & "child.args")
+        Process.Start("chmod", "+x " & sScript).WaitForExit()
+        LAUM_ShellWithUserAuthentication(sScript, sCmdLine)
+        Assert.True(UiThread.WaitFor(Function() IO.File.Exists(m_sDir & "child.args") AndAlso IO.File.ReadAllText(m_sDir & "child.args").Length > 0))
+        Return IO.File.ReadAllText(m_sDir & "child.args").Trim()
+    End Function
+
+    ''' <summary>
     ''' Runs a with message windows on (silent mode off): each message box is answered with eAnswer, each message
     ''' window of the library is read and hidden. Returns their texts.
     ''' </summary>
