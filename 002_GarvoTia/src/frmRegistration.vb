@@ -260,6 +260,8 @@ Friend Class frmRegistration
 					f_RegistrationOK()
 				Else
 					CreateAccountRequest(True)
+					' Under Mono a showing that begins with the last one's result ends with FormClosed (program end).
+					Me.DialogResult = System.Windows.Forms.DialogResult.None
 					ShowDialog()
 				End If
 			Loop Until bLicKeyFileLoaded
@@ -1003,7 +1005,7 @@ ErrorHandler:
         sValue = Guid.NewGuid.ToString
         oSec.Encode(sValue)
         ' SoftID verschlüsselt in Datei restreiben
-        AccVb_StoreStringIntoFile(sValue, sFilePath, bWriteBom:=False)
+        AccVb_StoreStringIntoFile(sValue, sFilePath, False)
     End Sub
 
     Private Sub GetHddSerialNumber(ByRef sHdSerNo As String, ByRef sErrorText As String)

@@ -15,8 +15,28 @@ Public Class GarvoTiaTests
                          Assert.Contains("hdsn=" & vbCrLf, o.sRequest)
                          Assert.Equal(o.sRequest, o.sClipboard)
                          Assert.Contains(o.lsMsgs, Function(s) s.Contains("Kein gültiger Schlüssel!"))
-                         Assert.True(o.bShownAgain)
+                         Assert.True(o.iShown > 1)
                          Assert.False(o.bRegistrationOk)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RegistrationCheck_TwoRefusedKeysInARow_DialogStaysUntilTheUserEndsIt()
+        UiThread.Run(Sub()
+                         Start()
+                         Dim o As cRegCheck = RegistrationCheck()
+                         Assert.Equal(3, o.iShown)
+                         Assert.False(o.bClosedByItself)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RegistrationCheck_TextThatIsNoHex_RefusedWithoutErrorWindow()
+        UiThread.Run(Sub()
+                         Start()
+                         Dim o As cRegCheck = RegistrationCheck()
+                         Assert.Equal(2, o.lsMsgs.Where(Function(s) s.Contains("Kein gültiger Schlüssel!")).Count())
+                         Assert.DoesNotContain(o.lsMsgs, Function(s) s.Contains("Unexpected error"))
                      End Sub)
     End Sub
 
@@ -28,8 +48,9 @@ Public Class GarvoTiaTests
                          AddUser("anna", "geheim1", "Service", "#1#", "#2#")
                          ' auto-login from the command line (first LAUM_Login only); a failure would show the modal dialog
                          AccVb_CmdLineArgs.sList = "usr=anna,pwd=geheim1"
+                         Dim frmLogin As Form = Garvo("f_oLogin")
                          Dim oGuard As New Timer With {.Interval = 500}
-                         AddHandler oGuard.Tick, Sub() If f_oLogin.Visible Then f_oLogin.Hide()
+                         AddHandler oGuard.Tick, Sub() If frmLogin.Visible Then frmLogin.Hide()
                          oGuard.Start()
                          LAUM_Login()
                          oGuard.Dispose()
@@ -44,14 +65,40 @@ Public Class GarvoTiaTests
                          Assert.False(LAUM_IsUsrLoggedIn)
                          Assert.Equal("anna", LAUM_LastUsrName)
 
-                         f_oLogin.ResetAnmeldeversuche()
-                         f_oLogin.tbUsername.Text = "anna"
-                         f_oLogin.tbPassword.Text = "falsch"
-                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(f_oLogin.Login()))
+                         Member(frmLogin, "ResetAnmeldeversuche")
+                         Member(frmLogin, "tbUsername").Text = "anna"
+                         Member(frmLogin, "tbPassword").Text = "falsch"
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Assert.False(Member(frmLogin, "Login")))
                          Assert.Contains(lsMsgs, Function(s) s.Contains("Sie haben noch 2 Versuche frei."))
-                         f_oLogin.tbPassword.Text = "geheim1"
-                         Assert.True(f_oLogin.Login())
+                         Member(frmLogin, "tbPassword").Text = "geheim1"
+                         Assert.True(Member(frmLogin, "Login"))
                          Assert.True(LAUM_IsUsrLoggedIn)
+
+                         ' the dialog twice in a row: after LAUM_Logout(True) and at LAUM_Login (here, as the command
+                         ' line is read at the first LAUM_Login of the process only)
+                         Dim iShown As Integer = 0
+                         Dim oTimer As New Timer With {.Interval = 100}
+                         AddHandler oTimer.Tick, Sub()
+                                                     If Not frmLogin.Visible Then Exit Sub
+                                                     iShown += 1
+                                                     Member(frmLogin, "tbUsername").Text = "anna"
+                                                     Member(frmLogin, "tbPassword").Text = "geheim1"
+                                                     Member(frmLogin, "cbOK").PerformClick()
+                                                 End Sub
+                         oTimer.Start()
+                         Dim bClosed As Boolean = ClosesByItself(frmLogin, Sub()
+                                                                               LAUM_Logout(True)
+                                                                               LAUM_Login()
+                                                                           End Sub)
+                         oTimer.Dispose()
+                         ' Mono enables the windows that a dialog disabled only when it raises FormClosed, which a dialog
+                         ' that ends hidden does not: the next tests need them
+                         For Each f As Form In Application.OpenForms
+                             f.Enabled = True
+                         Next
+                         Assert.False(bClosed)
+                         Assert.Equal(2, iShown)
+                         Assert.Equal("anna", LAUM_UsrName)
                      End Sub)
     End Sub
 
@@ -62,21 +109,11 @@ Public Class GarvoTiaTests
                          SetLicence("#1#", "#2#", "#3#")
                          AddUser("bert", "geheim2", "Buero", "#1#")
                          Assert.True(Login("bert", "geheim2"))
-                         Dim frm As frmChaPwd = f_oChaPwd
-                         Dim Apply = Function(sOld As String, sNew As String, sRpt As String) As String
-                                         LAUM_ChangePwd()
-                                         ' activation comes from the window manager; none runs in Xvfb
-                                         GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
-                                         frm.tbPwdOld.Text = sOld
-                                         frm.tbPwdNew.Text = sNew
-                                         frm.tbPwdRpt.Text = sRpt
-                                         Return String.Join("|", Answering(DialogResult.OK, Sub() frm.cbApply.PerformClick()))
-                                     End Function
-                         Assert.Contains("Passwortänderung verweigert", Apply("falsch", "neues12", "neues12"))
-                         Assert.Contains("zu kurz", Apply("geheim2", "kurz", "kurz"))
-                         Assert.Contains("stimmt nicht", Apply("geheim2", "neues12", "anderes"))
-                         Assert.Equal("", Apply("geheim2", "neues12", "neues12"))
-                         frm.Hide()
+                         Assert.Contains("Passwortänderung verweigert", ChangePwd("falsch", "neues12", "neues12"))
+                         Assert.Contains("zu kurz", ChangePwd("geheim2", "kurz", "kurz"))
+                         Assert.Contains("stimmt nicht", ChangePwd("geheim2", "neues12", "anderes"))
+                         Assert.Equal("", ChangePwd("geheim2", "neues12", "neues12"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.False(Login("bert", "geheim2"))
                          Assert.True(Login("bert", "neues12"))
                      End Sub)
@@ -92,19 +129,19 @@ Public Class GarvoTiaTests
                          Assert.True(LAUM_IsUsrOptEnabledIdx(2))
                          Assert.False(LAUM_IsUsrOptEnabledIdx(1))
 
-                         Dim frm As frmUsrMgr = f_oUsrMgr
+                         Dim frm As Form = Garvo("f_oUsrMgr")
                          LAUM_ShowUsrMgr()
-                         frm.tbNewUsrAccount.Text = "emil"
-                         frm.cbAddUsrAccount.PerformClick()
+                         Member(frm, "tbNewUsrAccount").Text = "emil"
+                         Member(frm, "cbAddUsrAccount").PerformClick()
                          Assert.Contains("emil", LAUM_GetUsrList())
-                         frm.lbUsrClasses.SelectedItem = "Technik"
-                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrClass.PerformClick())
+                         Member(frm, "lbUsrClasses").SelectedItem = "Technik"
+                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrClass").PerformClick())
                          Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
-                         Answering(DialogResult.Yes, Sub() frm.cbDeleteUsrAccount.PerformClick())
+                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick())
                          Assert.DoesNotContain("emil", LAUM_GetUsrList())
                          Assert.False(IO.Directory.Exists(m_sUsrData & "emil"))
 
-                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() frm.cbQuit.PerformClick())
+                         Dim lsMsgs As List(Of String) = Answering(DialogResult.OK, Sub() Member(frm, "cbQuit").PerformClick())
                          Assert.Contains(lsMsgs, Function(s) s.Contains("Die Benutzerklasse 'Technik' für Benutzer 'dora' wurde gelöscht."))
                          Assert.True(frm.Visible)
                          frm.Hide()
@@ -146,11 +183,12 @@ Public Class GarvoTiaTests
                          Assert.Contains("opt=#2# (Exportieren)" & vbCrLf, sInfo)
                          Assert.Contains("hdsn=" & vbCrLf, sInfo)
                          Assert.DoesNotContain("usrmgrkey", sInfo)
+                         Dim frm As Form = Garvo("f_oRegInfo")
                          LAUM_ShowRegInfo()
-                         Assert.True(f_oRegInfo.Visible)
-                         Assert.Equal(sInfo, f_oRegInfo.tbRegInfo.Text)
-                         f_oRegInfo.cbClose.PerformClick()
-                         Assert.False(f_oRegInfo.Visible)
+                         Assert.True(frm.Visible)
+                         Assert.Equal(sInfo, Member(frm, "tbRegInfo").Text)
+                         Member(frm, "cbClose").PerformClick()
+                         Assert.False(frm.Visible)
 
                          Assert.Equal("NO", LAUM_GetParamValue("expiration"))
                          Assert.Equal("opt=#2#", LAUM_LicOpts)
@@ -165,12 +203,20 @@ Public Class GarvoTiaTests
                          SetLicence("#1#")
                          AddUser("fritz", "geheim7", "Leitung", "#1#")
                          Assert.True(Login("fritz", "geheim7"))
-                         Dim sScript As String = m_sDir & "child.sh"
-                         IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "echo ""$@"" > """ & m_sDir & "child.args""" & vbLf)
-                         Process.Start("chmod", "+x " & sScript).WaitForExit()
-                         LAUM_ShellWithUserAuthentication(sScript, "mode=view")
-                         Assert.True(UiThread.WaitFor(Function() IO.File.Exists(m_sDir & "child.args") AndAlso IO.File.ReadAllText(m_sDir & "child.args").Length > 0))
-                         Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", IO.File.ReadAllText(m_sDir & "child.args").Trim())
+                         Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", ChildArgs("mode=view"))
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ShellWithUserAuthentication_AfterOwnPasswordChange_PassesTheNewOne()
+        UiThread.Run(Sub()
+                         Start()
+                         SetLicence("#1#")
+                         AddUser("berta", "Berta!pw1", "Einkauf", "#1#")
+                         Assert.True(Login("berta", "Berta!pw1"))
+                         Assert.Equal("", ChangePwd("Berta!pw1", "Berta#neu22", "Berta#neu22"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
+                         Assert.Equal("usr=berta,pwd=Berta#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
                      End Sub)
     End Sub
 
