@@ -160,7 +160,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    ' VA1 ends (killed) while its call is pending, VA2 rejects: VA1's line fails, so the job is tried again
+    ' VA2 rejects, then VA1 ends (killed) while its call is pending: VA1's line fails, so the job is tried again
     <Fact>
     Public Sub Alarm_ConnectionEndsWhileCallPending_LineFails_Retried()
         Dim oVa1 As cChildProgram = Peer("127.0.5.2", 10132, "delay=60")
@@ -169,7 +169,7 @@ Public Class JobTests
             Try
                 RunJob("alarm=Title;so=Object;bq=Source;retries=1", 10132,
                        Function()
-                           If oVa1 IsNot Nothing AndAlso oVa1.Has("<-- cmd=call") Then
+                           If oVa1 IsNot Nothing AndAlso oVa1.Has("<-- cmd=call") AndAlso JobWindow.Controls.OfType(Of ctlVaLine)().Any(Function(o) o.tbName.Text = "VA2" AndAlso o.tbComment.Text.Contains("abgewiesen")) Then
                                oVa1.Dispose()
                                oVa1 = Nothing
                            End If
