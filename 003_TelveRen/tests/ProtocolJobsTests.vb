@@ -622,11 +622,12 @@ Public Class ProtocolJobsTests
                         Next
                         Assert.Contains("MAIL FROM:from@test.local TO:to@test.local TLS:False", oPeer.Output)
                         Assert.Contains("Body line" & vbLf & ".dot line" & vbLf, oPeer.Output.Replace(vbCr, ""))
-                        ' a refused login
+                        ' a refused login ends the session and its connection
                         Assert.True(o.oSmtp.CheckServer(sServer, "u", "wrong"))
                         Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
                         Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Error, o.eStat)
                         Assert.StartsWith("Error: 535", o.sStatus)
+                        Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
                     Finally
                         o.oSmtp.Dispose()
                     End Try
@@ -653,27 +654,6 @@ Public Class ProtocolJobsTests
                         Assert.True(oPeer.WaitOut("Subject: Second"), oPeer.Output)
                     Finally
                         oRefused.oSmtp.Dispose()
-                        o.oSmtp.Dispose()
-                    End Try
-                End Sub)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SmtpSenderEndsTheSessionOnAnErrorReply()
-        ' a refused recipient (550) ends the session and its connection
-        Dim sPort As String = Nothing
-        Using oPeer As cChildProgram = StartSmtpPeer(sPort)
-            UiThread.Run(
-                Sub()
-                    InitPool()
-                    Dim o As New cSmtpResult
-                    Try
-                        Assert.True(o.oSmtp.SendEmail("from@test.local", "refused@test.local", "127.0.0.1:" & sPort, "", "", "Refused", "Body"))
-                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 10000), o.sStatus)
-                        Assert.StartsWith("Error: 550", o.sStatus)
-                        Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
-                    Finally
                         o.oSmtp.Dispose()
                     End Try
                 End Sub)

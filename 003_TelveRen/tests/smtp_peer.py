@@ -1,7 +1,6 @@
 # Loopback SMTP peer of the TelveRen tests: Debian's aiosmtpd (run with /usr/bin/python3).
 # Arguments: port user password [certfile keyfile]. AUTH LOGIN accepts only user/password; with a certificate
-# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Recipients refused@<domain> are refused (550). Each mail is
-# printed to stdout.
+# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Each mail is printed to stdout.
 import ssl
 import sys
 import time
@@ -12,12 +11,6 @@ port, usr, pwd, cert, key = (sys.argv[1:] + [""] * 5)[:5]
 
 
 class Handler:
-    async def handle_RCPT(self, server, session, envelope, address, rcpt_options):
-        if address.startswith("refused@"):
-            return "550 recipient refused"
-        envelope.rcpt_tos.append(address)
-        return "250 OK"
-
     async def handle_DATA(self, server, session, envelope):
         print("MAIL FROM:%s TO:%s TLS:%s\n%s\n.END" % (envelope.mail_from, ",".join(envelope.rcpt_tos),
               session.ssl is not None, envelope.content.decode("utf-8", "replace")), flush=True)
