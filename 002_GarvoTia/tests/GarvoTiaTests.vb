@@ -197,26 +197,17 @@ Public Class GarvoTiaTests
     End Sub
 
     <Fact>
-    Public Sub ShellWithUserAuthentication_PassesUserPasswordAndLanguage()
+    Public Sub ShellWithUserAuthentication_PassesUserPasswordAndLanguage_NewPasswordAfterOwnChange()
         UiThread.Run(Sub()
                          Start()
                          SetLicence("#1#")
                          AddUser("fritz", "geheim7", "Leitung", "#1#")
                          Assert.True(Login("fritz", "geheim7"))
                          Assert.Equal("usr=fritz,pwd=geheim7,lang=" & AccVb_LanguageSpecifier & ",mode=view", ChildArgs("mode=view"))
-                     End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub ShellWithUserAuthentication_AfterOwnPasswordChange_PassesTheNewOne()
-        UiThread.Run(Sub()
-                         Start()
-                         SetLicence("#1#")
-                         AddUser("berta", "Berta!pw1", "Einkauf", "#1#")
-                         Assert.True(Login("berta", "Berta!pw1"))
-                         Assert.Equal("", ChangePwd("Berta!pw1", "Berta#neu22", "Berta#neu22"))
+                         ' after a change of the user's own password the new one is handed on
+                         Assert.Equal("", ChangePwd("geheim7", "Fritz#neu22", "Fritz#neu22"))
                          CType(Garvo("f_oChaPwd"), Form).Hide()
-                         Assert.Equal("usr=berta,pwd=Berta#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
+                         Assert.Equal("usr=fritz,pwd=Fritz#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
                      End Sub)
     End Sub
 
