@@ -131,7 +131,7 @@ Inherits cRcpClntNplBase
             RcpLogout()
         Else
             SetStatus(eRcpStat.RS_another_PC_was_selected)
-            Disconnect()
+            RcpLogout()
         End If
     End Sub
 

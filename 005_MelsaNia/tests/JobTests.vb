@@ -230,6 +230,32 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' a line cancelled while its workstation has not answered the connect line (another one was first) ends the
+    ' connection through the base, so that the handshake's deadline cannot raise a timeout warning later
+    <Fact>
+    Public Sub VaLine_CancelledDuringHandshake_ConnectionClosedInTheBase()
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.5.2"), 10136)
+        oListener.Start()
+        Try
+            UiThread.Run(Sub()
+                             LoadHosts("", 10136)
+                             Dim oLine As New ctlVaLine
+                             oLine.Init(1, New AccVbLib.cStringList("alarm=Title;msg=Text", ";", "="))
+                             Dim oRcp As cRcpClntShell = CType(GetType(ctlVaLine).GetProperty("m_oRcpCmd", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oLine), cRcpClntShell)
+                             Try
+                                 Assert.True(UiThread.WaitFor(Function() oRcp.RcpGetConStat() = TelveRen.cRcpClntNplBase.CONSTAT.CONSTAT_CONNECT_RCP, 8000))
+                                 oLine.CancelTask()
+                                 Assert.Equal(TelveRen.cRcpClntNplBase.CONSTAT.CONSTAT_CLOSED, oRcp.RcpGetConStat())
+                             Finally
+                                 oLine.Dispose()
+                                 HelpWindow.Hide()
+                             End Try
+                         End Sub)
+        Finally
+            oListener.Stop()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Help_UsageTextHasItsLines()
         UiThread.Run(Sub()
