@@ -44,7 +44,7 @@ Public Class ImageTransferClient
         If Len(sBqaIdx) Then
             Me.m_sBqaIdx = vbTab & "bqaidx=" & sBqaIdx
         End If
-        Return TcpConnect(sIpAddress, sTcpPort, System.Text.Encoding.Default, True)
+        Return TcpConnect(sIpAddress, sTcpPort, AccVb_Encoding, True)
     End Function
 
     Public Sub Disconnect()

@@ -17,7 +17,7 @@ Public Class cBqaSession
     Public Sub New()
         oPeer = New cChildProgram("RcpPeer.exe", "ipa=127.0.0.1 port=" & sPort & " pwd=" & cnstPwd)
         Assert.True(oPeer.WaitOut("RcpPeer listens", 20000), "RcpPeer.exe did not start: " & oPeer.Output)
-        oClient = New cChildProgram("LorvoRiaExample.exe", "tcp=ipa=127.0.0.1 ipp=" & sPort & " pwd=" & cnstPwd & " bqa=1 so=Obj1 bq=Cam1")
+        oClient = New cChildProgram("LorvoRiaExample.exe", "tcp=ipa=127.0.0.1 ipp=" & sPort & " pwd=" & cnstPwd & " bqa=1 so=Obj-Ü bq=Cam1")
         Assert.True(oPeer.WaitOut("typ=connect", 20000) AndAlso oPeer.WaitOut("--> connect OK", 20000), "no sign-on:" & vbLf & oPeer.Output & vbLf & oClient.Output)
     End Sub
 
@@ -69,8 +69,8 @@ Public Class BqaClientTests
     <Fact>
     Public Sub ImageIsSentOverEitp2AndAcknowledged()
         m_o.oPeer.Send("vbr idx=1 cmd=snapshot")
-        Assert.True(m_o.oClient.WaitOut("image acknowledged: so=Obj1 bq=Cam1", 20000), m_o.oClient.Output & vbLf & m_o.oPeer.Output)
-        Assert.True(m_o.oPeer.Has(vbTab & "type=1" & vbTab & "imglen="), m_o.oPeer.Output)
+        Assert.True(m_o.oClient.WaitOut("image acknowledged: so=Obj-Ü bq=Cam1", 20000), m_o.oClient.Output & vbLf & m_o.oPeer.Output)
+        Assert.True(m_o.oPeer.Has("<-- so=Obj-Ü" & vbTab & "bq=Cam1" & vbTab) AndAlso m_o.oPeer.Has(vbTab & "type=1" & vbTab & "imglen="), m_o.oPeer.Output)
     End Sub
 
     <Fact>
