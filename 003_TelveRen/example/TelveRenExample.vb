@@ -16,7 +16,7 @@ Module TelveRenExample
         AddHandler TcpMgr.evAddRcpModules, AddressOf AddRcpModulesHandler
         AddHandler TcpMgr.FormClosing, Sub() AccVb_Terminate("TCP manager window closed")
         AccVb_AppIsRunning()
-        ' without a port the row shows the error
+        ' without a port the listen fails: a message window shows the error, not the row
         With My.Application.CommandLineArgs
             TcpMgr.Listen(If(.Count > 0, .Item(0), ""), If(.Count > 1, .Item(1), ""))
         End With
