@@ -14,6 +14,9 @@ Public Module UiThread
                 m_oThread = New Thread(AddressOf Loop_) With {.IsBackground = True, .Name = "UI"}
                 m_oThread.SetApartmentState(ApartmentState.STA)
                 m_oThread.Start()
+                ' ended before the test domain unloads: Mono's abort of a thread at the unload can get lost, and
+                ' the unload then waits for the thread for good (one held in a dialog is still left to that abort)
+                AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf End_
             End If
         End SyncLock
         Dim ex As Exception = Nothing
@@ -42,8 +45,13 @@ Public Module UiThread
         Return bCondition()
     End Function
 
+    Private Sub End_(ByVal sender As Object, ByVal e As EventArgs)
+        m_oQueue.CompleteAdding()
+        m_oThread.Join(10000)
+    End Sub
+
     Private Sub Loop_()
-        Do
+        Do Until m_oQueue.IsCompleted
             Dim a As Action = Nothing
             If m_oQueue.TryTake(a, 20) Then a() Else Application.DoEvents()
         Loop
