@@ -269,8 +269,8 @@ namespace EllaVel
 					m_iCols = m_loctlItems.Count > 0 ? panelControls.Width / m_loctlItems[0].Width : 1;
 				if (m_iCols < 1)
 					m_iCols = 1;
-				// One scroll step per row, e.g. 10 items in 3 columns give Maximum 2.
-				vScrollBar.Maximum = m_loctlItems.Count > 0 ? (m_loctlItems.Count / m_iCols) - 1 : 0;
+				// One scroll step per row, a partly filled last row included, e.g. 10 items in 3 columns give Maximum 3.
+				vScrollBar.Maximum = m_loctlItems.Count > 0 ? ((m_loctlItems.Count + m_iCols - 1) / m_iCols) - 1 : 0;
 				// The top item starts a row (the column count may have changed) and the bar shows that row.
 				m_iTopItem -= m_iTopItem % m_iCols;
 				vScrollBar.Value = Math.Min(m_iTopItem / m_iCols, vScrollBar.Maximum);
@@ -330,7 +330,7 @@ namespace EllaVel
 					m_iRows = m_loctlItems.Count > 0 ? panelControls.Height / m_loctlItems[0].Height : 1;
 				if (m_iRows < 1)
 					m_iRows = 1;
-				hScrollBar.Maximum = m_loctlItems.Count > 0 ? (m_loctlItems.Count / m_iRows) - 1 : 0;
+				hScrollBar.Maximum = m_loctlItems.Count > 0 ? ((m_loctlItems.Count + m_iRows - 1) / m_iRows) - 1 : 0;
 				m_iTopItem -= m_iTopItem % m_iRows;
 				hScrollBar.Value = Math.Min(m_iTopItem / m_iRows, hScrollBar.Maximum);
 

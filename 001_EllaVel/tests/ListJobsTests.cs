@@ -147,6 +147,12 @@ namespace EllaVel.Tests
 				Assert.Equal(0, bar.Value);
 				DragBar(bar, bar.Maximum);
 				Assert.True(InView(lst.Items[40]));
+				// A list area of one row: each step of the bar is a row, and its last step shows the last row.
+				frm.ClientSize = new Size(217, 20);
+				DragBar(bar, 1);
+				Assert.Equal(4, TopItem(lst));
+				DragBar(bar, bar.Maximum);
+				Assert.True(InView(lst.Items[40]));
 			}
 		}
 
