@@ -101,6 +101,7 @@ Inherits cRcpClntNplBase
         SetStatus(eRcpStat.RS_connect_TCP)
         ' A call is only placed when the task names an object, an image source, a camera, a time
         ' or an alarm. A task with only "msg" or "ae" is run without a call.
+        m_bCallNeccessary = False
         If m_oTask.ExistValue("so") _
             Or m_oTask.ExistValue("bq") _
             Or m_oTask.ExistValue("cam") _

@@ -256,6 +256,27 @@ Public Class JobTests
         End Try
     End Sub
 
+    ' a line's client connected again with a task that names no object, source, camera, time or alarm places no call
+    <Fact>
+    Public Sub Shell_ConnectedAgainWithTaskWithoutCall_PlacesNoCall()
+        Using oVa1 = Peer("127.0.5.2", 10137)
+            UiThread.Run(Sub()
+                             LoadHosts("", 10137)
+                             Dim oRcp As New cRcpClntShell
+                             Try
+                                 For Each sTask As String In {"so=Object", "msg=Text"}
+                                     oRcp.Connect("127.0.5.2", "VA1", "10137", "", New AccVbLib.cStringList(sTask, ";", "="))
+                                     Assert.True(UiThread.WaitFor(Function() oRcp.RcpGetConStat() = TelveRen.cRcpClntNplBase.CONSTAT.CONSTAT_CLOSED AndAlso oRcp.GetStatusEx() = cRcpClntShell.eRcpStat.RS_task_finished_successful, 8000), oVa1.Output)
+                                 Next
+                             Finally
+                                 oRcp.Dispose()
+                                 HelpWindow.Hide()
+                             End Try
+                         End Sub)
+            Assert.Equal("call,close connection,select so,logout,msg,logout", Cmds(oVa1))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Help_UsageTextHasItsLines()
         UiThread.Run(Sub()
