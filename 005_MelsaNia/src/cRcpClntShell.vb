@@ -670,13 +670,13 @@ Inherits cRcpClntNplBase
         End If
 
         ' "bqa function" and "select cam" are sent without waiting for their replies before the
-        ' task is marked done.
+        ' task is marked done. A failed send has already failed the task and disconnected.
         If m_eRcpStat = eRcpStat.RS_establish_live_connection Then
             If m_oTask.ExistValue("bqafunction") Then
-                SendCmd("bqa function" & vbTab & "function=" & m_oTask.GetValue("bqafunction", ""), eRcpStat.RS_establish_live_connection)
+                If Not SendCmd("bqa function" & vbTab & "function=" & m_oTask.GetValue("bqafunction", ""), eRcpStat.RS_establish_live_connection) Then Exit Sub
             End If
             If m_oTask.ExistValue("selectcam") Then
-                SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection)
+                If Not SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection) Then Exit Sub
             End If
             ' Success is set before the logout, so the close that follows it keeps this final
             ' status.

@@ -277,6 +277,28 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' the last commands cannot be sent (the connection is gone): the task fails and is not reported done as well
+    <Fact>
+    Public Sub Shell_LastCommandNotSent_TaskFailsOnly()
+        UiThread.Run(Sub()
+                         LoadHosts("", 10138)
+                         Dim oRcp As New cRcpClntShell
+                         Dim losEvents As New List(Of String)
+                         AddHandler oRcp.evTaskFailed, Sub() losEvents.Add("failed")
+                         AddHandler oRcp.evTaskSuccess, Sub() losEvents.Add("success")
+                         Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                         GetType(cRcpClntShell).GetField("m_oTask", eFlags).SetValue(oRcp, New AccVbLib.cStringList("bqafunction=F1;selectcam=2", ";", "="))
+                         GetType(cRcpClntShell).GetField("m_eRcpStat", eFlags).SetValue(oRcp, cRcpClntShell.eRcpStat.RS_establish_live_connection)
+                         Try
+                             GetType(cRcpClntShell).GetMethod("DoNextStep", eFlags).Invoke(oRcp, {Nothing})
+                             Assert.Equal({"failed"}, losEvents)
+                         Finally
+                             oRcp.Dispose()
+                             HelpWindow.Hide()
+                         End Try
+                     End Sub)
+    End Sub
+
     <Fact>
     Public Sub Help_UsageTextHasItsLines()
         UiThread.Run(Sub()
