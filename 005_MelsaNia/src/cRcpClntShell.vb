@@ -157,6 +157,7 @@ Inherits cRcpClntNplBase
         ' point, so the base class does not handle them either.
         If AccVb_String2Int64(sId) <> m_i64CmdId Then
             LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, 2)
+            cObjectMgr.DisposeObj(oRcpLine)
             Exit Sub
         End If
         Try
