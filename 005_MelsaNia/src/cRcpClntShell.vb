@@ -101,6 +101,7 @@ Inherits cRcpClntNplBase
         SetStatus(eRcpStat.RS_connect_TCP)
         ' A call is only placed when the task names an object, an image source, a camera, a time
         ' or an alarm. A task with only "msg" or "ae" is run without a call.
+        m_bCallNeccessary = False
         If m_oTask.ExistValue("so") _
             Or m_oTask.ExistValue("bq") _
             Or m_oTask.ExistValue("cam") _
@@ -156,6 +157,7 @@ Inherits cRcpClntNplBase
         ' point, so the base class does not handle them either.
         If AccVb_String2Int64(sId) <> m_i64CmdId Then
             LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, 2)
+            cObjectMgr.DisposeObj(oRcpLine)
             Exit Sub
         End If
         Try
@@ -669,13 +671,13 @@ Inherits cRcpClntNplBase
         End If
 
         ' "bqa function" and "select cam" are sent without waiting for their replies before the
-        ' task is marked done.
+        ' task is marked done. A failed send has already failed the task and disconnected.
         If m_eRcpStat = eRcpStat.RS_establish_live_connection Then
             If m_oTask.ExistValue("bqafunction") Then
-                SendCmd("bqa function" & vbTab & "function=" & m_oTask.GetValue("bqafunction", ""), eRcpStat.RS_establish_live_connection)
+                If Not SendCmd("bqa function" & vbTab & "function=" & m_oTask.GetValue("bqafunction", ""), eRcpStat.RS_establish_live_connection) Then Exit Sub
             End If
             If m_oTask.ExistValue("selectcam") Then
-                SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection)
+                If Not SendCmd("select cam" & vbTab & "cam=" & m_oTask.GetValue("selectcam", ""), eRcpStat.RS_establish_live_connection) Then Exit Sub
             End If
             ' Success is set before the logout, so the close that follows it keeps this final
             ' status.
