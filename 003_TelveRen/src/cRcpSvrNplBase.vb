@@ -309,6 +309,7 @@ Public Class cRcpSvrNplBase
           arbToBeDecoded = System.Convert.FromBase64String(sEncriptionKey)
         Catch ex As Exception
           LogMgr.LogMsg(Me, "Invalid value of param 'acryt' when " & RemoteRcpEndpointDescriptionWithoutPort & " tries to connect to " & LocalRcpEndpointDescription & ": '" & sEncriptionKey & "'", 2)
+          m_bConnectOK = False
           bThisIsForMe = False
           Exit Sub
         End Try

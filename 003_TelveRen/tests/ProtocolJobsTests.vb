@@ -287,6 +287,16 @@ Public Class ProtocolJobsTests
                     End Using
                 End Sub)
         Next
+        ' a key that is no base64: the server does not take the connection, nor the commands after it
+        cSvr.s_bForceEncryption = True
+        WithServer(
+            Sub(sPort)
+                Using o As New cRawClient(sPort)
+                    o.Send("connect Raw Client to " & cnstSvrName & " acryt=no-base64")
+                    Assert.Null(o.Expect("connect", 1000))
+                    Assert.Null(o.Ask("cmd=get version", "rsp=", 2000))
+                End Using
+            End Sub)
     End Sub
 
     <Fact>
