@@ -390,7 +390,7 @@ Public Class cRcpSvrNplBase
 
   Private Sub EventhandlerDispose()
 
-    TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_APPSTARTSECONDS)
+    TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_ALL)
 
     SetStatus(CONSTAT.CONSTAT_IDLE)
     m_i64LastActivity = 0

@@ -9,7 +9,6 @@ Public Class frmTimerMgr
     Public Enum TIMER_TYPE
         TIMER_ALL = 0                                   ' all timers of a subscriber (Unsubscribe)
         TMR_TYPE_ALL = TIMER_ALL
-        TIMER_APPSTARTSECONDS = TIMER_ALL
         TIMER_500MS = 1                                 ' every 500 ms
         TIMERS_SECONDS = 2                              ' every second
         TMR_TYPE_1SEC = TIMERS_SECONDS
