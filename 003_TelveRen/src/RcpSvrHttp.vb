@@ -61,7 +61,8 @@ Partial Public Class RcpSvrHttp
         If sMoreParams IsNot Nothing Then
             oSB.Append(sMoreParams)
         Else
-            oSB.Append(vbNewLine)  ' the empty line that ends the header
+            ' a reply without body: its length and the empty line that ends the header
+            oSB.Append("Content-Length: 0" & vbNewLine & vbNewLine)
         End If
         TcpSend(oSB.ToString)
 

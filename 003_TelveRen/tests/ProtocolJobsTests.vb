@@ -448,6 +448,7 @@ Public Class ProtocolJobsTests
 
     Private Shared Sub AppPage(ByVal sender As RcpSvrHttp, ByRef sPath As String, ByRef sQuery As String, ByRef aby As Byte(), ByRef bHandled As Boolean)
         If sPath = "app.html" Then aby = System.Text.Encoding.ASCII.GetBytes("app page " & sQuery)
+        If sPath = "gone.html" Then sender.SendHttpStatus("410 Gone") : bHandled = True
     End Sub
 
     ''' <summary>Runs a on the UI thread with a listener on a free port whose connections get a RcpSvrHttp; a gets the base URL.</summary>
@@ -488,10 +489,10 @@ Public Class ProtocolJobsTests
 
     <Fact>
     Public Sub HttpServerKeepsTheConnectionForTheNextRequest()
-        ' Keep-Alive: curl asks twice on one connection (num_connects 1, then 0)
+        ' Keep-Alive: curl asks three times on one connection (num_connects 1, then 0), once the application's own reply without body
         WithHttpServer(
             Sub(sUrl)
-                Assert.Equal("<p>index</p>|200|1<p>page</p>|200|0", Curl("-w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/sub/page.html"))
+                Assert.Equal("<p>index</p>|200|1|410|0<p>page</p>|200|0", Curl("-m 5 -w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/gone.html " & sUrl & "/sub/page.html"))
             End Sub)
     End Sub
 
