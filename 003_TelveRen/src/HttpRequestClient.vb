@@ -296,8 +296,8 @@ Public Class HttpRequestClient
                 Return
             End Using
 
-        Catch ex As WebException
-            ' A failed retry is reported like a failed first request.
+        Catch ex As Exception
+            ' A failed retry, also one that fails reading the body, is reported like a failed first request.
             ex.Data("caller") = "HttpRequestClient.AuthenticatedResponseCallback"
             PostErrorIfAppIsRunning(ex)
         End Try
