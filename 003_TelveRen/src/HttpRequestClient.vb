@@ -203,11 +203,11 @@ Public Class HttpRequestClient
 
         Try
             Dim request As HttpWebRequest = asynchronousResult.AsyncState
-            Dim postStream As Stream = request.EndGetRequestStream(asynchronousResult)
-            If m_abyPostData IsNot Nothing Then
-                postStream.Write(m_abyPostData, 0, m_abyPostData.Length)
-            End If
-            postStream.Close()
+            Using postStream As Stream = request.EndGetRequestStream(asynchronousResult)
+                If m_abyPostData IsNot Nothing Then
+                    postStream.Write(m_abyPostData, 0, m_abyPostData.Length)
+                End If
+            End Using
             request.BeginGetResponse(New AsyncCallback(AddressOf Me.GetResponseCallback), request)
         Catch ex As Exception
             ' The caller tag travels in Data so FireErrorOnCallThread can name the failing step on
@@ -255,6 +255,7 @@ Public Class HttpRequestClient
                 ' WWW-Authenticate header, and only once.
                 If httpResponse.StatusCode = HttpStatusCode.Unauthorized AndAlso httpResponse.Headers("WWW-Authenticate") IsNot Nothing Then
                     Dim authHeader As String = httpResponse.Headers("WWW-Authenticate")
+                    httpResponse.Close()
 
                     ' Berechne die Authorization-Header
                     Dim authorizationHeader As String = BuildDigestAuthorizationHeader(authHeader, request.Url, "GET", request.Username, request.Password)
@@ -459,6 +460,9 @@ Public Class HttpRequestClient
         End If
 
         NotifyError(sCaller, TryCast(o, Exception))
+        ' the error response is closed once its status was reported, so that its connection is free again
+        Dim wex As WebException = TryCast(ex, WebException)
+        If wex IsNot Nothing AndAlso wex.Response IsNot Nothing Then wex.Response.Close()
 
     End Sub
 
