@@ -262,6 +262,8 @@ Public Class SmtpSender
 			ElseIf m_eStatus = SMTP_STATUS.SMTPSTAT_Wait_for_Password_request Then
 				SetStatus(SMTP_STATUS.SMTPSTAT_Wait_for_Login_OK, "")
 				SendCmd(Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(m_sSmtpPwd)))
+				' the password is no command to name in a timeout message: the state names it
+				m_sLastCmd = ""
 			End If
 
 		ElseIf lLineResponse = 354 Then

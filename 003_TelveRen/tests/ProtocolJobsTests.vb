@@ -639,6 +639,13 @@ Public Class ProtocolJobsTests
                         Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Error, o.eStat)
                         Assert.StartsWith("Error: 535", o.sStatus)
                         Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
+                        ' a server that stalls after the password: the timeout (60 s, set to pass now) names the state, not the password
+                        Assert.True(o.oSmtp.CheckServer(sServer, "u", "stall"))
+                        Assert.True(UiThread.WaitFor(Function() o.eStat = SmtpSender.SMTP_STATUS.SMTPSTAT_Wait_for_Login_OK, 5000), o.sStatus)
+                        GetType(SmtpSender).GetField("m_i64SecTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(o.oSmtp, 1L)
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 5000), o.sStatus)
+                        Assert.EndsWith(" SMTPSTAT_Wait_for_Login_OK", o.sStatus)
+                        Assert.DoesNotContain(Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("stall")), o.sStatus)
                     Finally
                         o.oSmtp.Dispose()
                     End Try

@@ -1,6 +1,7 @@
 # Loopback SMTP peer of the TelveRen tests: Debian's aiosmtpd (run with /usr/bin/python3).
 # Arguments: port user password [certfile keyfile]. AUTH LOGIN accepts only user/password; with a certificate
-# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Each mail is printed to stdout.
+# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Each mail is printed to stdout. The
+# password "stall" gets its answer 5 s late.
 import ssl
 import sys
 import time
@@ -18,6 +19,8 @@ class Handler:
 
 
 def auth(server, session, envelope, mechanism, data):
+    if data.password == b"stall":
+        time.sleep(5)
     return AuthResult(success=data.login.decode() == usr and data.password.decode() == pwd, handled=False)
 
 
