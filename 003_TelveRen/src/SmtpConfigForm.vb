@@ -106,7 +106,7 @@ Public Class SmtpConfigForm
                 oMailMessage.Bcc.Add(sEmailBcc)
             End If
         Catch ex As Exception
-            EmailError(ex.Message, bCheckServerViaTestmail)
+            EmailError(ex.Message, bCheckServerViaTestmail, False)
             Return False
         End Try
 
@@ -117,12 +117,12 @@ Public Class SmtpConfigForm
         DisplayNewStatus("Send email with subject '" & MailMessage.Subject & "' to " & MailMessage.To.ToString & " is pending...")
 
         If chbEnable.Checked = False Then
-            EmailError("Couldn't send email '" & MailMessage.Subject & "' to " & MailMessage.To.ToString & " because it is not enabled", bCheckServerViaTestmail)
+            EmailError("Couldn't send email '" & MailMessage.Subject & "' to " & MailMessage.To.ToString & " because it is not enabled", bCheckServerViaTestmail, False)
             Return False
         End If
 
         If m_smtpmode <> eSMTPMODE.SMTPMODE_Idle Then
-            EmailError("Couldn't send email '" & MailMessage.Subject & "' to " & MailMessage.To.ToString & " because SMTP connection is busy", bCheckServerViaTestmail)
+            EmailError("Couldn't send email '" & MailMessage.Subject & "' to " & MailMessage.To.ToString & " because SMTP connection is busy", bCheckServerViaTestmail, False)
             Return False
         End If
 
@@ -183,7 +183,7 @@ Public Class SmtpConfigForm
         End Get
     End Property
 
-    Public Sub EmailError(ByRef sErr As String, Optional bCheckServerViaTestmail As Boolean = False)
+    Public Sub EmailError(ByRef sErr As String, Optional bCheckServerViaTestmail As Boolean = False, Optional bJobEnds As Boolean = True)
         DisplayNewStatus(sErr)
         AccVbLib.LogMgr.LogMsg(Me, "ClntSmtp.EmailError: " & sErr, frmLogMgr.ucrLogMgr.eLogMsgType.Errors)
 
@@ -194,8 +194,11 @@ Public Class SmtpConfigForm
             RaiseEvent evError(sErr)
         End If
 
-        m_dtLastJobStartTime = Date.MinValue
-        m_smtpmode = eSMTPMODE.SMTPMODE_Idle
+        ' a mail refused before it was queued leaves the one being sent
+        If bJobEnds Then
+            m_dtLastJobStartTime = Date.MinValue
+            m_smtpmode = eSMTPMODE.SMTPMODE_Idle
+        End If
     End Sub
 
     Public Sub StopEmail()
@@ -272,7 +275,8 @@ Public Class SmtpConfigForm
 
     Private Function RemoteCertificateValidationCallback(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
         m_sRemoteCertificateInfo = certificate.ToString
-        Return True
+        ' the callback is process-wide: other connections keep the check, only a mail of this form being sent is accepted
+        Return sslPolicyErrors = Net.Security.SslPolicyErrors.None OrElse m_smtpmode <> eSMTPMODE.SMTPMODE_Idle
     End Function
 
     Private Sub m_oSmtp_evSendCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles m_oSmtp.SendCompleted

@@ -748,15 +748,23 @@ Public Class ProtocolJobsTests
                             Assert.Equal("Test E-Mail sent OK!", .Status)
                             Assert.True(oPeer.WaitOut("Acc Test Mail"), oPeer.Output)
                             o.bAllSent = False
-                            Assert.True(.SendEmail("First mail", "first body"))
+                            Assert.True(.SendEmail("Slow first mail", "first body"))
                             Assert.True(.SendEmail("Second mail", "second body"))
                             Assert.True(.IsBusy)
-                            Assert.True(UiThread.WaitFor(Function() o.bAllSent OrElse o.sError IsNot Nothing, 30000), .Status)
-                            Assert.Null(o.sError)
+                            ' a mail asked for while the first is being sent is refused; the first and the queued one go on
+                            Assert.True(UiThread.WaitFor(Function() .Status.Contains("in progress"), 5000), .Status)
+                            Assert.False(.SendEmail("Refused mail", "refused body"))
+                            Assert.True(UiThread.WaitFor(Function() o.bAllSent, 30000), .Status)
+                            Assert.Equal("Couldn't send email 'Refused mail' to to@test.local because SMTP connection is busy", o.sError)
                             Assert.Equal(2, o.iSent)
                             Assert.Equal("E-Mail sent OK!", .Status)
                             Assert.Contains("Subject: Second mail", oPeer.Output)
                             Assert.Contains("MAIL FROM:from@test.local TO:to@test.local TLS:" & bTls.ToString, oPeer.Output)
+                            If bTls Then
+                                ' the dialog accepts all certificates for its own mails only: another client of the program checks them
+                                Dim oOther As New Mail.SmtpClient("127.0.0.1", CInt(sPort)) With {.EnableSsl = True}
+                                Assert.ThrowsAny(Of Exception)(Sub() oOther.Send("from@test.local", "to@test.local", "Other", "other body"))
+                            End If
                         End With
                     Finally
                         o.frm.Dispose()

@@ -1,7 +1,8 @@
 # Loopback SMTP peer of the TelveRen tests: Debian's aiosmtpd (run with /usr/bin/python3).
 # Arguments: port user password [certfile keyfile]. AUTH LOGIN accepts only user/password; with a certificate
-# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Each mail is printed to stdout. The
-# password "stall" gets its answer 5 s late.
+# it offers STARTTLS (SECLEVEL=0, so that Mono's TLS meets it). Each mail is printed to stdout. A mail whose subject
+# starts with "Slow" is taken 2 s late; the password "stall" gets its answer 5 s late.
+import asyncio
 import ssl
 import sys
 import time
@@ -13,6 +14,8 @@ port, usr, pwd, cert, key = (sys.argv[1:] + [""] * 5)[:5]
 
 class Handler:
     async def handle_DATA(self, server, session, envelope):
+        if b"Subject: Slow" in envelope.content:
+            await asyncio.sleep(2)
         print("MAIL FROM:%s TO:%s TLS:%s\n%s\n.END" % (envelope.mail_from, ",".join(envelope.rcpt_tos),
               session.ssl is not None, envelope.content.decode("utf-8", "replace")), flush=True)
         return "250 OK"
