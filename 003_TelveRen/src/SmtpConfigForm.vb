@@ -219,7 +219,7 @@ Public Class SmtpConfigForm
             End If
 
             m_oSmtp.SendAsyncCancel()
-            m_oSmtp = Nothing
+            cObjectMgr.DisposeObj(m_oSmtp)
             m_dtLastJobStartTime = Date.MinValue
             m_smtpmode = eSMTPMODE.SMTPMODE_Idle
         End If
@@ -281,6 +281,7 @@ Public Class SmtpConfigForm
 
     Private Sub m_oSmtp_evSendCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles m_oSmtp.SendCompleted
         Dim SmtpMode As eSMTPMODE = CType(e.UserState, eSMTPMODE)
+        cObjectMgr.DisposeObj(m_oSmtp)
         If Not e.Error Is Nothing Then
             Dim sErrMsg As String = AccVbLib.AccVbLib.AccVb_ToString(e.Error, False)
             EmailError("Couldn't send email because " & sErrMsg, m_smtpmode = eSMTPMODE.SMTPMODE_CheckServer)
