@@ -394,7 +394,8 @@ Public Class SmtpSender
 	Private Sub ErrorHandler(ByVal sModule As String, ByVal sMsg As String)
 
 		If Len(sModule) Then sModule = sModule & ": "
-		' the session ends, so that its connection is free again
+		' the session ends, so that its connection is free again, and with it its timeout
+		m_i64SecTimeout = 0
 		If IsTcpConnected() Then
 			TcpSend("QUIT" & vbCrLf)
 			TcpDisconnect()
