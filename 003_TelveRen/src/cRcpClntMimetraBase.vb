@@ -126,10 +126,9 @@ Public Class cRcpClntMimetraBase
 
   Public Sub RcpLogout(Optional sCaller As String = "")
     ' When authenticated, logout is sent with a 5 second timeout. Closing then waits for the
-    ' logout reply or the timeout.
-    If m_eConStat = eConStat.CONSTAT_AUTHVALID Then
-      RcpSendCmd("logout", 5)
-      m_eConStat = eConStat.CONSTAT_LOGOUT
+    ' logout reply or the timeout. A logout that cannot be sent closes at once, as below.
+    If m_eConStat = eConStat.CONSTAT_AUTHVALID AndAlso RcpSendCmd("logout", 5) Then
+      SetStatus(eConStat.CONSTAT_LOGOUT)
       Exit Sub
     End If
     If Len(sCaller) Then
