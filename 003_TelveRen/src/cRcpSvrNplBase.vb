@@ -309,6 +309,7 @@ Public Class cRcpSvrNplBase
           arbToBeDecoded = System.Convert.FromBase64String(sEncriptionKey)
         Catch ex As Exception
           LogMgr.LogMsg(Me, "Invalid value of param 'acryt' when " & RemoteRcpEndpointDescriptionWithoutPort & " tries to connect to " & LocalRcpEndpointDescription & ": '" & sEncriptionKey & "'", 2)
+          m_bConnectOK = False
           bThisIsForMe = False
           Exit Sub
         End Try
@@ -389,7 +390,7 @@ Public Class cRcpSvrNplBase
 
   Private Sub EventhandlerDispose()
 
-    TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_APPSTARTSECONDS)
+    TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_ALL)
 
     SetStatus(CONSTAT.CONSTAT_IDLE)
     m_i64LastActivity = 0

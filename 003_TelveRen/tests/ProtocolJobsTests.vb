@@ -287,6 +287,16 @@ Public Class ProtocolJobsTests
                     End Using
                 End Sub)
         Next
+        ' a key that is no base64: the server does not take the connection, nor the commands after it
+        cSvr.s_bForceEncryption = True
+        WithServer(
+            Sub(sPort)
+                Using o As New cRawClient(sPort)
+                    o.Send("connect Raw Client to " & cnstSvrName & " acryt=no-base64")
+                    Assert.Null(o.Expect("connect", 1000))
+                    Assert.Null(o.Ask("cmd=get version", "rsp=", 2000))
+                End Using
+            End Sub)
     End Sub
 
     <Fact>
@@ -438,6 +448,7 @@ Public Class ProtocolJobsTests
 
     Private Shared Sub AppPage(ByVal sender As RcpSvrHttp, ByRef sPath As String, ByRef sQuery As String, ByRef aby As Byte(), ByRef bHandled As Boolean)
         If sPath = "app.html" Then aby = System.Text.Encoding.ASCII.GetBytes("app page " & sQuery)
+        If sPath = "gone.html" Then sender.SendHttpStatus("410 Gone") : bHandled = True
     End Sub
 
     ''' <summary>Runs a on the UI thread with a listener on a free port whose connections get a RcpSvrHttp; a gets the base URL.</summary>
@@ -478,10 +489,10 @@ Public Class ProtocolJobsTests
 
     <Fact>
     Public Sub HttpServerKeepsTheConnectionForTheNextRequest()
-        ' Keep-Alive: curl asks twice on one connection (num_connects 1, then 0)
+        ' Keep-Alive: curl asks three times on one connection (num_connects 1, then 0), once the application's own reply without body
         WithHttpServer(
             Sub(sUrl)
-                Assert.Equal("<p>index</p>|200|1<p>page</p>|200|0", Curl("-w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/sub/page.html"))
+                Assert.Equal("<p>index</p>|200|1|410|0<p>page</p>|200|0", Curl("-m 5 -w ""|%{http_code}|%{num_connects}"" " & sUrl & "/ " & sUrl & "/gone.html " & sUrl & "/sub/page.html"))
             End Sub)
     End Sub
 
@@ -628,6 +639,13 @@ Public Class ProtocolJobsTests
                         Assert.Equal(SmtpSender.SMTP_STATUS.SMTPSTAT_Error, o.eStat)
                         Assert.StartsWith("Error: 535", o.sStatus)
                         Assert.True(UiThread.WaitFor(Function() Not o.oSmtp.IsTcpConnected, 5000))
+                        ' a server that stalls after the password: the timeout (60 s, set to pass now) names the state, not the password
+                        Assert.True(o.oSmtp.CheckServer(sServer, "u", "stall"))
+                        Assert.True(UiThread.WaitFor(Function() o.eStat = SmtpSender.SMTP_STATUS.SMTPSTAT_Wait_for_Login_OK, 5000), o.sStatus)
+                        GetType(SmtpSender).GetField("m_i64SecTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(o.oSmtp, 1L)
+                        Assert.True(UiThread.WaitFor(AddressOf o.Done, 5000), o.sStatus)
+                        Assert.EndsWith(" SMTPSTAT_Wait_for_Login_OK", o.sStatus)
+                        Assert.DoesNotContain(Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("stall")), o.sStatus)
                     Finally
                         o.oSmtp.Dispose()
                     End Try
@@ -730,15 +748,23 @@ Public Class ProtocolJobsTests
                             Assert.Equal("Test E-Mail sent OK!", .Status)
                             Assert.True(oPeer.WaitOut("Acc Test Mail"), oPeer.Output)
                             o.bAllSent = False
-                            Assert.True(.SendEmail("First mail", "first body"))
+                            Assert.True(.SendEmail("Slow first mail", "first body"))
                             Assert.True(.SendEmail("Second mail", "second body"))
                             Assert.True(.IsBusy)
-                            Assert.True(UiThread.WaitFor(Function() o.bAllSent OrElse o.sError IsNot Nothing, 30000), .Status)
-                            Assert.Null(o.sError)
+                            ' a mail asked for while the first is being sent is refused; the first and the queued one go on
+                            Assert.True(UiThread.WaitFor(Function() .Status.Contains("in progress"), 5000), .Status)
+                            Assert.False(.SendEmail("Refused mail", "refused body"))
+                            Assert.True(UiThread.WaitFor(Function() o.bAllSent, 30000), .Status)
+                            Assert.Equal("Couldn't send email 'Refused mail' to to@test.local because SMTP connection is busy", o.sError)
                             Assert.Equal(2, o.iSent)
                             Assert.Equal("E-Mail sent OK!", .Status)
                             Assert.Contains("Subject: Second mail", oPeer.Output)
                             Assert.Contains("MAIL FROM:from@test.local TO:to@test.local TLS:" & bTls.ToString, oPeer.Output)
+                            If bTls Then
+                                ' the dialog accepts all certificates for its own mails only: another client of the program checks them
+                                Dim oOther As New Mail.SmtpClient("127.0.0.1", CInt(sPort)) With {.EnableSsl = True}
+                                Assert.ThrowsAny(Of Exception)(Sub() oOther.Send("from@test.local", "to@test.local", "Other", "other body"))
+                            End If
                         End With
                     Finally
                         o.frm.Dispose()
