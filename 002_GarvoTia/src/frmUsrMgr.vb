@@ -145,9 +145,7 @@ Partial Class frmUsrMgr
                 m_oUsrAccount.sList = ""
                 Apply()
 
-                If Len(Dir("xyz")) = 0 Then
-                    sDir = f_sBasePath & sel & "\"
-                End If
+                sDir = f_sBasePath & sel & "\"
                 Kill(sDir & "*.*")
                 On Error Resume Next
                 RmDir(sDir)

@@ -137,7 +137,10 @@ Public Class GarvoTiaTests
                          Member(frm, "lbUsrClasses").SelectedItem = "Technik"
                          Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrClass").PerformClick())
                          Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
-                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick())
+                         ' deleted in the user folder, whatever the current folder holds
+                         IO.File.WriteAllText(m_sDir & "xyz", "")
+                         InDir(Sub() Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick()))
+                         Assert.True(IO.File.Exists(m_sDir & "xyz"))
                          Assert.DoesNotContain("emil", LAUM_GetUsrList())
                          Assert.False(IO.Directory.Exists(m_sUsrData & "emil"))
 
