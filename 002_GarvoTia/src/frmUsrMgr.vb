@@ -728,9 +728,10 @@ Partial Class frmUsrMgr
                 ' Datei löschen?
                 If Not AccVb_SilentMode AndAlso MsgBox(f_ml.GetRow(186, "Falscher Benutzername '%0' in der Datei '%1'.", AccVb_Substring(m_oUsrAccount.GetValue(sKey:="usr"), 0, 30), sFile) & vbCr & vbCr & f_ml.GetRow(184, "Diese Benutzer-Accountdatei wurde manipuliert") & "!" & vbCr & vbCr & f_ml.GetRow(185, "Datei löschen?"), MsgBoxStyle.YesNo, Text) = MsgBoxResult.Yes Then
                     LogMgr.LogMsg(Me, "frmUsrMgr.LoadUsrAccount: Delete '" & sFile & "'", 6)
-                    m_oUsrAccount.sList = ""
                     AccVb_DeleteFile(sFile)
                 End If
+                ' kept or not, the file's data are no account of this user
+                m_oUsrAccount.sList = ""
 
             End If
         Else
@@ -742,6 +743,8 @@ Partial Class frmUsrMgr
                 sSec = ""
                 AccVb_DeleteFile(sFile)
             End If
+            ' no data of the previously selected user are left to be stored for this one
+            m_oUsrAccount.sList = ""
 
         End If
         cObjectMgr.DisposeObj(osec)

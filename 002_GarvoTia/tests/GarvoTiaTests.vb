@@ -134,6 +134,13 @@ Public Class GarvoTiaTests
                          Member(frm, "tbNewUsrAccount").Text = "emil"
                          Member(frm, "cbAddUsrAccount").PerformClick()
                          Assert.Contains("emil", LAUM_GetUsrList())
+                         ' a password set while an account whose file cannot be decoded is selected goes to no other account
+                         IO.File.WriteAllText(m_sUsrData & "emil" & IO.Path.DirectorySeparatorChar & "emil.acc", "kaputt")
+                         Member(frm, "lbUsrAccounts").SelectedItem = "dora"
+                         Member(frm, "lbUsrAccounts").SelectedItem = "emil"
+                         Member(frm, "tbNewPwd").Text = "andere9"
+                         Member(frm, "cbNewPwd").PerformClick()
+                         Assert.True(Login("dora", "geheim4"))
                          Member(frm, "lbUsrClasses").SelectedItem = "Technik"
                          Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrClass").PerformClick())
                          Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
