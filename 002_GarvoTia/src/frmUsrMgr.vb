@@ -806,6 +806,8 @@ Partial Class frmUsrMgr
                                    f_ml.GetText(193, "Bitte informieren Sie Ihren System-Betreuer!") + vbCr + "'" & m_oUsrClass.GetValue(sKey:="ucl") & "' <> '" & sSelUsrClass & "'", _
                                    MsgBoxStyle.OkOnly, Text)
                         End If
+                        ' not assigned, as a missing class file: the account's class keeps its options
+                        m_oUsrAccount.SetValue(sKey:="ucl", sValue:="")
                     End If
                 Else
                     LogMgr.LogMsg(Me, "frmUsrMgr.LoadUsrClass: Can not decode user class file '" & sActUsrClassFile & "' for user class '" & sSelUsrClass & "'. Was it manipulated?", 2)
@@ -815,6 +817,7 @@ Partial Class frmUsrMgr
                                f_ml.GetText(193, "Bitte informieren Sie Ihren System-Betreuer!"), _
                                MsgBoxStyle.OkOnly, Text)
                     End If
+                    m_oUsrAccount.SetValue(sKey:="ucl", sValue:="")
 
                 End If
                 cObjectMgr.DisposeObj(osec)

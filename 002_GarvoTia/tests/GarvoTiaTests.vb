@@ -124,6 +124,8 @@ Public Class GarvoTiaTests
         UiThread.Run(Sub()
                          Start()
                          SetLicence("#1#", "#2#", "#3#")
+                         ' a class file that cannot be decoded (written with another key)
+                         IO.File.WriteAllText(m_sUsrData & "Kaputt.ucl", "kaputt")
                          AddUser("dora", "geheim4", "Technik", "#2#")
                          Assert.True(Login("dora", "geheim4"))
                          Assert.True(LAUM_IsUsrOptEnabledIdx(2))
@@ -131,6 +133,14 @@ Public Class GarvoTiaTests
 
                          Dim frm As Form = Garvo("f_oUsrMgr")
                          LAUM_ShowUsrMgr()
+                         ' selecting that class leaves the options of the account's class as they are
+                         Member(frm, "lbUsrAccounts").SelectedItem = "dora"
+                         Member(frm, "lbUsrClasses").SelectedItem = "Kaputt"
+                         IO.File.Delete(m_sUsrData & "Kaputt.ucl")
+                         Member(frm, "lbUsrClasses").SelectedItem = "Technik"
+                         Assert.True(Login("dora", "geheim4"))
+                         Assert.True(LAUM_IsUsrOptEnabledIdx(2))
+
                          Member(frm, "tbNewUsrAccount").Text = "emil"
                          Member(frm, "cbAddUsrAccount").PerformClick()
                          Assert.Contains("emil", LAUM_GetUsrList())
