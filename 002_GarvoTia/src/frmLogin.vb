@@ -240,7 +240,8 @@ L0:
 
         If Len(sCmdLine) Then sCmdLine = "," & sCmdLine
 
-        Shell(sApp & " usr=" & tbUsername.Text & ",pwd=" & m_sCurPwd & ",lang=" & AccVb_LanguageSpecifier.ToString & sCmdLine, aws)
+        ' user and password quoted (a quote in them escaped), so that they stay in the one argument the child reads
+        Shell(sApp & " """ & System.Text.RegularExpressions.Regex.Replace("usr=" & tbUsername.Text & ",pwd=" & m_sCurPwd, "(\\*)""", "$1$1\""") & ",lang=" & AccVb_LanguageSpecifier.ToString & """" & sCmdLine, aws)
 
     End Sub
 

@@ -228,6 +228,10 @@ Public Class GarvoTiaTests
                          Assert.Equal("", ChangePwd("geheim7", "Fritz#neu22", "Fritz#neu22"))
                          CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.Equal("usr=fritz,pwd=Fritz#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
+                         ' a space in the password does not split the argument
+                         Assert.Equal("", ChangePwd("Fritz#neu22", "Fritz neu 33", "Fritz neu 33"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
+                         Assert.Equal("usr=fritz,pwd=Fritz neu 33,lang=" & AccVb_LanguageSpecifier & ",mode=view", ChildArgs("mode=view"))
                      End Sub)
     End Sub
 

@@ -152,12 +152,12 @@ Friend Module TestHost
     End Function
 
     ''' <summary>
-    ''' Starts a child program logged in (LAUM_ShellWithUserAuthentication with sCmdLine); returns the command line
-    ''' it got.
+    ''' Starts a child program logged in (LAUM_ShellWithUserAuthentication with sCmdLine); returns the arguments it
+    ''' got, one a line.
     ''' </summary>
     Friend Function ChildArgs(ByVal sCmdLine As String) As String
         Dim sScript As String = m_sDir & "child.sh"
-        IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "echo ""$@"" > """ & m_sDir & "child.args""" & vbLf)
+        IO.File.WriteAllText(sScript, "#!/bin/sh" & vbLf & "printf '%s\n' ""$@"" > """ & m_sDir & "child.args""" & vbLf)
         IO.File.Delete(m_sDir & "child.args")
         Process.Start("chmod", "+x " & sScript).WaitForExit()
         LAUM_ShellWithUserAuthentication(sScript, sCmdLine)
