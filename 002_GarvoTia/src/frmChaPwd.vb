@@ -109,7 +109,7 @@ Friend Class frmChaPwd
         usrData = oList.sList
         cSEC.Encode(usrData)
 
-        AccVbLib.AccVbLib.AccVb_StoreStringIntoFile(usrData, pwdfile)
+        If Not AccVbLib.AccVbLib.AccVb_StoreStringIntoFile(usrData, pwdfile) Then Err.Raise(75, , "'" & pwdfile & "' not writable")
         ' programs started logged in get the new password
         f_oLogin.PwdChanged(tbPwdNew.Text)
 
@@ -121,7 +121,13 @@ Friend Class frmChaPwd
 
 Error_cbApply:
         AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "Error " & Err.Number & " in ChaPwd: " & Err.Description, cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_ERROR_0)
-        Resume Next
+        ' the password is not changed: the user is told so, as on the refusals above
+        If Not AccVbLib.AccVbLib.AccVb_SilentMode Then
+            MsgBox(f_ml.GetText(169, "Das Passwort konnte nicht geändert werden." & vbCr & "Es gilt weiter das alte Passwort!") & vbCr & vbCr & Err.Description, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, Me.Text)
+        End If
+        ClosePwdDialog()
+        AccVbLib.cObjectMgr.DisposeObj(oList)
+        AccVbLib.cObjectMgr.DisposeObj(cSEC)
 
     End Sub
 	

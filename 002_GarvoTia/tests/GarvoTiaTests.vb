@@ -116,6 +116,10 @@ Public Class GarvoTiaTests
                          CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.False(Login("bert", "geheim2"))
                          Assert.True(Login("bert", "neues12"))
+                         ' an account file that another program holds open: the user is told that the change failed
+                         Using fs As New IO.FileStream(m_sUsrData & "bert" & IO.Path.DirectorySeparatorChar & "bert.acc", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                             Assert.Contains("nicht geändert", ChangePwd("neues12", "neues34", "neues34"))
+                         End Using
                      End Sub)
     End Sub
 
