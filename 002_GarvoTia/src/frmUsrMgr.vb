@@ -148,7 +148,7 @@ Partial Class frmUsrMgr
                 sDir = f_sBasePath & sel & "\"
                 Kill(sDir & "*.*")
                 On Error Resume Next
-                RmDir(sDir)
+                IO.Directory.Delete(sDir, True)
 
                 DisplayUsrAccounts()
 
