@@ -196,6 +196,7 @@ Public Module GarvoTia
 
    If Len(sUsername) = 0 Then
     'no auto-login using commandline, interactive login
+    m_bAutoLogin = False
     f_oLogin.DialogResult = DialogResult.None
     f_oLogin.ShowDialog()
    Else
