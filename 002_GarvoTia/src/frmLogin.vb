@@ -112,6 +112,7 @@ Friend Class frmLogin
                     MsgBox(f_ml.GetText(127, "Die Sperrzeit ist abgelaufen,\nSie können sich nun erneut anmelden!"), , Me.Text)
                 End If
                 LogMgr.LogMsg(Me, "Login: Blocking time is over", LOG_WELL_NOTED)
+                m_iTryCounter = RETRIES_FOR_LOGIN
             End If
             cObjectMgr.DisposeObj(oLoadedUserAccount)
             Exit Function
