@@ -112,6 +112,7 @@ Friend Class frmLogin
                     MsgBox(f_ml.GetText(127, "Die Sperrzeit ist abgelaufen,\nSie können sich nun erneut anmelden!"), , Me.Text)
                 End If
                 LogMgr.LogMsg(Me, "Login: Blocking time is over", LOG_WELL_NOTED)
+                m_iTryCounter = RETRIES_FOR_LOGIN
             End If
             cObjectMgr.DisposeObj(oLoadedUserAccount)
             Exit Function
@@ -240,7 +241,8 @@ L0:
 
         If Len(sCmdLine) Then sCmdLine = "," & sCmdLine
 
-        Shell(sApp & " usr=" & tbUsername.Text & ",pwd=" & m_sCurPwd & ",lang=" & AccVb_LanguageSpecifier.ToString & sCmdLine, aws)
+        ' user and password quoted (a quote in them escaped), so that they stay in the one argument the child reads
+        Shell(sApp & " """ & System.Text.RegularExpressions.Regex.Replace("usr=" & tbUsername.Text & ",pwd=" & m_sCurPwd, "(\\*)""", "$1$1\""") & ",lang=" & AccVb_LanguageSpecifier.ToString & """" & sCmdLine, aws)
 
     End Sub
 

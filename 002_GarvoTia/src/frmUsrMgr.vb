@@ -145,12 +145,10 @@ Partial Class frmUsrMgr
                 m_oUsrAccount.sList = ""
                 Apply()
 
-                If Len(Dir("xyz")) = 0 Then
-                    sDir = f_sBasePath & sel & "\"
-                End If
+                sDir = f_sBasePath & sel & "\"
                 Kill(sDir & "*.*")
                 On Error Resume Next
-                RmDir(sDir)
+                IO.Directory.Delete(sDir, True)
 
                 DisplayUsrAccounts()
 
@@ -730,9 +728,10 @@ Partial Class frmUsrMgr
                 ' Datei löschen?
                 If Not AccVb_SilentMode AndAlso MsgBox(f_ml.GetRow(186, "Falscher Benutzername '%0' in der Datei '%1'.", AccVb_Substring(m_oUsrAccount.GetValue(sKey:="usr"), 0, 30), sFile) & vbCr & vbCr & f_ml.GetRow(184, "Diese Benutzer-Accountdatei wurde manipuliert") & "!" & vbCr & vbCr & f_ml.GetRow(185, "Datei löschen?"), MsgBoxStyle.YesNo, Text) = MsgBoxResult.Yes Then
                     LogMgr.LogMsg(Me, "frmUsrMgr.LoadUsrAccount: Delete '" & sFile & "'", 6)
-                    m_oUsrAccount.sList = ""
                     AccVb_DeleteFile(sFile)
                 End If
+                ' kept or not, the file's data are no account of this user
+                m_oUsrAccount.sList = ""
 
             End If
         Else
@@ -744,6 +743,8 @@ Partial Class frmUsrMgr
                 sSec = ""
                 AccVb_DeleteFile(sFile)
             End If
+            ' no data of the previously selected user are left to be stored for this one
+            m_oUsrAccount.sList = ""
 
         End If
         cObjectMgr.DisposeObj(osec)
@@ -805,6 +806,8 @@ Partial Class frmUsrMgr
                                    f_ml.GetText(193, "Bitte informieren Sie Ihren System-Betreuer!") + vbCr + "'" & m_oUsrClass.GetValue(sKey:="ucl") & "' <> '" & sSelUsrClass & "'", _
                                    MsgBoxStyle.OkOnly, Text)
                         End If
+                        ' not assigned, as a missing class file: the account's class keeps its options
+                        m_oUsrAccount.SetValue(sKey:="ucl", sValue:="")
                     End If
                 Else
                     LogMgr.LogMsg(Me, "frmUsrMgr.LoadUsrClass: Can not decode user class file '" & sActUsrClassFile & "' for user class '" & sSelUsrClass & "'. Was it manipulated?", 2)
@@ -814,6 +817,7 @@ Partial Class frmUsrMgr
                                f_ml.GetText(193, "Bitte informieren Sie Ihren System-Betreuer!"), _
                                MsgBoxStyle.OkOnly, Text)
                     End If
+                    m_oUsrAccount.SetValue(sKey:="ucl", sValue:="")
 
                 End If
                 cObjectMgr.DisposeObj(osec)

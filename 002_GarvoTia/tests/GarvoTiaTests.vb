@@ -116,6 +116,10 @@ Public Class GarvoTiaTests
                          CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.False(Login("bert", "geheim2"))
                          Assert.True(Login("bert", "neues12"))
+                         ' an account file that another program holds open: the user is told that the change failed
+                         Using fs As New IO.FileStream(m_sUsrData & "bert" & IO.Path.DirectorySeparatorChar & "bert.acc", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                             Assert.Contains("nicht geändert", ChangePwd("neues12", "neues34", "neues34"))
+                         End Using
                      End Sub)
     End Sub
 
@@ -124,6 +128,8 @@ Public Class GarvoTiaTests
         UiThread.Run(Sub()
                          Start()
                          SetLicence("#1#", "#2#", "#3#")
+                         ' a class file that cannot be decoded (written with another key)
+                         IO.File.WriteAllText(m_sUsrData & "Kaputt.ucl", "kaputt")
                          AddUser("dora", "geheim4", "Technik", "#2#")
                          Assert.True(Login("dora", "geheim4"))
                          Assert.True(LAUM_IsUsrOptEnabledIdx(2))
@@ -131,13 +137,31 @@ Public Class GarvoTiaTests
 
                          Dim frm As Form = Garvo("f_oUsrMgr")
                          LAUM_ShowUsrMgr()
+                         ' selecting that class leaves the options of the account's class as they are
+                         Member(frm, "lbUsrAccounts").SelectedItem = "dora"
+                         Member(frm, "lbUsrClasses").SelectedItem = "Kaputt"
+                         IO.File.Delete(m_sUsrData & "Kaputt.ucl")
+                         Member(frm, "lbUsrClasses").SelectedItem = "Technik"
+                         Assert.True(Login("dora", "geheim4"))
+                         Assert.True(LAUM_IsUsrOptEnabledIdx(2))
+
                          Member(frm, "tbNewUsrAccount").Text = "emil"
                          Member(frm, "cbAddUsrAccount").PerformClick()
                          Assert.Contains("emil", LAUM_GetUsrList())
+                         ' a password set while an account whose file cannot be decoded is selected goes to no other account
+                         IO.File.WriteAllText(m_sUsrData & "emil" & IO.Path.DirectorySeparatorChar & "emil.acc", "kaputt")
+                         Member(frm, "lbUsrAccounts").SelectedItem = "dora"
+                         Member(frm, "lbUsrAccounts").SelectedItem = "emil"
+                         Member(frm, "tbNewPwd").Text = "andere9"
+                         Member(frm, "cbNewPwd").PerformClick()
+                         Assert.True(Login("dora", "geheim4"))
                          Member(frm, "lbUsrClasses").SelectedItem = "Technik"
                          Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrClass").PerformClick())
                          Assert.False(IO.File.Exists(m_sUsrData & "Technik.ucl"))
-                         Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick())
+                         ' deleted in the user folder, whatever the current folder holds
+                         IO.File.WriteAllText(m_sDir & "xyz", "")
+                         InDir(Sub() Answering(DialogResult.Yes, Sub() Member(frm, "cbDeleteUsrAccount").PerformClick()))
+                         Assert.True(IO.File.Exists(m_sDir & "xyz"))
                          Assert.DoesNotContain("emil", LAUM_GetUsrList())
                          Assert.False(IO.Directory.Exists(m_sUsrData & "emil"))
 
@@ -208,6 +232,10 @@ Public Class GarvoTiaTests
                          Assert.Equal("", ChangePwd("geheim7", "Fritz#neu22", "Fritz#neu22"))
                          CType(Garvo("f_oChaPwd"), Form).Hide()
                          Assert.Equal("usr=fritz,pwd=Fritz#neu22,lang=" & AccVb_LanguageSpecifier, ChildArgs(""))
+                         ' a space in the password does not split the argument
+                         Assert.Equal("", ChangePwd("Fritz#neu22", "Fritz neu 33", "Fritz neu 33"))
+                         CType(Garvo("f_oChaPwd"), Form).Hide()
+                         Assert.Equal("usr=fritz,pwd=Fritz neu 33,lang=" & AccVb_LanguageSpecifier & ",mode=view", ChildArgs("mode=view"))
                      End Sub)
     End Sub
 
