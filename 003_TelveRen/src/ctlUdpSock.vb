@@ -641,14 +641,30 @@ Enqueue:
         If m_i64FirstByteReceived = 0 Then
             m_i64FirstByteReceived = Now.Ticks
         End If
-        Dim aby As Byte() = uc.EndReceive(ar, us.iep)
-        m_i64LastByteReceived = Now.Ticks
-        If IsHandleCreated Then
-            Me.BeginInvoke(New delegateReceiveData(AddressOf ReceiveHandler), aby, us)
+        Dim aby As Byte() = Nothing
+        Try
+            aby = uc.EndReceive(ar, us.iep)
+        Catch ex As Exception
+            ' e.g. a port unreachable reply to an earlier send (10054): reported, and the loop goes
+            ' on; a client closed meanwhile (StopUdp) reports nothing
+            If Not m_bClosing AndAlso uc.Client IsNot Nothing AndAlso IsHandleCreated Then
+                BeginInvoke(New delegateError(AddressOf ErrorHandler),
+                            eNetworkError.SocketException,
+                            "UdpSock.ReceiveCallback", "", ex)
+            End If
+        End Try
+        If aby IsNot Nothing Then
+            m_i64LastByteReceived = Now.Ticks
+            If IsHandleCreated Then
+                Me.BeginInvoke(New delegateReceiveData(AddressOf ReceiveHandler), aby, us)
+            End If
         End If
         ' Re-arms the receive on the same client, passing the sender endpoint along. The loop
-        ' continues until the client is closed or replaced.
-        us.uc.BeginReceive(AddressOf ReceiveCallback, us)
+        ' continues until the client is closed (also while this callback runs) or replaced.
+        Try
+            us.uc.BeginReceive(AddressOf ReceiveCallback, us)
+        Catch ex As Exception When m_bClosing OrElse uc.Client Is Nothing
+        End Try
     End Sub
 
 #Region "Public event handler methods"

@@ -232,6 +232,46 @@ Public Class SocketJobsTests
     End Sub
 
     ''' <summary>
+    ''' Job 2: a row told to receive again and again while datagrams keep arriving (each Receive closes
+    ''' the client whose receive may be completing just then) goes on, and still receives.
+    ''' </summary>
+    <Fact>
+    Public Sub UdpReceiveAgainWhileDataArrives()
+        UiThread.Run(
+            Sub()
+                UdpMgr.Init(Nothing, 3)
+                Dim oB As ctlUdpSock = UdpMgr.Connect("127.0.0.1", "0")
+                Dim iIn As Integer = 0, bStop As Boolean = False
+                Dim hIn As ctlUdpSock.evUdpDataArrivalEventHandler = Sub(o, aby) iIn += 1
+                AddHandler oB.evUdpDataArrival, hIn
+                Try
+                    Assert.True(oB.Receive(0, "127.0.0.1"))
+                    Dim iep As New IPEndPoint(IPAddress.Loopback, oB.LocalPort)
+                    Dim oPeer As New Threading.Thread(Sub()
+                                                          Using uc As New UdpClient
+                                                              While Not bStop
+                                                                  uc.Send(New Byte(9) {}, 10, iep)
+                                                              End While
+                                                          End Using
+                                                      End Sub)
+                    oPeer.Start()
+                    ' one may fail as "in use": Mono closes a socket only when the receive on it has ended
+                    For i As Integer = 1 To 200
+                        oB.Receive(iep.Port, "127.0.0.1")
+                        UiThread.WaitFor(Function() False, 10)
+                    Next
+                    Assert.True(UiThread.WaitFor(Function() oB.Receive(iep.Port, "127.0.0.1")))
+                    iIn = 0
+                    Assert.True(UiThread.WaitFor(Function() iIn > 0))
+                Finally
+                    bStop = True
+                    RemoveHandler oB.evUdpDataArrival, hIn
+                    oB.StopUdp()
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
     ''' Job 3: ping on 127.0.0.1 answers (again with an interval); 127.255.255.255, the loopback net's
     ''' broadcast, is the only loopback address that ICMP does not reach here (every other 127.x answers).
     ''' </summary>
