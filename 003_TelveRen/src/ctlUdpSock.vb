@@ -495,6 +495,8 @@ Enqueue:
     Public Function StopUdp() As Boolean
 
         m_qDataSnd.Clear()
+        m_ufGather = Nothing
+        timWork.Stop()
         m_i64SndBytes = 0
         m_i64RcvBytes = 0
         m_i64SndPackets = 0

@@ -200,6 +200,10 @@ Public Class SocketJobsTests
                     Assert.True(UiThread.WaitFor(Function() oB.RemoteHostName = "localhost"))
                     Click(Child(oB, "labStatus"), MouseButtons.Left)
                     Assert.Contains("4009 bytes received", TextWindow("UDP/IP socket status"))
+                    ' stopped right after the send of 1504 bytes: the last 50, still gathered, do not follow
+                    Assert.True(oA.Send(New Byte(1503) {}, "127.0.0.1", iPort))
+                    oA.StopUdp()
+                    Assert.False(UiThread.WaitFor(Function() loIn.Last.Length = 50, 1000))
                 Finally
                     RemoveHandler oB.evUdpDataArrival, hIn
                     For Each o As ctlUdpSock In {oA, oB, oC}
