@@ -90,7 +90,9 @@ Inherits AccVbLib.AccVbUserControl
         '---- enable input by empty string -- disables action
         If Len(sIpa) = 0 Then
             ' A fresh index makes any reply still in flight stale, so it cannot overwrite the idle
-            ' state.
+            ' state; without an address the timer's ticks ping nothing.
+            m_Ipa = Nothing
+            m_IpaPending = Nothing
             m_i64CallCtr += 1
             ResultHandler(sIpa, "", m_i64CallCtr, PINGINFOSTAT.PIS_Idle)
             SetIpAddress = True

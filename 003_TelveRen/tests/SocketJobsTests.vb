@@ -295,6 +295,9 @@ Public Class SocketJobsTests
                     Assert.True(UiThread.WaitFor(Function() loStat.Where(Function(e) e = ctlPingInfo.PINGINFOSTAT.PIS_ReplyOK).Count >= 2, 6000))
                     Assert.StartsWith("OK: ", oPing.GetPingInfo)
                     Assert.Equal(Drawing.Color.Lime, labPing.BackColor)
+                    ' an empty address ends the pinging, with the interval still set
+                    Assert.True(oPing.SetIpAddress(""))
+                    Assert.False(UiThread.WaitFor(Function() oPing.GetPingInfoStatus <> ctlPingInfo.PINGINFOSTAT.PIS_Idle, 2500))
                     Assert.True(oPing.SetInterval(0))
                     oPing.SetIpAddress("127.255.255.255")
                     Assert.True(UiThread.WaitFor(Function() oPing.GetPingInfoStatus <> ctlPingInfo.PINGINFOSTAT.PIS_Busy, 15000))
