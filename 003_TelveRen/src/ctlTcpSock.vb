@@ -201,9 +201,6 @@ Public Class ctlTcpSock
     End Function
 
     Public Function Connect(ByVal sHostNameOrAddress As String, ByVal sTcpPort As String, Optional ByVal bNoDelay As Boolean = True) As Boolean
-        ' new connection request
-        InitConnection()
-
         If Me.IsHandleCreated = False Then
             RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_SocketNotCreated, 0, "", _
                                                             "TcpSocket.Connect", "Cannot connect while handle for usercontrol 'TcpSocket' isn't created"))
@@ -212,9 +209,7 @@ Public Class ctlTcpSock
 
         Dim cep As IPEndPoint = GetCEP(sHostNameOrAddress, sTcpPort, "Connect")
         If cep Is Nothing Then
-            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_CannotCreateCEP, 0, _
-                                                            sHostNameOrAddress & ":" & sTcpPort, "TcpSocket.Connect", _
-                                                            "Cannot create CEP from parameters " & sHostNameOrAddress & ":" & sTcpPort))
+            ' GetCEP() on failure has already raised the evNetworkError event
             Return (False)
         End If
         If IsBusy Then
@@ -223,6 +218,8 @@ Public Class ctlTcpSock
             Return (False)
         End If
 
+        ' new connection request
+        InitConnection()
         m_bNoDelay = bNoDelay
         ResetSocket()
         m_sbc = New cSockBufCep
@@ -292,6 +289,7 @@ Public Class ctlTcpSock
             m_arLastSend = m_sbc.Socket.BeginSend(aby, 0, aby.Length, SocketFlags.None, AddressOf SendCallback, m_sbc)
         Catch ex As Exception
             ErrorHandler(cNetworkError.eNetworkError.BeginSendFailed, "TcpSock.Send", "BeginSend failed", ex)
+            Return (False)
         End Try
 
         Return (True)
@@ -545,6 +543,8 @@ Public Class ctlTcpSock
             ' Acknowledge the connection request by the remote device.
             If Me.IsHandleCreated Then
                 Me.BeginInvoke(New delegateAccept(AddressOf RequestHandler), acceptedSbc)
+            Else
+                cObjectMgr.DisposeObj(acceptedSbc)
             End If
 
         Catch exdisp As System.ObjectDisposedException
@@ -768,6 +768,8 @@ Public Class ctlTcpSock
 
         If m_sbc IsNot Nothing AndAlso (Not m_sbc.bDisconnecting) Then
             RaiseEvent evTcpRequest(Me, sbc)
+        Else
+            cObjectMgr.DisposeObj(sbc)
         End If
     End Sub
 
