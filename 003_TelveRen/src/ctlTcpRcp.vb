@@ -579,8 +579,9 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
                     sSubStr = Replace(sSubStr, "cmd=", "rsp=")
                     Send(sSubStr & " OK" & vbCrLf)
                     ' Removes the line from its first character through its terminator, so
-                    ' protocol detection never sees the probe.
+                    ' protocol detection never sees the probe; the search goes on where it began.
                     sData = AccVb_Substring(sData, 0, iKey - 1) & AccVb_Substring(sData, iPosAfter - 1, -1)
+                    iPos = iKey - 1
                 End If
             End If
             iPos = InStr(iPos + 1, sData, tokenAlive)
