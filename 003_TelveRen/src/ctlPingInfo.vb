@@ -247,6 +247,9 @@ Inherits AccVbLib.AccVbUserControl
     '--------------------------------------------------------
     ' PingInfo callback
     Private Sub PingCompletedCallback(ByVal sender As Object, ByVal e As PingCompletedEventArgs)
+        ' each request has a Ping of its own: released with its answer
+        RemoveHandler DirectCast(sender, Ping).PingCompleted, AddressOf PingCompletedCallback
+        DirectCast(sender, Ping).Dispose()
         ' receive data from caller
         Dim od As MyAsyncCallData = CType(e.UserState, MyAsyncCallData)
         Dim sIpa As String = od.GetRequestedIpa()
