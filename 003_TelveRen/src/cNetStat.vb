@@ -53,7 +53,12 @@ Public Class cNetStat
     Public Sub GetPortInfoAsync(iPort As Integer, Optional sTransportLayerProtocol As String = "TCP", Optional oUserData As Object = Nothing)
         Task.Run(
             Async Function()
-                Dim loci As List(Of cConnectionInfo) = Await CheckLocalIpPort(iPort, sTransportLayerProtocol)
+                Dim loci As New List(Of cConnectionInfo)
+                Try
+                    loci = Await CheckLocalIpPort(iPort, sTransportLayerProtocol)
+                Catch ex As Exception
+                    ' netstat could not run: the answer comes without owners
+                End Try
                 ' Invoke blocks this worker until the handler has run on the control's thread.
                 m_oGuiControl.Invoke(New Action(Sub() RaiseEvent evPortInfo(Me, iPort, sTransportLayerProtocol, loci, oUserData)))
             End Function
@@ -72,10 +77,10 @@ Public Class cNetStat
             ' Drops blank and title lines. The column header line has enough words to pass
             ' here, but its "Local" cell has no colon and is dropped at the port check.
             If cols.Length <= 3 Then Continue For
-            ' net-tools: "tcp Recv-Q Send-Q Local Foreign [State] PID/Program" gives the Windows columns
+            ' net-tools: "tcp[6] Recv-Q Send-Q Local Foreign [State] PID/Program" gives the Windows columns
             If m_bUnix Then
                 Dim sWinCols(cols.Length - 3) As String
-                sWinCols(0) = UCase(cols(0))
+                sWinCols(0) = Replace(UCase(cols(0)), "6", "")
                 For jj As Integer = 3 To cols.Length - 1
                     sWinCols(jj - 2) = cols(jj)
                 Next jj
@@ -83,9 +88,10 @@ Public Class cNetStat
                 cols = sWinCols
             End If
             Dim sCep As String = cols(eNetStatCols.LocalCep)
-            Dim portIp() As String = sCep.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
-            If portIp.Length <> 2 Then Continue For
-            Dim iPortNodeListener As Integer = AccVb_String2Int32(portIp(1))
+            ' the port follows the last colon, also after an IPv6 address ("[::]:135", ":::135")
+            Dim portIp() As String = sCep.Split(New Char() {":"c})
+            If portIp.Length < 2 Then Continue For
+            Dim iPortNodeListener As Integer = AccVb_String2Int32(portIp(portIp.Length - 1))
             If iPortNodeListener <> iPort Then Continue For
             ' The comparison is case-sensitive, so the caller must pass "TCP" or "UDP" in
             ' upper case.
@@ -117,13 +123,14 @@ Public Class cNetStat
             .UseShellExecute = False,
             .CreateNoWindow = True
         }
-        Dim proc As New Process With {.StartInfo = psi}
-        proc.Start()
-        ' Reading all output before waiting lets the process finish writing even when the pipe
-        ' buffer fills.
-        Dim sResult As String = proc.StandardOutput.ReadToEnd()
-        Await Task.Run(Sub() proc.WaitForExit())
-        Return sResult
+        Using proc As New Process With {.StartInfo = psi}
+            proc.Start()
+            ' Reading all output before waiting lets the process finish writing even when the pipe
+            ' buffer fills.
+            Dim sResult As String = proc.StandardOutput.ReadToEnd()
+            Await Task.Run(Sub() proc.WaitForExit())
+            Return sResult
+        End Using
     End Function
 
     ''' <summary>
@@ -131,8 +138,9 @@ Public Class cNetStat
     ''' </summary>
     Private Function GetProcessNameById(pid As Integer) As String
         Try
-            Dim p As Process = Process.GetProcessById(pid)
-            Return p.ProcessName
+            Using p As Process = Process.GetProcessById(pid)
+                Return p.ProcessName
+            End Using
         Catch ex As Exception
             Return "?"
         End Try
