@@ -209,7 +209,9 @@ Public Class ctlTcpSock
 
         Dim cep As IPEndPoint = GetCEP(sHostNameOrAddress, sTcpPort, "Connect")
         If cep Is Nothing Then
-            ' GetCEP() on failure has already raised the evNetworkError event
+            RaiseEvent evNetworkError(Me, New cNetworkError(cNetworkError.eNetworkError.ConnectFailed_CannotCreateCEP, 0, _
+                                                            sHostNameOrAddress & ":" & sTcpPort, "TcpSocket.Connect", _
+                                                            "Cannot create CEP from parameters " & sHostNameOrAddress & ":" & sTcpPort))
             Return (False)
         End If
         If IsBusy Then
