@@ -414,8 +414,7 @@ namespace EllaVel
 
 		private void Control_Click(object sender, EventArgs e)
 		{
-			System.Windows.Forms.Control C = sender as System.Windows.Forms.Control;
-			SelectControl(C);
+			SelectControl(sender as System.Windows.Forms.Control);
 		}
 
 		public void SelectControl(System.Windows.Forms.Control C)
