@@ -241,7 +241,7 @@ namespace EllaVel
 		/// </summary>
 		public void Rebuild()
 		{
-			int iYoffset, iXoffset, iN, iNumIncluded;
+			int iYoffset, iXoffset, iN;
 
 			if (m_loctlItems.Count == 0)
 				panelControls.Controls.Clear();
@@ -278,7 +278,6 @@ namespace EllaVel
 				// loop through items, setting locations and sizes
 				iYoffset = 0;
 				iN = m_iTopItem;
-				iNumIncluded = 0;
 				// Indices placed in this pass, so the cleanup below keeps exactly these on the
 				// panel.
 				System.Collections.Generic.List<int> Added = new System.Collections.Generic.List<int>();
@@ -297,7 +296,6 @@ namespace EllaVel
 					{
 						iCol = 1;
 						iYoffset += Ctl.Height;
-						iNumIncluded += m_iCols;
 					}
 
 					iN++;
@@ -337,7 +335,6 @@ namespace EllaVel
 				// loop through items, setting locations and sizes
 				iXoffset = 0;
 				iN = m_iTopItem;
-				iNumIncluded = 0;
 				// Unlike the vertical branch, this one rebuilds the panel's children from scratch
 				// on every pass.
 				panelControls.Controls.Clear();
@@ -356,7 +353,6 @@ namespace EllaVel
 					{
 						iRow = 1;
 						iXoffset += Ctl.Width;
-						iNumIncluded += m_iRows;
 					}
 
 					iN++;
