@@ -229,7 +229,7 @@ namespace EllaVel
 
 		public void Clear()
 		{
-			DetachAllClickEvents();
+			RemoveAllItems();
 			m_loctlItems.Clear();
 			Rebuild();
 		}
@@ -399,7 +399,7 @@ namespace EllaVel
 					DetachClickEvents(C);
 		}
 
-		private void DetachAllClickEvents()
+		private void RemoveAllItems()
 		{
 			// The batch suppresses the Rebuild that each RemoveAt would otherwise run.
 			BeginUpdate();
