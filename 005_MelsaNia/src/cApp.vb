@@ -74,9 +74,9 @@ Public Class cApp
                 AddHandler TelveRen.HostTab.evGetLocalPort, AddressOf HosttabNeedsLocalPortHandler
                 AddHandler TelveRen.HostTab.evGetLocalPwd, AddressOf HosttabNeedsLocalPwdHandler
                 AddHandler TelveRen.HostTab.evHostTabReady, AddressOf HosttabReadyHandler
-                sHostTabName = AccFileMgr.DynDir.GetDirPath(0) & "hosts.txt"
+                sHostTabName = AccFileMgr.DynDir.GetDirPath(PATHTYPES.PT_NET) & fnameHostTab
                 ' The port falls back to "23" when amsrcpport is missing from the config.
-                TelveRen.HostTab.Check(sHostTabName, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", m_spfCfg.GetValue("amsrcpport", "23"), m_spfCfg.GetValue("amsrcppwd", "<default-rcp-password>"))
+                TelveRen.HostTab.Check(sHostTabName, AccFileMgr.DynDir.GetDirPath(PATHTYPES.PT_LANGUAGE) & fnameHostServices, "KI", m_spfCfg.GetValue("amsrcpport", "23"), m_spfCfg.GetValue("amsrcppwd", "<default-rcp-password>"))
 
             Case PROLOG_STATES.PS_HOSTTABREADY
                 'Load the other config parameters
