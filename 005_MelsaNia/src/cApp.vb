@@ -51,7 +51,7 @@ Public Class cApp
                 ' init multipoint file access
                 m_sMpfReturn = AccFileMgr.cMultipointFileX.MPF_Init("", True, 20UI)
                 ' init AccVbLib before calling any functions, access to mpf no longer possible
-                AccVb_Init("CommandShell", "2.1.2.6", "de-DE", True, ",", Nothing)
+                AccVb_Init("CommandShell", MINVER_LANGUAGEFILE, "de-DE", True, ",", Nothing)
                 LogMgr.TempLogging("03", "Prolog")
 
                 ' read in the configs in the given order via "::" seperated list

@@ -77,7 +77,7 @@ Inherits cRcpClntNplBase
     ' ------------- Class methods -------------
 
     Public Sub New()
-        MyBase.New(cnstLocalProtocol, "AMS_RCP", Common.CommandApp.HostName, "<RCP_PASSWORD>", "1.12.0")
+        MyBase.New(cnstLocalProtocol, "AMS_RCP", Common.CommandApp.HostName, "<RCP_PASSWORD>", MINVER_AMS_RCP)
         AddHandler MyBase.evRcpLoginOk, AddressOf EventhandlerLoginOk
         AddHandler MyBase.evRcpLineReceived, AddressOf EventhandlerRcpLineReceived
         AddHandler MyBase.evRcpError, AddressOf EventhandlerRcpError
@@ -112,7 +112,7 @@ Inherits cRcpClntNplBase
         ' A fresh id for each connection. Replies are matched against it in
         ' EventhandlerRcpLineReceived.
         m_i64CmdId = AccVb_GetUniqueInt64()
-        Return RcpConnect(sIpa, sHostName, sTcpPort, sRcpPwd, Nothing, 30, False)
+        Return RcpConnect(sIpa, sHostName, sTcpPort, sRcpPwd, Nothing, RCPTIMEOUT, False)
     End Function
 
     Public Sub Disconnect()
@@ -463,7 +463,7 @@ Inherits cRcpClntNplBase
                     sAlarmType = "RDI"
                 End If
                 SendCmd("call" & vbTab & "title=" & m_oTask.GetValue("alarm", "") & vbTab & "type=" & sAlarmType _
-                        , eRcpStat.RS_call_sent, 300)
+                        , eRcpStat.RS_call_sent, cnstTimeoutRcpCmdCall)
                 Exit Sub
             Else
                 ' Without a call the chain goes straight on as if the call was accepted. This
