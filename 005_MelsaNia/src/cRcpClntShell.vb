@@ -156,7 +156,7 @@ Inherits cRcpClntNplBase
         ' Replies carrying another command id are only logged. bProcessed is already True at this
         ' point, so the base class does not handle them either.
         If AccVb_String2Int64(sId) <> m_i64CmdId Then
-            LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, 2)
+            LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, cLogMgr.LT_WARNING)
             cObjectMgr.DisposeObj(oRcpLine)
             Exit Sub
         End If
@@ -691,7 +691,7 @@ Inherits cRcpClntNplBase
             sModule = sModule & ": "
         End If
 
-        LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " receives TcpError: Status=" & GetStatus() & ", Msg=" & sModule & sMsg, 3)
+        LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " receives TcpError: Status=" & GetStatus() & ", Msg=" & sModule & sMsg, cLogMgr.LT_ERROR)
 
         ' After RS_error, Disconnect below switches the status to RS_idle. Idle keeps the static
         ' colour, so the caller sees "idle" in red as the last status.

@@ -223,7 +223,7 @@ Friend Class frmCmdCtrl
 		' AccVb_Terminate instead.
 		If (AccVb_AppStatus <> APPSTATUS.APPSTATUS_STOPPING) AndAlso (AccVb_AppStatus <> APPSTATUS.APPSTATUS_STOPPED) Then
 			e.Cancel = True
-			LogMgr.LogMsg(Me, "Auftragsbearbeitung wurde vom Anwender abgebrochen, Programm wird beendet!", 0)
+			LogMgr.LogMsg(Me, "Auftragsbearbeitung wurde vom Anwender abgebrochen, Programm wird beendet!", cLogMgr.LT_INFO)
 			AccVb_Terminate("Programmabbruch durch Anwender")
 		End If
 		
@@ -354,9 +354,9 @@ Friend Class frmCmdCtrl
 				lTimeOutCnt -= 1
 			Else
 				If m_bAborted Then
-					LogMgr.LogMsg(Me, "Auftragsbearbeitung abgebrochen, Programm beendet sich!", 0)
+					LogMgr.LogMsg(Me, "Auftragsbearbeitung abgebrochen, Programm beendet sich!", cLogMgr.LT_INFO)
 				Else
-					LogMgr.LogMsg(Me, "Auftragsbearbeitung abgeschlossen, Programm beendet sich!", 0)
+					LogMgr.LogMsg(Me, "Auftragsbearbeitung abgeschlossen, Programm beendet sich!", cLogMgr.LT_INFO)
 				End If
 				AccVb_Terminate("Auftragsbearbeitung abgeschlossen")
 			End If
