@@ -211,7 +211,7 @@ ErrHandler:
 
     ' Call this function like this to change the value of a parameter
     ' that is automatically saved:
-    '     Call g_cApp.ChangeParam("MyParamName", MyParamValue)
+    '     Call CommandApp.ChangeParam("MyParamName", MyParamValue)
     Public Sub ChangeParam(ByVal sName As String, ByVal sValue As String)
         ' Changes are ignored before the config exists or after termination has released it.
         If m_spfCfg Is Nothing Then Exit Sub
