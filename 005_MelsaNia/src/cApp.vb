@@ -51,7 +51,7 @@ Public Class cApp
                 ' init multipoint file access
                 m_sMpfReturn = AccFileMgr.cMultipointFileX.MPF_Init("", True, 20UI)
                 ' init AccVbLib before calling any functions, access to mpf no longer possible
-                AccVb_Init("CommandShell", "2.1.2.6", "de-DE", True, ",", Nothing)
+                AccVb_Init("CommandShell", MINVER_LANGUAGEFILE, "de-DE", True, ",", Nothing)
                 LogMgr.TempLogging("03", "Prolog")
 
                 ' read in the configs in the given order via "::" seperated list
@@ -74,9 +74,9 @@ Public Class cApp
                 AddHandler TelveRen.HostTab.evGetLocalPort, AddressOf HosttabNeedsLocalPortHandler
                 AddHandler TelveRen.HostTab.evGetLocalPwd, AddressOf HosttabNeedsLocalPwdHandler
                 AddHandler TelveRen.HostTab.evHostTabReady, AddressOf HosttabReadyHandler
-                sHostTabName = AccFileMgr.DynDir.GetDirPath(0) & "hosts.txt"
+                sHostTabName = AccFileMgr.DynDir.GetDirPath(PATHTYPES.PT_NET) & fnameHostTab
                 ' The port falls back to "23" when amsrcpport is missing from the config.
-                TelveRen.HostTab.Check(sHostTabName, AccFileMgr.DynDir.GetDirPath(5) & "HostServices.csv", "KI", m_spfCfg.GetValue("amsrcpport", "23"), m_spfCfg.GetValue("amsrcppwd", "<default-rcp-password>"))
+                TelveRen.HostTab.Check(sHostTabName, AccFileMgr.DynDir.GetDirPath(PATHTYPES.PT_LANGUAGE) & fnameHostServices, "KI", m_spfCfg.GetValue("amsrcpport", "23"), m_spfCfg.GetValue("amsrcppwd", "<default-rcp-password>"))
 
             Case PROLOG_STATES.PS_HOSTTABREADY
                 'Load the other config parameters
@@ -211,7 +211,7 @@ ErrHandler:
 
     ' Call this function like this to change the value of a parameter
     ' that is automatically saved:
-    '     Call g_cApp.ChangeParam("MyParamName", MyParamValue)
+    '     Call CommandApp.ChangeParam("MyParamName", MyParamValue)
     Public Sub ChangeParam(ByVal sName As String, ByVal sValue As String)
         ' Changes are ignored before the config exists or after termination has released it.
         If m_spfCfg Is Nothing Then Exit Sub

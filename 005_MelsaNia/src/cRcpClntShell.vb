@@ -77,7 +77,7 @@ Inherits cRcpClntNplBase
     ' ------------- Class methods -------------
 
     Public Sub New()
-        MyBase.New(cnstLocalProtocol, "AMS_RCP", Common.CommandApp.HostName, "<RCP_PASSWORD>", "1.12.0")
+        MyBase.New(cnstLocalProtocol, "AMS_RCP", Common.CommandApp.HostName, "<RCP_PASSWORD>", MINVER_AMS_RCP)
         AddHandler MyBase.evRcpLoginOk, AddressOf EventhandlerLoginOk
         AddHandler MyBase.evRcpLineReceived, AddressOf EventhandlerRcpLineReceived
         AddHandler MyBase.evRcpError, AddressOf EventhandlerRcpError
@@ -112,7 +112,7 @@ Inherits cRcpClntNplBase
         ' A fresh id for each connection. Replies are matched against it in
         ' EventhandlerRcpLineReceived.
         m_i64CmdId = AccVb_GetUniqueInt64()
-        Return RcpConnect(sIpa, sHostName, sTcpPort, sRcpPwd, Nothing, 30, False)
+        Return RcpConnect(sIpa, sHostName, sTcpPort, sRcpPwd, Nothing, RCPTIMEOUT, False)
     End Function
 
     Public Sub Disconnect()
@@ -156,7 +156,7 @@ Inherits cRcpClntNplBase
         ' Replies carrying another command id are only logged. bProcessed is already True at this
         ' point, so the base class does not handle them either.
         If AccVb_String2Int64(sId) <> m_i64CmdId Then
-            LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, 2)
+            LogMgr.LogMsg(Me, Me.GetType.ToString & ".EventhandlerRcpLineReceived with wrong cmd id=" & sId, cLogMgr.LT_WARNING)
             cObjectMgr.DisposeObj(oRcpLine)
             Exit Sub
         End If
@@ -463,7 +463,7 @@ Inherits cRcpClntNplBase
                     sAlarmType = "RDI"
                 End If
                 SendCmd("call" & vbTab & "title=" & m_oTask.GetValue("alarm", "") & vbTab & "type=" & sAlarmType _
-                        , eRcpStat.RS_call_sent, 300)
+                        , eRcpStat.RS_call_sent, cnstTimeoutRcpCmdCall)
                 Exit Sub
             Else
                 ' Without a call the chain goes straight on as if the call was accepted. This
@@ -691,7 +691,7 @@ Inherits cRcpClntNplBase
             sModule = sModule & ": "
         End If
 
-        LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " receives TcpError: Status=" & GetStatus() & ", Msg=" & sModule & sMsg, 3)
+        LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sRcpName & " receives TcpError: Status=" & GetStatus() & ", Msg=" & sModule & sMsg, cLogMgr.LT_ERROR)
 
         ' After RS_error, Disconnect below switches the status to RS_idle. Idle keeps the static
         ' colour, so the caller sees "idle" in red as the last status.
