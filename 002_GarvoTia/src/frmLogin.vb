@@ -5,7 +5,7 @@ Friend Class frmLogin
 
     Const RETRIES_FOR_LOGIN As Short = 3
     Dim m_iTryCounter As Short = 0
-    Dim m_oUserAccount As cStringList
+    Dim m_oUsrClass As cStringList
     Dim m_abUsrOpts() As Boolean
     Dim m_sCurPwd As String = ""
 
@@ -125,7 +125,7 @@ Friend Class frmLogin
         sUserClassFileName = oLoadedUserAccount.GetValue("ucl", "")
 
         If Len(sUserClassFileName) = 0 Then
-            cObjectMgr.DisposeObj(m_oUserAccount)
+            cObjectMgr.DisposeObj(m_oUsrClass)
             LogMgr.LogMsg(Me, "Login failed: No user class specified for this user!", LOG_ERROR)
             If Not AccVb_SilentMode Then
                 MsgBox(f_ml.GetText(135, "Diesem Benutzernamen wurde noch keine Benutzerklasse zugewiesen.\nDaher ist keine Anmeldung möglich.\n\nBitten Sie Ihren System-Betreuer, Ihnen eine Benutzerklasse zuzuweisen!"), , Me.Text)
@@ -137,7 +137,7 @@ Friend Class frmLogin
         sFileName = f_sBasePath & sUserClassFileName & ".ucl"
 
         If Not System.IO.File.Exists(sFileName) Then
-            cObjectMgr.DisposeObj(m_oUserAccount)
+            cObjectMgr.DisposeObj(m_oUsrClass)
             m_abUsrOpts = New Boolean(0) {}
             LogMgr.LogMsg(Me, "Login failed: Associated user class file '" & sFileName & "' not found!", LOG_ERROR)
             If Not AccVb_SilentMode Then
@@ -149,27 +149,27 @@ Friend Class frmLogin
             Exit Function
         End If
 
-        cObjectMgr.DisposeObj(m_oUserAccount)
-        m_oUserAccount = New cStringList("", vbCrLf, "=")
-        m_oUserAccount.SetKey(sUsrMgrKey)
-        m_oUserAccount.Load(sFileName, True, False, Nothing)
+        cObjectMgr.DisposeObj(m_oUsrClass)
+        m_oUsrClass = New cStringList("", vbCrLf, "=")
+        m_oUsrClass.SetKey(sUsrMgrKey)
+        m_oUsrClass.Load(sFileName, True, False, Nothing)
 
         ReDim m_abUsrOpts(0)
 
-        If m_oUserAccount.GetValue("ucl", "") <> sUserClassFileName Then
-            LogMgr.LogMsg(Me, "Login: User class file '" & sFileName & "' was manipulated: it contains user class name '" & m_oUserAccount.GetValue("ucl", "") & "'", LOG_ERROR)
+        If m_oUsrClass.GetValue("ucl", "") <> sUserClassFileName Then
+            LogMgr.LogMsg(Me, "Login: User class file '" & sFileName & "' was manipulated: it contains user class name '" & m_oUsrClass.GetValue("ucl", "") & "'", LOG_ERROR)
             If Not AccVb_SilentMode Then
                 MsgBox(f_ml.GetText(133, "Die Benutzerklassendatei") & vbCr & vbCr & _
                        "  " & sFileName & vbCr & vbCr & _
                        f_ml.GetText(134, "wurde manipuliert.\n\nBitte informieren Sie Ihren System-Betreuer!"), , Me.Text)
             End If
-            cObjectMgr.DisposeObj(m_oUserAccount)
+            cObjectMgr.DisposeObj(m_oUsrClass)
             cObjectMgr.DisposeObj(oLoadedUserAccount)
             Exit Function
         End If
 
-        If m_oUserAccount.GetSeparatorCount() <= 0 Then
-            cObjectMgr.DisposeObj(m_oUserAccount)
+        If m_oUsrClass.GetSeparatorCount() <= 0 Then
+            cObjectMgr.DisposeObj(m_oUsrClass)
             ReDim m_abUsrOpts(0)
             LogMgr.LogMsg(Me, "Login failed: User class file '" & sFileName & "' was manipulated: it contains no params!", LOG_ERROR)
             If Not AccVb_SilentMode Then
@@ -182,19 +182,19 @@ Friend Class frmLogin
         End If
 
         'Attention: bottom up!:
-        For i32Par As Integer = m_oUserAccount.GetSeparatorCount() + 1 To 1 Step -1
-            Dim sItem As String = m_oUserAccount.GetItem(i32Par)
+        For i32Par As Integer = m_oUsrClass.GetSeparatorCount() + 1 To 1 Step -1
+            Dim sItem As String = m_oUsrClass.GetItem(i32Par)
             If Len(sItem) > 4 Then
                 If sItem.Substring(0, 4) = "opt=" Then
                     If f_oUsrMgr.Options.BinarySearch(Mid(sItem, 5)) < 0 Then
-                        m_oUserAccount.RemoveItem(i32Par)
+                        m_oUsrClass.RemoveItem(i32Par)
                     End If
                 End If
             End If
         Next i32Par
 
-        For i32Par As Integer = 1 To m_oUserAccount.GetSeparatorCount() + 1
-            Dim sItem As String = m_oUserAccount.GetItem(i32Par)
+        For i32Par As Integer = 1 To m_oUsrClass.GetSeparatorCount() + 1
+            Dim sItem As String = m_oUsrClass.GetItem(i32Par)
             If Len(sItem) > 4 Then
                 If sItem.Substring(0, 4) = "opt=" Then
                     f_AddOpt2IdxArray(Mid(sItem, 5), m_abUsrOpts)
@@ -226,10 +226,10 @@ L0:
     End Function
 
     Friend Function IsOptEnabled(ByRef sOptName As String) As Boolean
-        If m_oUserAccount Is Nothing Then
+        If m_oUsrClass Is Nothing Then
             IsOptEnabled = False
         Else
-            IsOptEnabled = m_oUserAccount.ExistItem("opt=" & sOptName)
+            IsOptEnabled = m_oUsrClass.ExistItem("opt=" & sOptName)
         End If
     End Function
 
@@ -251,7 +251,7 @@ L0:
     End Sub
 
     Friend Sub ResetAnmeldeversuche()
-        cObjectMgr.DisposeObj(m_oUserAccount)
+        cObjectMgr.DisposeObj(m_oUsrClass)
         ReDim m_abUsrOpts(0)
         m_sCurPwd = ""
         tbUsername.Text = ""
@@ -286,7 +286,7 @@ L0:
     End Sub
 
     Private Sub frmLogin_evDispose(bDisposing As Boolean) Handles MyBase.evDispose
-        cObjectMgr.DisposeObj(m_oUserAccount)
+        cObjectMgr.DisposeObj(m_oUsrClass)
     End Sub
 
     Private Sub tbPassword_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbPassword.KeyDown
