@@ -45,15 +45,15 @@ Friend Class frmChaPwd
         End If
 
         Dim usrData As String = AccVbLib.AccVbLib.AccVb_LoadStringFromFile(pwdfile)
-        Dim cSEC As New AccVbLib.cSEC(f_oRegistration.GetParamValue("usrmgrkey"))
-        If Not cSEC.Decode(usrData) Then
+        Dim oSec As New AccVbLib.cSEC(f_oRegistration.GetParamValue("usrmgrkey"))
+        If Not oSec.Decode(usrData) Then
             ' Fehler: Checksum
             If Not AccVbLib.AccVbLib.AccVb_SilentMode Then
                 MsgBox(f_ml.GetText(114, "Die Benutzerdaten in Ihrem Account wurden manipuliert." & vbCr & "Bitte informieren Sie Ihren System-Betreuer!"), MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, Me.Text)
             End If
             AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "ChaPwd: Checksum error in user account file '" & pwdfile & "'", cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_ERROR_1)
             ClosePwdDialog()
-            AccVbLib.cObjectMgr.DisposeObj(cSEC)
+            AccVbLib.cObjectMgr.DisposeObj(oSec)
             Exit Sub
         End If
 
@@ -65,7 +65,7 @@ Friend Class frmChaPwd
             AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "ChaPwd: Wrong user name '" & oList.GetValue("usr") & "' in user account file '" & pwdfile & "'", cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_ERROR_1)
             ClosePwdDialog()
             AccVbLib.cObjectMgr.DisposeObj(oList)
-            AccVbLib.cObjectMgr.DisposeObj(cSEC)
+            AccVbLib.cObjectMgr.DisposeObj(oSec)
             Exit Sub
         End If
 
@@ -76,7 +76,7 @@ Friend Class frmChaPwd
             AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "ChaPwd: Wrong password for user '" & tbUserName.Text & "' -> password change denied!", cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_ERROR_2)
             ClosePwdDialog()
             AccVbLib.cObjectMgr.DisposeObj(oList)
-            AccVbLib.cObjectMgr.DisposeObj(cSEC)
+            AccVbLib.cObjectMgr.DisposeObj(oSec)
             Exit Sub
         End If
 
@@ -88,7 +88,7 @@ Friend Class frmChaPwd
             tbPwdNew.Text = ""
             tbPwdRpt.Text = ""
             AccVbLib.cObjectMgr.DisposeObj(oList)
-            AccVbLib.cObjectMgr.DisposeObj(cSEC)
+            AccVbLib.cObjectMgr.DisposeObj(oSec)
             Exit Sub
         End If
 
@@ -100,14 +100,14 @@ Friend Class frmChaPwd
             tbPwdNew.Text = ""
             tbPwdRpt.Text = ""
             AccVbLib.cObjectMgr.DisposeObj(oList)
-            AccVbLib.cObjectMgr.DisposeObj(cSEC)
+            AccVbLib.cObjectMgr.DisposeObj(oSec)
             Exit Sub
         End If
 
         oList.SetValue("pwd", tbPwdNew.Text)
 
         usrData = oList.sList
-        cSEC.Encode(usrData)
+        oSec.Encode(usrData)
 
         If Not AccVbLib.AccVbLib.AccVb_StoreStringIntoFile(usrData, pwdfile) Then Err.Raise(75, , "'" & pwdfile & "' not writable")
         ' programs started logged in get the new password
@@ -116,7 +116,7 @@ Friend Class frmChaPwd
         AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "ChaPwd: New password was accepted!", cLOGMGR_MSGCLASS.LOGMGR_MSGCLASS_INFO_2)
         ClosePwdDialog()
         AccVbLib.cObjectMgr.DisposeObj(oList)
-        AccVbLib.cObjectMgr.DisposeObj(cSEC)
+        AccVbLib.cObjectMgr.DisposeObj(oSec)
         Exit Sub
 
 Error_cbApply:
@@ -127,7 +127,7 @@ Error_cbApply:
         End If
         ClosePwdDialog()
         AccVbLib.cObjectMgr.DisposeObj(oList)
-        AccVbLib.cObjectMgr.DisposeObj(cSEC)
+        AccVbLib.cObjectMgr.DisposeObj(oSec)
 
     End Sub
 	
