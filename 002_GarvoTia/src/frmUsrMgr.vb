@@ -881,9 +881,9 @@ Partial Class frmUsrMgr
     Private Sub StoreUsrClass(ByVal sUsrClassName As String)
         Dim sKey As String
         Dim sFile As String
-        Dim oSec As cStringList
-        Dim osec1 As cSEC
-        Dim sSec1 As String
+        Dim oUsrClass As cStringList
+        Dim oSec As cSEC
+        Dim sSec As String
 
         If Len(sUsrClassName) Then
             ' Create cSec object:
@@ -897,26 +897,26 @@ Partial Class frmUsrMgr
             End If
 
             sFile = f_sBasePath & sUsrClassName & ".ucl"
-            oSec = New cStringList("", vbCrLf, "=")
+            oUsrClass = New cStringList("", vbCrLf, "=")
 
-            oSec.SetValue(sKey:="ucl", sValue:=sUsrClassName)
+            oUsrClass.SetValue(sKey:="ucl", sValue:=sUsrClassName)
 
             ' Add all checked options:
             For Each oItem As cTextWithIdx In clbOptions.CheckedItems
-                oSec.AddItem(Item:="opt=" & oItem.sIdx)
+                oUsrClass.AddItem(Item:="opt=" & oItem.sIdx)
             Next
 
-            sSec1 = oSec.sList
-            osec1 = New cSEC(sKey)
-            osec1.Encode(sSec1)
-            AccVb_StoreStringIntoFile(sData:=sSec1, _
+            sSec = oUsrClass.sList
+            oSec = New cSEC(sKey)
+            oSec.Encode(sSec)
+            AccVb_StoreStringIntoFile(sData:=sSec, _
                                       sFilePath:=sFile, _
                                       oEncoding:=Nothing, _
                                       bWriteBom:=True, _
                                       bUsePrePostCrLf:=True, _
                                       sUsingEncoding:="")
-            cObjectMgr.DisposeObj(osec1)
             cObjectMgr.DisposeObj(oSec)
+            cObjectMgr.DisposeObj(oUsrClass)
         End If
     End Sub
 
