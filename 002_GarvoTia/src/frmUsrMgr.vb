@@ -76,7 +76,7 @@ Partial Class frmUsrMgr
 
     End Sub
 
-    Private Sub frmRegInfo_evNewFontSize() Handles Me.evNewFontSize
+    Private Sub frmUsrMgr_evNewFontSize() Handles Me.evNewFontSize
 
         lbUsrAccounts.Font = New System.Drawing.Font(lbUsrAccounts.Font.FontFamily, AccVb_FontSize)
         lbUsrClasses.Font = New System.Drawing.Font(lbUsrClasses.Font.FontFamily, AccVb_FontSize)
@@ -443,7 +443,7 @@ Partial Class frmUsrMgr
         End If
     End Sub
 
-    Private Sub lbOptions_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles clbOptions.MouseUp
+    Private Sub clbOptions_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles clbOptions.MouseUp
         If m_bEnableApply Then
             If lbUsrClasses.SelectedIndex < 0 Then
                 ' "Bitte erst eine Benutzerklasse wählen..."
@@ -628,7 +628,7 @@ Partial Class frmUsrMgr
         If bStore Then
             ' Update options for this usrClass and store it.
             m_bEnableApply = True
-            lbOptions_MouseUp(clbOptions, Nothing)
+            clbOptions_MouseUp(clbOptions, Nothing)
         End If
 
         Me.clbOptions.Visible = True
