@@ -501,7 +501,7 @@ checking_finished:
     Private Sub Me_evLanguage() Handles Me.evLanguage
         f_ml.Translate(MyBase.Controls, ToolTip1)
         Me.Text = " " & AccVb_AppFamily & " " & f_ml.GetRow(198, "registrieren und freischalten")
-        labWelcome.Text = f_ml.GetText(3, "Herzlich willkommen bei") & CStr(vbCr) & AccVb_AppFamily & " - " & AccVb_AppComponent
+        labWelcome.Text = f_ml.GetText(3, "Herzlich willkommen bei") & vbCr & AccVb_AppFamily & " - " & AccVb_AppComponent
         CreateAccountRequest(False)
     End Sub
 
