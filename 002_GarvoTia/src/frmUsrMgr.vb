@@ -76,7 +76,7 @@ Partial Class frmUsrMgr
 
     End Sub
 
-    Private Sub frmRegInfo_evNewFontSize() Handles Me.evNewFontSize
+    Private Sub frmUsrMgr_evNewFontSize() Handles Me.evNewFontSize
 
         lbUsrAccounts.Font = New System.Drawing.Font(lbUsrAccounts.Font.FontFamily, AccVb_FontSize)
         lbUsrClasses.Font = New System.Drawing.Font(lbUsrClasses.Font.FontFamily, AccVb_FontSize)
@@ -443,7 +443,7 @@ Partial Class frmUsrMgr
         End If
     End Sub
 
-    Private Sub lbOptions_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles clbOptions.MouseUp
+    Private Sub clbOptions_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles clbOptions.MouseUp
         If m_bEnableApply Then
             If lbUsrClasses.SelectedIndex < 0 Then
                 ' "Bitte erst eine Benutzerklasse wählen..."
@@ -628,7 +628,7 @@ Partial Class frmUsrMgr
         If bStore Then
             ' Update options for this usrClass and store it.
             m_bEnableApply = True
-            lbOptions_MouseUp(clbOptions, Nothing)
+            clbOptions_MouseUp(clbOptions, Nothing)
         End If
 
         Me.clbOptions.Visible = True
@@ -881,9 +881,9 @@ Partial Class frmUsrMgr
     Private Sub StoreUsrClass(ByVal sUsrClassName As String)
         Dim sKey As String
         Dim sFile As String
-        Dim oSec As cStringList
-        Dim osec1 As cSEC
-        Dim sSec1 As String
+        Dim oUsrClass As cStringList
+        Dim oSec As cSEC
+        Dim sSec As String
 
         If Len(sUsrClassName) Then
             ' Create cSec object:
@@ -897,26 +897,26 @@ Partial Class frmUsrMgr
             End If
 
             sFile = f_sBasePath & sUsrClassName & ".ucl"
-            oSec = New cStringList("", vbCrLf, "=")
+            oUsrClass = New cStringList("", vbCrLf, "=")
 
-            oSec.SetValue(sKey:="ucl", sValue:=sUsrClassName)
+            oUsrClass.SetValue(sKey:="ucl", sValue:=sUsrClassName)
 
             ' Add all checked options:
             For Each oItem As cTextWithIdx In clbOptions.CheckedItems
-                oSec.AddItem(Item:="opt=" & oItem.sIdx)
+                oUsrClass.AddItem(Item:="opt=" & oItem.sIdx)
             Next
 
-            sSec1 = oSec.sList
-            osec1 = New cSEC(sKey)
-            osec1.Encode(sSec1)
-            AccVb_StoreStringIntoFile(sData:=sSec1, _
+            sSec = oUsrClass.sList
+            oSec = New cSEC(sKey)
+            oSec.Encode(sSec)
+            AccVb_StoreStringIntoFile(sData:=sSec, _
                                       sFilePath:=sFile, _
                                       oEncoding:=Nothing, _
                                       bWriteBom:=True, _
                                       bUsePrePostCrLf:=True, _
                                       sUsingEncoding:="")
-            cObjectMgr.DisposeObj(osec1)
             cObjectMgr.DisposeObj(oSec)
+            cObjectMgr.DisposeObj(oUsrClass)
         End If
     End Sub
 
