@@ -82,7 +82,7 @@ Public Class ImageTransferClient
                              "hei=" & CStr(iHeight) & vbTab &
                              "type=" & CStr(eType) & vbTab &
                              "imglen=" & aby.Length & vbCrLf
-        ' This key must be built exactly like sSentImg2 in m_oDefragLines_evLineComplete, because
+        ' This key must be built exactly like sAckedImg in m_oDefragLines_evLineComplete, because
         ' the acknowledgement is matched by plain string equality. For example, so=3, bq=7,
         ' time=120000 and type LIVE give "3:7:120000->1".
         m_sSentImg = sSo & ":" & sBq & ":" & sTc & "->" & CStr(eType)
@@ -159,8 +159,8 @@ Public Class ImageTransferClient
             Dim eType As VIDEOWINTYP = CType(AccVb_String2Int32(oSL.GetValue("type", "")), VIDEOWINTYP)
             Call cObjectMgr.DisposeObj(oSL)
 
-            Dim sSentImg2 As String = sSo & ":" & sBq & ":" & sTc & "->" & CStr(eType)
-            If sSentImg2 = m_sSentImg Then
+            Dim sAckedImg As String = sSo & ":" & sBq & ":" & sTc & "->" & CStr(eType)
+            If sAckedImg = m_sSentImg Then
                 ' Clearing the key here lets the next SendImg go out without the pending warning.
                 m_sSentImg = ""
                 RaiseEvent evImgSent(sSo, sBq, sTc, eType)
@@ -169,7 +169,7 @@ Public Class ImageTransferClient
             Else
                 ' On a mismatch, m_sSentImg stays set, so the next SendImg logs the still-pending
                 ' image.
-                ErrorHandler(Me.GetType.ToString, "Die Gegenstelle hat den Empfang von Bild '" & sSentImg2 & "' bestätigt, gesendet wurde aber Bild '" & m_sSentImg & "', " &
+                ErrorHandler(Me.GetType.ToString, "Die Gegenstelle hat den Empfang von Bild '" & sAckedImg & "' bestätigt, gesendet wurde aber Bild '" & m_sSentImg & "', " &
                              "status message from remote instance: " & sStatus)
                 p_losStatus.Item(m_iMyStatusIdx) = "Error: Unexpected sentreceipt, remaining buflen = " & CStr(Len(m_sBuf)) &
                                                    ", status message from remote instance: " & sStatus
