@@ -14,7 +14,7 @@ Imports TelveRen.cTcpMgr
 ''' <summary>
 ''' Sends one image per frame and tracks only the most recent unacknowledged image.
 ''' </summary>
-<System.Obsolete("use cRcpClntEiptp2 instead")> _
+<System.Obsolete("use ImageTransferClient instead")> _
 Public Class cRcpClntEitp
   Inherits cRcpBase
   Private Const cnstLocalEndpoint As String = "EBÜS ImageTransfer Client"
