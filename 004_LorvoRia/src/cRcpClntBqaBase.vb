@@ -7,7 +7,6 @@ Imports AccVbLib.AccVbLib
 Imports AccVbLib.cObjectMgr
 Imports TelveRen
 Imports TelveRen.cRcpBase
-Imports TelveRen.cTcpMgr
 
 ''' <summary>
 ''' Session order is login, then "select bqa" for the chosen index, then the "connect" event once

@@ -8,8 +8,6 @@ Imports AccVbLib
 Imports AccVbLib.AccVbLib
 Imports TelveRen
 Imports TelveRen.cRcpBase
-Imports TelveRen.cTcpBase
-Imports TelveRen.cTcpMgr
 
 ''' <summary>
 ''' Sends one image per frame and tracks only the most recent unacknowledged image.
