@@ -142,7 +142,7 @@ Public Class cMainBqaClnt
         ' Set before terminating so SendImg stops sending during shutdown.
         p_bTerminating = True
         AccVb_Terminate("Terminate by user")
-        ' Instance 1 stays open here; the application shutdown goes through RalvibexVb_Terminate
+        ' Instance 1 stays open here; the application shutdown goes through AccVb_Terminate
         ' instead.
         e.Cancel = True
     End Sub

@@ -154,7 +154,7 @@ Public Class cRcpClntBqaBase
   Private Sub EventhandlerRcpDisconnect(ByVal eReason As cRcpBase.DISCONNECTREASON, ByRef sReason As String)
     SetStatus(eRcpStat.RS_IDLE)
     RaiseEvent evDisconnected()
-    ' Every disconnect, whatever the reason, ends in RalvibexVb_Terminate after evDisconnected was
+    ' Every disconnect, whatever the reason, ends in AccVb_Terminate after evDisconnected was
     ' raised.
     AccVb_Terminate("BQA_RCP Disconnected cause " & eReason.ToString & ": " & sReason)
   End Sub
