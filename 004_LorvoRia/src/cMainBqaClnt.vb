@@ -98,7 +98,7 @@ Public Class cMainBqaClnt
         ' Title example: component "[2]", then the version, " x64" or " x86", then the quoted
         ' argument list.
         Text = AccVb_AppComponent & "[" & p_iInstanceIdx & "]" _
-               & "  " & Application.ProductVersion.ToString _
+               & "  " & Application.ProductVersion _
                & " x" & If(AccVb_GetAppBits = 64, "64", "86") _
                & " " & sList
     End Sub
