@@ -98,7 +98,7 @@ Public Class cMainBqaClnt
         ' Title example: component "[2]", then the version, " x64" or " x86", then the quoted
         ' argument list.
         Text = AccVb_AppComponent & "[" & p_iInstanceIdx & "]" _
-               & "  " & Application.ProductVersion.ToString _
+               & "  " & Application.ProductVersion _
                & " x" & If(AccVb_GetAppBits = 64, "64", "86") _
                & " " & sList
     End Sub
@@ -142,7 +142,7 @@ Public Class cMainBqaClnt
         ' Set before terminating so SendImg stops sending during shutdown.
         p_bTerminating = True
         AccVb_Terminate("Terminate by user")
-        ' Instance 1 stays open here; the application shutdown goes through RalvibexVb_Terminate
+        ' Instance 1 stays open here; the application shutdown goes through AccVb_Terminate
         ' instead.
         e.Cancel = True
     End Sub
