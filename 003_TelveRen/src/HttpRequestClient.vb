@@ -46,8 +46,7 @@ Public Class HttpRequestClient
             End If
 
             Dim sIpa As String = uri.Scheme & System.Uri.SchemeDelimiter & uri.Host & ":" & uri.Port.ToString
-            Dim bOk = SendHttpReq(sIpa, uri.PathAndQuery, abyPostData, sUsr, sPwd, Nothing, Nothing, Nothing, spt, losHeaders, Nothing)
-            Return bOk
+            Return SendHttpReq(sIpa, uri.PathAndQuery, abyPostData, sUsr, sPwd, Nothing, Nothing, Nothing, spt, losHeaders, Nothing)
         Catch ex As Exception
             NotifyError("SendHttpReq(" & sUrl & ") results in ", ex)
             Return False
@@ -459,7 +458,7 @@ Public Class HttpRequestClient
             sCaller = CStr(ex.Data("caller"))
         End If
 
-        NotifyError(sCaller, TryCast(o, Exception))
+        NotifyError(sCaller, ex)
         ' the error response is closed once its status was reported, so that its connection is free again
         Dim wex As WebException = TryCast(ex, WebException)
         If wex IsNot Nothing AndAlso wex.Response IsNot Nothing Then wex.Response.Close()

@@ -217,7 +217,7 @@ Public Class SmtpSender
 			End If
 
 		ElseIf lLineResponse = 221 Then
-			If m_eStatus = SMTP_STATUS.SMTPSTAT_Connection_to_SMTP_server_is_OK = True Or m_eStatus = SMTP_STATUS.SMTPSTAT_Email_was_sent_successful = True Then
+			If m_eStatus = SMTP_STATUS.SMTPSTAT_Connection_to_SMTP_server_is_OK Or m_eStatus = SMTP_STATUS.SMTPSTAT_Email_was_sent_successful Then
 				m_i64SecTimeout = 0
 			Else
 				SetStatus(SMTP_STATUS.SMTPSTAT_Error, "Goodbye before session was completed")

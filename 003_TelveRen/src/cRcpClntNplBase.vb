@@ -89,10 +89,10 @@ Public Class cRcpClntNplBase
         AddHandler MyBase.evDispose, AddressOf Me.EventhandlerDispose
 
         ' Register Timer
-        TimerMgr.Subscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMER3_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
+        TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER3_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
         ' The 3-second tick drives keep-alives and the per-second tick drives timeouts. Both are
         ' removed again in EventhandlerDispose.
-        TimerMgr.Subscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
+        TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
 
     End Sub
 
@@ -379,10 +379,10 @@ Public Class cRcpClntNplBase
                     ' Command Timeout
                     If DAT_GetCurrentSecond() > m_i64SecTimeout Then
 
-                        Select Case CType(m_eConStat, CONSTAT)
+                        Select Case m_eConStat
                             ' An expired logout is the expected end of RcpLogout. It closes the
                             ' connection without the warning message.
-                            Case CType(CONSTAT.CONSTAT_LOGOUT, CONSTAT)
+                            Case CONSTAT.CONSTAT_LOGOUT
                                 ' Abgesendetes Logout Timeout
 
                             Case Else
@@ -496,7 +496,7 @@ Public Class cRcpClntNplBase
     Private Sub EventhandlerDispose()
 
 
-        TimerMgr.Unsubscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMER_ALL)
+        TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_ALL)
 
         '--- initialise to disconnected state with now further activitities
         SetStatus(CONSTAT.CONSTAT_IDLE)
