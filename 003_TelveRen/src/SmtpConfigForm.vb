@@ -336,9 +336,9 @@ Public Class SmtpConfigForm
 
     Private Sub chbSmtpTLS_MouseUp(sender As Object, e As MouseEventArgs) Handles chbSmtpTLS.MouseUp
         If chbSmtpTLS.Checked Then
-            NudSmtpPort.Value = 587
+            NudSmtpPort.Value = cnstStartTlsPort
         Else
-            NudSmtpPort.Value = 25
+            NudSmtpPort.Value = cnstNoTlsPort
         End If
     End Sub
 

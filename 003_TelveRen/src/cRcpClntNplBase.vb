@@ -171,7 +171,7 @@ Public Class cRcpClntNplBase
 
         ' Send
         Dim sSend$
-        sSend = "cmd=" & sCmd & sId & Chr(13) & Chr(10)
+        sSend = "cmd=" & sCmd & sId & vbCrLf
         ' m_sLastSentCmd and the deadline are only updated after a successful send. A failed send
         ' leaves the previous deadline running.
         If Not TcpSend(sSend) Then
@@ -205,7 +205,7 @@ Public Class cRcpClntNplBase
         Dim sSend$
 
         ' TCP connected?
-        sSend = "cmd=" & cnstEvt & cnstEventDelimiter & cnstEventIndex & "=" & lIdx & cnstEventDelimiter & cnstEventTyp & "=" & sTyp & cnstEventDelimiter & cnstEventText & "=" & sTxt & Chr(13) & Chr(10)
+        sSend = "cmd=" & cnstEvt & cnstEventDelimiter & cnstEventIndex & "=" & lIdx & cnstEventDelimiter & cnstEventTyp & "=" & sTyp & cnstEventDelimiter & cnstEventText & "=" & sTxt & vbCrLf
         If Not IsTcpConnected() Then
             LogMgr.LogMsg(Me, Me.GetType().ToString & ".RcpSendCmd: Could not send following indication to '" & RemoteRcpEndpointDescription & " cause TCP/IP is not connected: " & sSend, 2)
             Return False
@@ -818,7 +818,7 @@ Public Class cRcpClntNplBase
         '  - no valid connection: hard disconnect the socket immediately
         '            -> do call "TcpDisconnect"
 
-        LogMgr.LogMsg(Me, "TCP[" & TcpIndex & Chr(93) & " " & Me.GetType().ToString & ".CloseConnection: Reason=" & sReason & AccVbLib.TimerMgr.CheckTimerStatus(100), LogMgr.ACCVB_LOG_MSG_TYPES.DEBUGMSG)
+        LogMgr.LogMsg(Me, "TCP[" & TcpIndex & "] " & Me.GetType().ToString & ".CloseConnection: Reason=" & sReason & AccVbLib.TimerMgr.CheckTimerStatus(100), LogMgr.ACCVB_LOG_MSG_TYPES.DEBUGMSG)
 
 
         ' A second close of an already closed connection does nothing, so evRcpDisconnectX is
