@@ -343,7 +343,7 @@ Public Class cRcpClntNplBase
 
         ' Static in an instance method, so the flag is kept per object. It marks a keep-alive that
         ' was postponed because a command reply was still pending.
-        Static boTimer3Seconds As Boolean = False
+        Static bAlivePostponed As Boolean = False
 
         Select Case eTimerType
 
@@ -357,19 +357,19 @@ Public Class cRcpClntNplBase
                     Else ' Der Zeitinerval bleibt auf 30 sec. und die Sendung von Alive verzögert sich...
                         ' A keep-alive is not sent while another command waits for its reply.
                         ' Sending it would overwrite that command's deadline and m_sLastSentCmd.
-                        boTimer3Seconds = True
+                        bAlivePostponed = True
                     End If
                 End If
 
 
             Case frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS
 
-                If boTimer3Seconds Then
+                If bAlivePostponed Then
                     ' The postponed keep-alive is sent on the first second after the pending
                     ' deadline has been cleared.
                     If m_i64SecTimeout = 0 Then
                         RcpSendCmd(rcpOutCmd.cmdalive)
-                        boTimer3Seconds = False
+                        bAlivePostponed = False
                     End If
                 End If
 
@@ -420,18 +420,18 @@ Public Class cRcpClntNplBase
         ' Connect "Prozess" starten
         m_sLastSentCmd = "connect " & p_sLocalRcpEndpoint & " to " & p_sRcpName
 
-        Dim aRand7bytes(-1) As Byte
+        Dim abyRandom(-1) As Byte
         If m_bEncrypt Then
             ' Index range 0 To 32 gives 33 random bytes.
-            ReDim aRand7bytes(0 To 32)
+            ReDim abyRandom(0 To 32)
 
             Using oRng As New Security.Cryptography.RNGCryptoServiceProvider()
-                oRng.GetBytes(aRand7bytes)
+                oRng.GetBytes(abyRandom)
             End Using
 
             ' The random bytes travel in the connect line itself. That line is still sent
             ' unencrypted.
-            m_sLastSentCmd &= " acryt=" & Convert.ToBase64String(aRand7bytes)
+            m_sLastSentCmd &= " acryt=" & Convert.ToBase64String(abyRandom)
         End If
 
         ' The deadline is set before sending, so a connect that never gets "connect OK" or
@@ -441,7 +441,7 @@ Public Class cRcpClntNplBase
 
             If m_bEncrypt Then
                 Using oSec As New cSEC(cnstRcpString)
-                    Dim aAesKey As Byte() = aRand7bytes.ToArray()
+                    Dim aAesKey As Byte() = abyRandom.ToArray()
                     ' AES is switched on only after the connect line has gone out, and only if
                     ' Encode succeeded. Otherwise the link continues unencrypted.
                     If oSec.Encode(aAesKey) Then
@@ -521,14 +521,14 @@ Public Class cRcpClntNplBase
             ' evRcpAliveOk and parsing. Any other line falls through to the general handling.
             If (sLine = "connect OK") Then
 
-                Dim _additionalVersionInfoBuilder As New StringBuilder
+                Dim sbAdditionalVersionInfo As New StringBuilder
 
                 If Not m_losAdditionalVersionInfo Is Nothing Then
                     For Each s In m_losAdditionalVersionInfo
-                        _additionalVersionInfoBuilder.Append(s)
+                        sbAdditionalVersionInfo.Append(s)
                         ' Every item gets a trailing tab. For example, "a=1" and "b=2" produce
                         ' "a=1<TAB>b=2<TAB>" after the last delimiter.
-                        _additionalVersionInfoBuilder.Append(ControlChars.Tab)
+                        sbAdditionalVersionInfo.Append(ControlChars.Tab)
                     Next
                 End If
 
@@ -545,7 +545,7 @@ Public Class cRcpClntNplBase
                         rcpVersInfo.gvlocalipa & "=", Tcp.LocalIP, cnstEventDelimiter, _
                         rcpVersInfo.gvelapsedoperatingtime & "=", DAT_GetElapsedOperatingTime(), cnstEventDelimiter, _
                         rcpVersInfo.gvstringencoding & "=", sEncoding.CodePage.ToString & ": " & sEncoding.EncodingName, cnstEventDelimiter, _
-                        _additionalVersionInfoBuilder.ToString())
+                        sbAdditionalVersionInfo.ToString())
 
                 ' RcpSendCmd restarts the 30-second deadline for the version reply.
                 RcpSendCmd(sCmd)
@@ -630,18 +630,18 @@ Public Class cRcpClntNplBase
                     ' User authentifizieren
                     If m_eConStat = CONSTAT.CONSTAT_LOGIN Then
                         '---- password configured ? -----------
-                        Dim sPwdAsservo$ = m_sRcpPwd & oSl.GetValue(rcpOut.aid, "")
+                        Dim sAuth$ = m_sRcpPwd & oSl.GetValue(rcpOut.aid, "")
 
                         ' STRING anti-SPY-X
                         Dim oSec As New cSEC(m_sRcpKey)
-                        oSec.Encode(sPwdAsservo)
+                        oSec.Encode(sAuth)
                         cObjectMgr.DisposeObj(oSec)
 
                         ' ab auf String
-                        sPwdAsservo = AccVb_String2Hex(sPwdAsservo)
+                        sAuth = AccVb_String2Hex(sAuth)
 
                         ' RcpAuth senden.
-                        RcpSendCmd(rcpOutCmd.cmdauth & cnstEventDelimiter & rcpIn.auth & "=" & sPwdAsservo)
+                        RcpSendCmd(rcpOutCmd.cmdauth & cnstEventDelimiter & rcpIn.auth & "=" & sAuth)
                         SetStatus(CONSTAT.CONSTAT_AUTH)
 
                     Else
@@ -829,10 +829,10 @@ Public Class cRcpClntNplBase
 
             ' This guards against recursion. A handler of evRcpDisconnectX, or a TCP close
             ' triggered by TcpDisconnect, that calls back in here gets no effect.
-            Static m_CloseConnection_reEnter As Boolean = False
+            Static bCloseConnectionRunsAlready As Boolean = False
 
-            If (Not m_CloseConnection_reEnter) Then
-                m_CloseConnection_reEnter = True
+            If (Not bCloseConnectionRunsAlready) Then
+                bCloseConnectionRunsAlready = True
 
                 '--- CHECK healthy call to class modules ---
                 TcpCloseReason = sReason ' remember Reason for LOGGING
@@ -852,7 +852,7 @@ Public Class cRcpClntNplBase
                 m_i64SecTimeout = 0
                 ' The guard is reset only on this path. The status is already CLOSED by now, so
                 ' further calls stop at the check above anyway.
-                m_CloseConnection_reEnter = False
+                bCloseConnectionRunsAlready = False
             End If
 
 
