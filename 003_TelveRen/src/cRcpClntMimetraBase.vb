@@ -51,7 +51,7 @@ Public Class cRcpClntMimetraBase
   ''' Removing handlers while evDispose is being raised does not stop the handlers of the current
   ''' raise.
   ''' </summary>
-  Private Sub cRcpClntNplBase_evDispose() Handles Me.evDispose
+  Private Sub cRcpClntMimetraBase_evDispose() Handles Me.evDispose
     RemoveHandler evTcpConnected, AddressOf EventhandlerTcpConnected
     RemoveHandler evTcpIncomingData, AddressOf EventhandlerTcpIncomingData
     RemoveHandler evNetworkError, AddressOf EventhandlerNetworkError
@@ -86,7 +86,7 @@ Public Class cRcpClntMimetraBase
 #End Region
 
 
-#Region " Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send / Send "
+#Region " Send "
 
 #Region " RcpSendCmd "
 
@@ -141,7 +141,7 @@ Public Class cRcpClntMimetraBase
 
 #End Region
 
-#Region " Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive / Receive "
+#Region " Receive "
 
 
 #Region " Protected events "
@@ -226,7 +226,7 @@ Public Class cRcpClntMimetraBase
 
 #End Region
 
-#Region " Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose / Dispose "
+#Region " Dispose "
   Private Sub EventhandlerDispose()
     AccVbLib.AccVbLib.TimerMgr.Unsubscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.TMR_TYPE_ALL)
     SetStatus(eConStat.CONSTAT_IDLE)
@@ -319,7 +319,7 @@ Public Class cRcpClntMimetraBase
     Dim sbParamValue As New StringBuilder
     Dim bWasEscapeChar As Boolean = False
     Dim bWithinValue As Boolean = False
-    Dim sbBuffy As New StringBuilder
+    Dim sbErrors As New StringBuilder
 
     Dim AddChar As Action(Of Char) =
       Sub(ch As Char)
@@ -352,7 +352,7 @@ Public Class cRcpClntMimetraBase
           ' error.
           Case Else
             AddChar(ch)
-            sbBuffy.Append("[" & i & "]='" & ch & "'(" & Asc(ch) & "), ")
+            sbErrors.Append("[" & i & "]='" & ch & "'(" & Asc(ch) & "), ")
         End Select
       Else
         Select Case ch
@@ -365,7 +365,7 @@ Public Class cRcpClntMimetraBase
               bWithinValue = False
             Else
               ' The name collected so far is kept, so "ab;cd=1" yields the name "abcd".
-              sbBuffy.Append("[" & i & "]=';' without previous param value, ")
+              sbErrors.Append("[" & i & "]=';' without previous param value, ")
             End If
           Case "="c
             If bWithinValue Then
@@ -373,7 +373,7 @@ Public Class cRcpClntMimetraBase
             Else
               ' The value is still read, so "=x" stores the key "".
               If sbParamName.Length = 0 Then
-                sbBuffy.Append("[" & i & "]='=' without previous param name, ")
+                sbErrors.Append("[" & i & "]='=' without previous param name, ")
               End If
               bWithinValue = True
             End If
@@ -389,8 +389,8 @@ Public Class cRcpClntMimetraBase
     ' The last pair needs no trailing ';'. A trailing name without '=' or a lone trailing
     ' backslash is dropped silently.
     If bWithinValue Then dicRc.Add(sbParamName.ToString, sbParamValue.ToString)
-    If sbBuffy.Length Then
-      sError = sbBuffy.ToString
+    If sbErrors.Length Then
+      sError = sbErrors.ToString
       ' The Substring removes the trailing ", " of the last entry.
       AccVbLib.AccVbLib.LogMgr.LogMsg("AccVbLib", "AccVb_DeEscapingMimetraParams: Invalid escaped chars [<position>]='<character>'(<asciicode>): " & sError.Substring(0, sError.Length - 2) & " in string '" & s & "'", AccVbLib.cLogMgr.LOGLEVEL.WARN)
     End If
@@ -446,10 +446,10 @@ Public Class cRcpClntMimetraBase
   Private Sub ErrorHandler(eReason As DISCONNECTREASON, sModule As String, sMsg As String)
     ' Errors during logout or an ongoing disconnect are ignored, with no event and no close.
     If (m_eConStat = eConStat.CONSTAT_LOGOUT) Or p_bDisconnecting Then Exit Sub
-    Dim sModule_ As String = sModule
-    If Len(sModule_) Then sModule_ = sModule_ & ": "
+    Dim sCaller As String = sModule
+    If Len(sCaller) Then sCaller = sCaller & ": "
     sMsg = sMsg & ", " & LanguageText.GetText(127, "Gegenstelle") & ": " & RemoteRcpEndpointDescription
-    AccVbLib.AccVbLib.LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sLocalRcpEndpoint & " receives TcpError: Status=" & GetStatus(-1) & ", Msg=" & sModule_ & sMsg, AccVbLib.cLogMgr.LOGLEVEL.ERR)
+    AccVbLib.AccVbLib.LogMgr.LogMsg(Me, Me.GetType.ToString & " with protocol " & p_sLocalRcpEndpoint & " receives TcpError: Status=" & GetStatus(-1) & ", Msg=" & sCaller & sMsg, AccVbLib.cLogMgr.LOGLEVEL.ERR)
     RaiseEvent evRcpError(sModule, sMsg)
 
     CloseConnection(eReason, "ErrorHandler", True)
