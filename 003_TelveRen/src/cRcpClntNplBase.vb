@@ -89,10 +89,10 @@ Public Class cRcpClntNplBase
         AddHandler MyBase.evDispose, AddressOf Me.EventhandlerDispose
 
         ' Register Timer
-        TimerMgr.Subscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMER3_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
+        TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER3_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
         ' The 3-second tick drives keep-alives and the per-second tick drives timeouts. Both are
         ' removed again in EventhandlerDispose.
-        TimerMgr.Subscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
+        TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS, frmTimerMgr.eTimerEventsDependingOnAppStatus.ALWAYS)
 
     End Sub
 
@@ -171,7 +171,7 @@ Public Class cRcpClntNplBase
 
         ' Send
         Dim sSend$
-        sSend = "cmd=" & sCmd & sId & Chr(13) & Chr(10)
+        sSend = "cmd=" & sCmd & sId & vbCrLf
         ' m_sLastSentCmd and the deadline are only updated after a successful send. A failed send
         ' leaves the previous deadline running.
         If Not TcpSend(sSend) Then
@@ -205,7 +205,7 @@ Public Class cRcpClntNplBase
         Dim sSend$
 
         ' TCP connected?
-        sSend = "cmd=" & cnstEvt & cnstEventDelimiter & cnstEventIndex & "=" & lIdx & cnstEventDelimiter & cnstEventTyp & "=" & sTyp & cnstEventDelimiter & cnstEventText & "=" & sTxt & Chr(13) & Chr(10)
+        sSend = "cmd=" & cnstEvt & cnstEventDelimiter & cnstEventIndex & "=" & lIdx & cnstEventDelimiter & cnstEventTyp & "=" & sTyp & cnstEventDelimiter & cnstEventText & "=" & sTxt & vbCrLf
         If Not IsTcpConnected() Then
             LogMgr.LogMsg(Me, Me.GetType().ToString & ".RcpSendCmd: Could not send following indication to '" & RemoteRcpEndpointDescription & " cause TCP/IP is not connected: " & sSend, 2)
             Return False
@@ -343,7 +343,7 @@ Public Class cRcpClntNplBase
 
         ' Static in an instance method, so the flag is kept per object. It marks a keep-alive that
         ' was postponed because a command reply was still pending.
-        Static boTimer3Seconds As Boolean = False
+        Static bAlivePostponed As Boolean = False
 
         Select Case eTimerType
 
@@ -357,19 +357,19 @@ Public Class cRcpClntNplBase
                     Else ' Der Zeitinerval bleibt auf 30 sec. und die Sendung von Alive verzögert sich...
                         ' A keep-alive is not sent while another command waits for its reply.
                         ' Sending it would overwrite that command's deadline and m_sLastSentCmd.
-                        boTimer3Seconds = True
+                        bAlivePostponed = True
                     End If
                 End If
 
 
             Case frmTimerMgr.TIMER_TYPE.TIMERS_SECONDS
 
-                If boTimer3Seconds Then
+                If bAlivePostponed Then
                     ' The postponed keep-alive is sent on the first second after the pending
                     ' deadline has been cleared.
                     If m_i64SecTimeout = 0 Then
                         RcpSendCmd(rcpOutCmd.cmdalive)
-                        boTimer3Seconds = False
+                        bAlivePostponed = False
                     End If
                 End If
 
@@ -379,10 +379,10 @@ Public Class cRcpClntNplBase
                     ' Command Timeout
                     If DAT_GetCurrentSecond() > m_i64SecTimeout Then
 
-                        Select Case CType(m_eConStat, CONSTAT)
+                        Select Case m_eConStat
                             ' An expired logout is the expected end of RcpLogout. It closes the
                             ' connection without the warning message.
-                            Case CType(CONSTAT.CONSTAT_LOGOUT, CONSTAT)
+                            Case CONSTAT.CONSTAT_LOGOUT
                                 ' Abgesendetes Logout Timeout
 
                             Case Else
@@ -420,18 +420,18 @@ Public Class cRcpClntNplBase
         ' Connect "Prozess" starten
         m_sLastSentCmd = "connect " & p_sLocalRcpEndpoint & " to " & p_sRcpName
 
-        Dim aRand7bytes(-1) As Byte
+        Dim abyRandom(-1) As Byte
         If m_bEncrypt Then
             ' Index range 0 To 32 gives 33 random bytes.
-            ReDim aRand7bytes(0 To 32)
+            ReDim abyRandom(0 To 32)
 
             Using oRng As New Security.Cryptography.RNGCryptoServiceProvider()
-                oRng.GetBytes(aRand7bytes)
+                oRng.GetBytes(abyRandom)
             End Using
 
             ' The random bytes travel in the connect line itself. That line is still sent
             ' unencrypted.
-            m_sLastSentCmd &= " acryt=" & Convert.ToBase64String(aRand7bytes)
+            m_sLastSentCmd &= " acryt=" & Convert.ToBase64String(abyRandom)
         End If
 
         ' The deadline is set before sending, so a connect that never gets "connect OK" or
@@ -441,7 +441,7 @@ Public Class cRcpClntNplBase
 
             If m_bEncrypt Then
                 Using oSec As New cSEC(cnstRcpString)
-                    Dim aAesKey As Byte() = aRand7bytes.ToArray()
+                    Dim aAesKey As Byte() = abyRandom.ToArray()
                     ' AES is switched on only after the connect line has gone out, and only if
                     ' Encode succeeded. Otherwise the link continues unencrypted.
                     If oSec.Encode(aAesKey) Then
@@ -496,7 +496,7 @@ Public Class cRcpClntNplBase
     Private Sub EventhandlerDispose()
 
 
-        TimerMgr.Unsubscribe(DirectCast(Me, ITimer), frmTimerMgr.TIMER_TYPE.TIMER_ALL)
+        TimerMgr.Unsubscribe(Me, frmTimerMgr.TIMER_TYPE.TIMER_ALL)
 
         '--- initialise to disconnected state with now further activitities
         SetStatus(CONSTAT.CONSTAT_IDLE)
@@ -521,14 +521,14 @@ Public Class cRcpClntNplBase
             ' evRcpAliveOk and parsing. Any other line falls through to the general handling.
             If (sLine = "connect OK") Then
 
-                Dim _additionalVersionInfoBuilder As New StringBuilder
+                Dim sbAdditionalVersionInfo As New StringBuilder
 
                 If Not m_losAdditionalVersionInfo Is Nothing Then
                     For Each s In m_losAdditionalVersionInfo
-                        _additionalVersionInfoBuilder.Append(s)
+                        sbAdditionalVersionInfo.Append(s)
                         ' Every item gets a trailing tab. For example, "a=1" and "b=2" produce
                         ' "a=1<TAB>b=2<TAB>" after the last delimiter.
-                        _additionalVersionInfoBuilder.Append(ControlChars.Tab)
+                        sbAdditionalVersionInfo.Append(ControlChars.Tab)
                     Next
                 End If
 
@@ -545,7 +545,7 @@ Public Class cRcpClntNplBase
                         rcpVersInfo.gvlocalipa & "=", Tcp.LocalIP, cnstEventDelimiter, _
                         rcpVersInfo.gvelapsedoperatingtime & "=", DAT_GetElapsedOperatingTime(), cnstEventDelimiter, _
                         rcpVersInfo.gvstringencoding & "=", sEncoding.CodePage.ToString & ": " & sEncoding.EncodingName, cnstEventDelimiter, _
-                        _additionalVersionInfoBuilder.ToString())
+                        sbAdditionalVersionInfo.ToString())
 
                 ' RcpSendCmd restarts the 30-second deadline for the version reply.
                 RcpSendCmd(sCmd)
@@ -630,18 +630,18 @@ Public Class cRcpClntNplBase
                     ' User authentifizieren
                     If m_eConStat = CONSTAT.CONSTAT_LOGIN Then
                         '---- password configured ? -----------
-                        Dim sPwdAsservo$ = m_sRcpPwd & oSl.GetValue(rcpOut.aid, "")
+                        Dim sAuth$ = m_sRcpPwd & oSl.GetValue(rcpOut.aid, "")
 
                         ' STRING anti-SPY-X
                         Dim oSec As New cSEC(m_sRcpKey)
-                        oSec.Encode(sPwdAsservo)
+                        oSec.Encode(sAuth)
                         cObjectMgr.DisposeObj(oSec)
 
                         ' ab auf String
-                        sPwdAsservo = AccVb_String2Hex(sPwdAsservo)
+                        sAuth = AccVb_String2Hex(sAuth)
 
                         ' RcpAuth senden.
-                        RcpSendCmd(rcpOutCmd.cmdauth & cnstEventDelimiter & rcpIn.auth & "=" & sPwdAsservo)
+                        RcpSendCmd(rcpOutCmd.cmdauth & cnstEventDelimiter & rcpIn.auth & "=" & sAuth)
                         SetStatus(CONSTAT.CONSTAT_AUTH)
 
                     Else
@@ -818,7 +818,7 @@ Public Class cRcpClntNplBase
         '  - no valid connection: hard disconnect the socket immediately
         '            -> do call "TcpDisconnect"
 
-        LogMgr.LogMsg(Me, "TCP[" & TcpIndex & Chr(93) & " " & Me.GetType().ToString & ".CloseConnection: Reason=" & sReason & AccVbLib.TimerMgr.CheckTimerStatus(100), LogMgr.ACCVB_LOG_MSG_TYPES.DEBUGMSG)
+        LogMgr.LogMsg(Me, "TCP[" & TcpIndex & "] " & Me.GetType().ToString & ".CloseConnection: Reason=" & sReason & AccVbLib.TimerMgr.CheckTimerStatus(100), LogMgr.ACCVB_LOG_MSG_TYPES.DEBUGMSG)
 
 
         ' A second close of an already closed connection does nothing, so evRcpDisconnectX is
@@ -829,10 +829,10 @@ Public Class cRcpClntNplBase
 
             ' This guards against recursion. A handler of evRcpDisconnectX, or a TCP close
             ' triggered by TcpDisconnect, that calls back in here gets no effect.
-            Static m_CloseConnection_reEnter As Boolean = False
+            Static bCloseConnectionRunsAlready As Boolean = False
 
-            If (Not m_CloseConnection_reEnter) Then
-                m_CloseConnection_reEnter = True
+            If (Not bCloseConnectionRunsAlready) Then
+                bCloseConnectionRunsAlready = True
 
                 '--- CHECK healthy call to class modules ---
                 TcpCloseReason = sReason ' remember Reason for LOGGING
@@ -852,7 +852,7 @@ Public Class cRcpClntNplBase
                 m_i64SecTimeout = 0
                 ' The guard is reset only on this path. The status is already CLOSED by now, so
                 ' further calls stop at the check above anyway.
-                m_CloseConnection_reEnter = False
+                bCloseConnectionRunsAlready = False
             End If
 
 
