@@ -1042,7 +1042,7 @@ Public Class ctlTcpSock
             Case TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST
                 m_dtConnectionEnd = Now
                 StartBlockingTime()
-                Dim sCloseInfo As String = "from remote host detected by " & CType(Replace(m_eDisconnectReason.ToString.Substring(4), "_", " "), String)
+                Dim sCloseInfo As String = "from remote host detected by " & Replace(m_eDisconnectReason.ToString.Substring(4), "_", " ")
                 labStatus.Text = "Disconnected " & sCloseInfo
                 labDirection.Text = "--#"
                 RaiseEvent evTcpClosed(Me, sCloseInfo)
@@ -1052,7 +1052,7 @@ Public Class ctlTcpSock
             Case TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_MYSELF
                 m_dtConnectionEnd = Now
                 StartBlockingTime()
-                Dim sCloseInfo As String = "from myself detected by " & CType(Replace(m_eDisconnectReason.ToString.Substring(4), "_", " "), String)
+                Dim sCloseInfo As String = "from myself detected by " & Replace(m_eDisconnectReason.ToString.Substring(4), "_", " ")
                 labStatus.Text = "Disconnected " & sCloseInfo
                 labDirection.Text = "#--"
                 ResetSocket()
