@@ -821,7 +821,6 @@ Public Class ctlTcpSock
         If m_sbc Is Nothing OrElse m_sbc.bDisconnecting Then Exit Sub
 
         ' count data received
-        Dim iCount As Integer = aby.Length
         m_i64RcvBytes += aby.Length
         m_i64RcvPackets += 1
 
