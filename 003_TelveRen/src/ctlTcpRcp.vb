@@ -705,7 +705,7 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
             End If
         End If
         If ctlTcpSock1.IsBusy = False Then
-            TimerMgr.Unsubscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForPoolConnect)
+            TimerMgr.Unsubscribe(Me, AccVbLib.frmTimerMgr.TIMER_TYPE.WaitingForProtocolVar)
         End If
     End Sub
     Private Sub DisplayConStatus()
