@@ -322,7 +322,7 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
         End If
         Return bOk
     End Function
-    '1 Based index
+    '0 Based index
     Public ReadOnly Property index As Integer
         Get
             Return m_lIdx
