@@ -152,8 +152,8 @@ Public Class ctlUdpSock
             Return False
         End If
 
-        Dim iHostNameOrAddress As IPAddress = Nothing
-        If Not IPAddress.TryParse(sHostNameOrAddress, iHostNameOrAddress) Then
+        Dim ipaHostNameOrAddress As IPAddress = Nothing
+        If Not IPAddress.TryParse(sHostNameOrAddress, ipaHostNameOrAddress) Then
             Try
                 Dim bOneSeen As Boolean = False
                 Dim bMoreThanOneSeen As Boolean = False
@@ -168,7 +168,7 @@ Public Class ctlUdpSock
                             sList.Append(";")
                         Else
                             bOneSeen = True
-                            iHostNameOrAddress = hostTmp
+                            ipaHostNameOrAddress = hostTmp
                         End If
                         sList.Append(hostTmp.ToString)
                     End If
@@ -191,7 +191,7 @@ Public Class ctlUdpSock
             End Try
         End If
 
-        If iHostNameOrAddress Is Nothing Then
+        If ipaHostNameOrAddress Is Nothing Then
             labStatus.Text = "Invalid IP address '" + sHostNameOrAddress + "'"
             labLastActivityTime.BackColor = Drawing.Color.Red
             Return False
@@ -212,7 +212,7 @@ Public Class ctlUdpSock
 
         Dim iep As IPEndPoint
         Try
-            iep = New IPEndPoint(iHostNameOrAddress, iUdpPort)
+            iep = New IPEndPoint(ipaHostNameOrAddress, iUdpPort)
         Catch ex As Exception
             labStatus.Text = "Exception at ctlUdpSock.Receive.IPEndPoint(" +
                                 (If(Len(sHostNameOrAddress) <> 0, sHostNameOrAddress + ":", "")) +
@@ -403,12 +403,12 @@ Enqueue:
         StopUdp()
         m_bBusy = bBusy
 
-        Dim iNetworkInterface As IPAddress = IPAddress.Any
+        Dim ipaNetworkInterface As IPAddress = IPAddress.Any
         ' Only an IP literal is accepted here, with no DNS lookup. TryParse leaves Nothing on
         ' failure, which the next check catches.
         If Len(sHostName) <> 0 Then
-            IPAddress.TryParse(sHostName, iNetworkInterface)
-            If iNetworkInterface Is Nothing Then
+            IPAddress.TryParse(sHostName, ipaNetworkInterface)
+            If ipaNetworkInterface Is Nothing Then
                 labStatus.Text = "Invalid IP address '" + sHostName + "'"
                 labLastActivityTime.BackColor = Drawing.Color.Red
                 Return False
@@ -423,7 +423,7 @@ Enqueue:
 
         Dim iep As IPEndPoint = Nothing
         Try
-            iep = New IPEndPoint(iNetworkInterface, iUdpPort)
+            iep = New IPEndPoint(ipaNetworkInterface, iUdpPort)
         Catch ex As Exception
             labStatus.Text = "Exception at ctlUdpSock.Receive.IPEndPoint(" +
                                 (If(Len(sHostName) <> 0, sHostName + ":", "")) +
