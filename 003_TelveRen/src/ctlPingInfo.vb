@@ -167,10 +167,10 @@ Inherits AccVbLib.AccVbUserControl
     ''' Event callback to receive results from PingInfo.
     ''' </summary>
     ''' <param name="sender">Event source (<span Class="code">ctlPingInfo</span> control).</param>
-    ''' <param name="hostnamestatus">Status of PingInfo: See <span Class="code">PINGINFOSTAT</span></param>
+    ''' <param name="pinginfostatus">Status of PingInfo: See <span Class="code">PINGINFOSTAT</span></param>
     ''' <param name="sIpa">Ip address pinged</param>
     ''' <param name="sTimeSpan">Ping information</param>
-    Public Event evPingInfoResult(ByVal sender As ctlPingInfo, ByVal hostnamestatus As PINGINFOSTAT, ByRef sIpa As String, ByRef sTimeSpan As String)
+    Public Event evPingInfoResult(ByVal sender As ctlPingInfo, ByVal pinginfostatus As PINGINFOSTAT, ByRef sIpa As String, ByRef sTimeSpan As String)
 
 #End Region
 #Region "private area"
