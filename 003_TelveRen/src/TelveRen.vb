@@ -44,8 +44,8 @@ Public Module TelveRen
     ''' </summary>
     Public Const cnstEventDelimiter As String = vbTab
     ''' <summary>
-    ''' Key of the AES key exchange (cSEC); both ends must use the same. The original value is not
-    ''' known; this one serves between modules of this program.
+    ''' Key of the AES key exchange (cSEC); both ends must use the same, so this one serves between
+    ''' modules of this program.
     ''' </summary>
     Public Const cnstRcpString As String = "<RCP_STRING>"
 
