@@ -712,76 +712,76 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
         ' Per-instance caches of the last non-empty local protocol, direction and remote protocol,
         ' so an empty answer keeps the previous text. They are never cleared on reset, so a reused
         ' pooled control shows the old values until new ones arrive.
-        Static s_sStat0 As String = ""
-        Static s_sStat2 As String = ""
-        Static s_sStat3 As String = ""
+        Static s_sLocalProt As String = ""
+        Static s_sRemoteProt As String = ""
+        Static s_sDirection As String = ""
         Dim sStat As String = ""
-        Dim sStat1 As String = ""
-        Dim sStat2 As String = ""
-        Dim sStat3 As String
-        RaiseEvent evGetRcpStatus(Me, sStat1)
+        Dim sRcpStatus As String = ""
+        Dim sRemoteProt As String = ""
+        Dim sDirection As String
+        RaiseEvent evGetRcpStatus(Me, sRcpStatus)
         RaiseEvent evGetRcpLocalProtocol(Me, sStat)
-        RaiseEvent evGetRcpRemoteProtocol(Me, sStat2)
+        RaiseEvent evGetRcpRemoteProtocol(Me, sRemoteProt)
         ' During detection the status shows up to the first 100 escaped characters of the
         ' unrecognised data instead of the module status.
         If m_oRcpDispatcher IsNot Nothing Then
             sStat = "Dispatcher"
-            sStat1 = AccVb_Escaping(m_sbReceivedData.ToString)
-            If sStat1.Length > cnstMaxLenReceivedDataInStatus Then
-                sStat1 = sStat1.Substring(0, cnstMaxLenReceivedDataInStatus)
+            sRcpStatus = AccVb_Escaping(m_sbReceivedData.ToString)
+            If sRcpStatus.Length > cnstMaxLenReceivedDataInStatus Then
+                sRcpStatus = sRcpStatus.Substring(0, cnstMaxLenReceivedDataInStatus)
             End If
-            sStat1 = "Unknown data received: " & sStat1
+            sRcpStatus = "Unknown data received: " & sRcpStatus
         End If
         'Timeouts ergänzen
         If m_oRcp Is Nothing AndAlso Not m_i64ListenTimeout = 0 Then
             Dim i64Distance As Long = m_i64ListenTimeout - DateAndTimeLib.DAT_GetCurrentSecond()
             If i64Distance > 0 Then
-                If Len(sStat1) Then sStat1 &= " "
-                sStat1 &= "ListenTimeout in " & i64Distance & " s"
+                If Len(sRcpStatus) Then sRcpStatus &= " "
+                sRcpStatus &= "ListenTimeout in " & i64Distance & " s"
             ElseIf i64Distance <= 0 Then
-                If Len(sStat1) Then sStat1 &= " "
-                sStat1 &= "ListenTimeout"
+                If Len(sRcpStatus) Then sRcpStatus &= " "
+                sRcpStatus &= "ListenTimeout"
             End If
         End If
         If m_oRcp Is Nothing AndAlso Not m_i64AliveTimeout = 0 Then
             Dim i64Distance As Long = m_i64AliveTimeout - DateAndTimeLib.DAT_GetCurrentSecond()
             If i64Distance > 0 Then
-                If Len(sStat1) Then sStat1 &= " "
-                sStat1 &= "AliveTimeout in " & i64Distance & " s"
+                If Len(sRcpStatus) Then sRcpStatus &= " "
+                sRcpStatus &= "AliveTimeout in " & i64Distance & " s"
             ElseIf i64Distance <= 0 Then
-                If Len(sStat1) Then sStat1 &= " "
-                sStat1 &= "AliveTimeout"
+                If Len(sRcpStatus) Then sRcpStatus &= " "
+                sRcpStatus &= "AliveTimeout"
             End If
         End If
         'Status an echten oder hypothetischen Close anführen
         If m_sCloseReason IsNot Nothing Then
-            If Len(sStat1) Then sStat1 &= " "
-            sStat1 &= "Closed by " & m_sCloseReason
+            If Len(sRcpStatus) Then sRcpStatus &= " "
+            sRcpStatus &= "Closed by " & m_sCloseReason
         End If
         'Connection etc.
-        sStat3 = ""
+        sDirection = ""
         With ctlTcpSock1
             If .IsBusy Then
                 ' "§" marks an encrypted connection. The arrow points left for accepted
                 ' connections and right for outgoing ones, e.g. "A <-§- B:    status".
                 Dim sEnc As String = If(IsEncrypted, "§", "")
                 If .TcpAccepted Then
-                    sStat3 = " <-" & sEnc & "- "
+                    sDirection = " <-" & sEnc & "- "
                 Else
-                    sStat3 = " -" & sEnc & "-> "
+                    sDirection = " -" & sEnc & "-> "
                 End If
             End If
         End With
         ' An empty status keeps the previous one.
-        If Len(sStat1) Then m_sStatus = sStat1
-        If Len(sStat) Then s_sStat0 = sStat
-        If Len(sStat2) Then s_sStat2 = sStat2
-        If Len(sStat3) Then s_sStat3 = sStat3
+        If Len(sRcpStatus) Then m_sStatus = sRcpStatus
+        If Len(sStat) Then s_sLocalProt = sStat
+        If Len(sRemoteProt) Then s_sRemoteProt = sRemoteProt
+        If Len(sDirection) Then s_sDirection = sDirection
         sStat = ""
-        If Len(s_sStat0) Then
+        If Len(s_sLocalProt) Then
             ' An unknown remote protocol is shown as "?" once a local protocol is known.
-            If Len(s_sStat2) = 0 Then s_sStat2 = "?"
-            sStat = s_sStat0 & s_sStat3 & s_sStat2 & ":    "
+            If Len(s_sRemoteProt) = 0 Then s_sRemoteProt = "?"
+            sStat = s_sLocalProt & s_sDirection & s_sRemoteProt & ":    "
         End If
         labStatus.Text = sStat & m_sStatus
     End Sub
