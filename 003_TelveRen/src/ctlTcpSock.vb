@@ -915,7 +915,7 @@ Public Class ctlTcpSock
                 iWinsockErr = ws.ErrorCode
                 sDescription &= "Error " & ws.ErrorCode & ": "
                 Select Case ws.ErrorCode
-                    Case 10048
+                    Case SocketError.AddressAlreadyInUse
                         ' TCP/IP Listen on port failed (normally) => find out owners of this port
                         If cep IsNot Nothing Then
                             Dim ns As New cNetStat(Me)
@@ -926,12 +926,12 @@ Public Class ctlTcpSock
                         ' the standard text 'only one usage of each socket address' is not a good description; we will give the user more information
                         sWinsockErr = ws.Message
                         sDescription &= sWinsockErr
-                    Case 10053
+                    Case SocketError.ConnectionAborted
                         ' remote host detected the disconnect with WinSockExc 10053
                         m_eDisconnectReason = TCP_DISCONNECT_DETECTION.TDD_error_10053
                         StatusHandler(TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST)
                         Exit Sub
-                    Case 10054
+                    Case SocketError.ConnectionReset
                         ' remote host detected the disconnect with WinSockExc 10054
                         m_eDisconnectReason = TCP_DISCONNECT_DETECTION.TDD_error_10054
                         StatusHandler(TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST)
@@ -955,7 +955,7 @@ Public Class ctlTcpSock
     Private Sub PortInfoHandler(ByVal sender As cNetStat, ByVal iPort As Integer, ByVal sTransportLayerProtocol As String, _
                                 ByVal loci As List(Of cNetStat.cConnectionInfo), ByVal oUserData As Object)
         Dim eErrCode As cNetworkError.eNetworkError = cNetworkError.eNetworkError.ListenFailed_OnPort
-        Dim iWinsockErr As Integer = 10048
+        Dim iWinsockErr As Integer = SocketError.AddressAlreadyInUse
         Dim sWinsockErr As String = oUserData.ToString
         Dim sCaption As String = sWinsockErr
         Dim sCaller As String = "TcpSocket.PortInfoHandler"

@@ -367,7 +367,7 @@ Enqueue:
             End If
             labLastActivityTime.BackColor = Drawing.Color.Yellow
         Catch ex As SocketException
-            If ex.ErrorCode = 10013 AndAlso uf.sHostname = "255.255.255.255" AndAlso
+            If ex.ErrorCode = SocketError.AccessDenied AndAlso uf.sHostname = "255.255.255.255" AndAlso
                     Not m_us.uc.EnableBroadcast Then
                 ' Error: You tried to send to a broadcast address, but did not
                 '  allow broadcast
@@ -440,7 +440,7 @@ Enqueue:
             m_us.uc.Client.Bind(iep)
         Catch ex As SocketException
             Select Case ex.ErrorCode
-                Case 10048
+                Case SocketError.AddressAlreadyInUse
                     ' already used (from 'netstat -a' - port is already used by another program)
                     labStatus.Text = If(Len(sHostName) <> 0, "UDP " + sHostName + ":", "UDP port ") +
                                         CStr(iUdpPort) + " is already in use. Only one usage of each socket address (protocol/network address/port) is normally permitted!"
@@ -753,7 +753,7 @@ Enqueue:
                     iSocketExceptionErrorCode = se.ErrorCode
                     sDescription += "Error " + CStr(se.ErrorCode) + ": "
                     Select Case se.ErrorCode
-                        Case 10051
+                        Case SocketError.NetworkUnreachable
                             ' Reports the endpoint of the last send or listen, not necessarily the
                             ' one that failed.
                             sSocketExceptionErrorString = m_us.iep.Address.ToString
