@@ -821,7 +821,6 @@ Public Class ctlTcpSock
         If m_sbc Is Nothing OrElse m_sbc.bDisconnecting Then Exit Sub
 
         ' count data received
-        Dim iCount As Integer = aby.Length
         m_i64RcvBytes += aby.Length
         m_i64RcvPackets += 1
 
@@ -916,7 +915,7 @@ Public Class ctlTcpSock
                 iWinsockErr = ws.ErrorCode
                 sDescription &= "Error " & ws.ErrorCode & ": "
                 Select Case ws.ErrorCode
-                    Case 10048
+                    Case SocketError.AddressAlreadyInUse
                         ' TCP/IP Listen on port failed (normally) => find out owners of this port
                         If cep IsNot Nothing Then
                             Dim ns As New cNetStat(Me)
@@ -927,12 +926,12 @@ Public Class ctlTcpSock
                         ' the standard text 'only one usage of each socket address' is not a good description; we will give the user more information
                         sWinsockErr = ws.Message
                         sDescription &= sWinsockErr
-                    Case 10053
+                    Case SocketError.ConnectionAborted
                         ' remote host detected the disconnect with WinSockExc 10053
                         m_eDisconnectReason = TCP_DISCONNECT_DETECTION.TDD_error_10053
                         StatusHandler(TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST)
                         Exit Sub
-                    Case 10054
+                    Case SocketError.ConnectionReset
                         ' remote host detected the disconnect with WinSockExc 10054
                         m_eDisconnectReason = TCP_DISCONNECT_DETECTION.TDD_error_10054
                         StatusHandler(TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST)
@@ -956,7 +955,7 @@ Public Class ctlTcpSock
     Private Sub PortInfoHandler(ByVal sender As cNetStat, ByVal iPort As Integer, ByVal sTransportLayerProtocol As String, _
                                 ByVal loci As List(Of cNetStat.cConnectionInfo), ByVal oUserData As Object)
         Dim eErrCode As cNetworkError.eNetworkError = cNetworkError.eNetworkError.ListenFailed_OnPort
-        Dim iWinsockErr As Integer = 10048
+        Dim iWinsockErr As Integer = SocketError.AddressAlreadyInUse
         Dim sWinsockErr As String = oUserData.ToString
         Dim sCaption As String = sWinsockErr
         Dim sCaller As String = "TcpSocket.PortInfoHandler"
@@ -1042,7 +1041,7 @@ Public Class ctlTcpSock
             Case TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_REMOTE_HOST
                 m_dtConnectionEnd = Now
                 StartBlockingTime()
-                Dim sCloseInfo As String = "from remote host detected by " & CType(Replace(m_eDisconnectReason.ToString.Substring(4), "_", " "), String)
+                Dim sCloseInfo As String = "from remote host detected by " & Replace(m_eDisconnectReason.ToString.Substring(4), "_", " ")
                 labStatus.Text = "Disconnected " & sCloseInfo
                 labDirection.Text = "--#"
                 RaiseEvent evTcpClosed(Me, sCloseInfo)
@@ -1052,7 +1051,7 @@ Public Class ctlTcpSock
             Case TCP_SOCKET_STATUS.TSS_DISCONNECTED_BY_MYSELF
                 m_dtConnectionEnd = Now
                 StartBlockingTime()
-                Dim sCloseInfo As String = "from myself detected by " & CType(Replace(m_eDisconnectReason.ToString.Substring(4), "_", " "), String)
+                Dim sCloseInfo As String = "from myself detected by " & Replace(m_eDisconnectReason.ToString.Substring(4), "_", " ")
                 labStatus.Text = "Disconnected " & sCloseInfo
                 labDirection.Text = "#--"
                 ResetSocket()
