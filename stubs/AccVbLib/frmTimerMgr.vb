@@ -14,7 +14,6 @@ Public Class frmTimerMgr
         TMR_TYPE_1SEC = TIMERS_SECONDS
         TIMER_TYPE_SECONDLY_TASK = TIMERS_SECONDS
         WaitingForProtocolVar = 3                       ' every second, while a TCP connection waits
-        WaitingForPoolConnect = WaitingForProtocolVar
         TIMER_GERMANCENTRALTIME5SECONDS = 4             ' every 5 seconds
         TIMER3_SECONDS = 5                              ' every 30 seconds
         TIMER_APPRUNSECONDS30 = TIMER3_SECONDS
