@@ -10,7 +10,7 @@ Public Class cRcpDispatcher
     Private ReadOnly m_loIRcp As New List(Of IRcp)
 
     ''' <summary>
-    ''' This is our 'Init' method, but NOT implementing our 'IRalvibexVbClass.Init' interface mwthod, which does not sons anyway, so I leave it Friend.
+    ''' This is our 'Init' method, but NOT implementing the 'Init' method of our base class cAccVbClass, which makes no sense here, so I leave it Friend.
     ''' </summary>
     ''' <param name="oTCP"></param>
     Friend Sub New(oTCP As ctlTcpRcp, loIRcp As List(Of IRcp))

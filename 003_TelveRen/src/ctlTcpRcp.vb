@@ -418,7 +418,7 @@ Public Class ctlTcpRcp : Inherits AccVbUserControl
     End Function
     'Anruf an Server(IP,Port), der von unser Listener entgegengenommen werden kann
     Private Sub RequestHandler(ByVal sender As Object, ByVal sbc As ctlTcpSock.cSockBufCep)
-        ' Requests are handled only while MideVia_AppStatus is at most APPSTATUS_Closing.
+        ' Requests are handled only while AccVb_AppStatus is at most APPSTATUS_Closing.
         If AccVb_AppStatus <= AccVbLib.AccVbLib.APPSTATUS_Closing Then
             Try
                 ' IP-Address prüfen

@@ -100,7 +100,7 @@ Public Class ctlUdpSock
         End If
         st_bCalled = True
 
-        'call the OnLoad method of the base class RalvibexVbUserControl
+        'call the OnLoad method of the base class AccVbUserControl
         'this will call internal initialization activities in the base class
         Me.OnLoad(EventArgs.Empty)
         ' The handle must exist before any socket callback, because callbacks use BeginInvoke only
