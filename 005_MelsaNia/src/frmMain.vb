@@ -33,18 +33,18 @@ Partial Friend Class frmMain
             MultiLang_Row(50, "An dem Video-Arbeitsplatz, der diesen Alarmruf annimmt, wird der Maßnahmentext angezeigt") & "," & vbCr & _
             MultiLang_Row(51, "die Bildquelle im angegebenen Schutzobjekt gewählt und eine Livebildaufschaltung gestartet") & "." & vbCr & vbCr & _
             MultiLang_Row(52, "Weitere mögliche Parameter") & ":" & vbCr & _
-            "cam" & Chr(9) & "  " & MultiLang_Row(73, "Wählt eine Kamera, entweder anhand des Namens, oder - mit vorangestelltem # - anhand ihrer Nummer") & "." & vbCr & _
-            "va" & Chr(9) & "  " & MultiLang_Row(53, "Gibt den Video-Arbeitsplatz mit dem angegebenen Namen als Empfänger des Alarms vor") & "." & vbCr & _
-            "ae" & Chr(9) & "  " & MultiLang_Row(54, "Gibt die Anzeige-Einheit mit dem angegebenen Namen als Empfänger des Aufschaltauftrags vor") & "." & vbCr & _
-            "od" & Chr(9) & "  " & MultiLang_Row(55, "Übergibt die Objektdaten des gewählten Schutzobjektes") & "." & vbCr & _
-            "time" & Chr(9) & "  " & MultiLang_Row(56, "Setzt den Alarmzeitpunkt (roter Pfeil) auf die angegebene Zeit") & "." & vbCr & _
-            "         " & Chr(9) & "  " & MultiLang_Row(57, "Beispiel: time=06.02.2006 17:45:30") & vbCr & _
-            "         " & Chr(9) & "  " & MultiLang_Row(58, "Mit time=now wird die aktuelle Zeit als Alarmzeit eingesetzt") & "." & vbCr & _
-            "timeout" & Chr(9) & "  " & MultiLang_Row(59, "Zeit [s] nach der spätestens der Versuch der Alarmzustellung abgebrochen wird") & "." & vbCr & _
-            "retries" & Chr(9) & "  " & MultiLang_Row(75, "Anzahl Versuche nach denen der Versuch der Alarmzustellung abgebrochen wird") & "." & vbCr & _
-            "nolive" & Chr(9) & "  " & MultiLang_Row(60, "Keine automatische Live-Aufschaltung bei Annahme des Alarms") & "." & vbCr & _
-            "x;y;w;h" & Chr(9) & "  " & MultiLang_Row(74, "Gibt die Koordinaten des %APPFAMILY%-Fensters vor") & "." & vbCr & _
-            "mini" & Chr(9) & "  " & MultiLang_Row(61, "Startet das Fenster von %APPFAMILY%_%APPCOMPONENT% verkleinert in der Taskleiste") & "." & vbCr & vbCr & _
+            "cam" & vbTab & "  " & MultiLang_Row(73, "Wählt eine Kamera, entweder anhand des Namens, oder - mit vorangestelltem # - anhand ihrer Nummer") & "." & vbCr & _
+            "va" & vbTab & "  " & MultiLang_Row(53, "Gibt den Video-Arbeitsplatz mit dem angegebenen Namen als Empfänger des Alarms vor") & "." & vbCr & _
+            "ae" & vbTab & "  " & MultiLang_Row(54, "Gibt die Anzeige-Einheit mit dem angegebenen Namen als Empfänger des Aufschaltauftrags vor") & "." & vbCr & _
+            "od" & vbTab & "  " & MultiLang_Row(55, "Übergibt die Objektdaten des gewählten Schutzobjektes") & "." & vbCr & _
+            "time" & vbTab & "  " & MultiLang_Row(56, "Setzt den Alarmzeitpunkt (roter Pfeil) auf die angegebene Zeit") & "." & vbCr & _
+            "         " & vbTab & "  " & MultiLang_Row(57, "Beispiel: time=06.02.2006 17:45:30") & vbCr & _
+            "         " & vbTab & "  " & MultiLang_Row(58, "Mit time=now wird die aktuelle Zeit als Alarmzeit eingesetzt") & "." & vbCr & _
+            "timeout" & vbTab & "  " & MultiLang_Row(59, "Zeit [s] nach der spätestens der Versuch der Alarmzustellung abgebrochen wird") & "." & vbCr & _
+            "retries" & vbTab & "  " & MultiLang_Row(75, "Anzahl Versuche nach denen der Versuch der Alarmzustellung abgebrochen wird") & "." & vbCr & _
+            "nolive" & vbTab & "  " & MultiLang_Row(60, "Keine automatische Live-Aufschaltung bei Annahme des Alarms") & "." & vbCr & _
+            "x;y;w;h" & vbTab & "  " & MultiLang_Row(74, "Gibt die Koordinaten des %APPFAMILY%-Fensters vor") & "." & vbCr & _
+            "mini" & vbTab & "  " & MultiLang_Row(61, "Startet das Fenster von %APPFAMILY%_%APPCOMPONENT% verkleinert in der Taskleiste") & "." & vbCr & vbCr & _
             MultiLang_Row(62, "Alle Parameter werden durch Semikolon getrennt; daher darf in den Parametern kein ; vorkommen") & "!" & vbCr & _
             MultiLang_Row(63, "Bei Maßnahmentext und Daten können mit \n Zeilenvorschübe, mit \t Tabulatorsprünge definiert werden") & "." & vbCr & vbCr & _
             MultiLang_Row(64, "Bitte nehmen Sie in den nachfolgenden Feldern die Einstellungen vor, mit denen") & vbCr & _
