@@ -40,9 +40,9 @@ Public Module GarvoTia
   ' mode suppresses the message entirely.
   If (Not lVersion = ACCLAUM_VERSION) Then
    If Not AccVb_SilentMode Then
-    MsgBox(sSender + " has a version conflict with GarvoTia.dll" + Chr(13) + Chr(13) + _
-           "  Version needed: " + CStr(lVersion) + Chr(13) + _
-           "  Version available: " + CStr(ACCLAUM_VERSION) + Chr(13) + Chr(13) + _
+    MsgBox(sSender + " has a version conflict with GarvoTia.dll" + vbCr + vbCr + _
+           "  Version needed: " + CStr(lVersion) + vbCr + _
+           "  Version available: " + CStr(ACCLAUM_VERSION) + vbCr + vbCr + _
            "Please update your software to avoid problems!", _
            MsgBoxStyle.Critical, _
            AccVb_AppFamily + " - " + AccVb_AppComponent)
