@@ -439,8 +439,9 @@ namespace EllaVel
 						else
 						{
 							// Walks back from the item row by row, summing heights (widths when horizontal)
-							// while they fit in the panel, so the item ends up in the last visible row. With
-							// 50 high items, a 120 high panel and iN 5, the top item becomes 4.
+							// while they fit in the panel, so the item ends up in the last visible row, or in the top
+							// row when it alone does not fit. With 50 high items, a 120 high panel and iN 5, the top
+							// item becomes 4.
 							int iY = 0;
 							m_iTopItem = iN;
 							while (m_iTopItem >= 0 && iY + (bVert ? m_loctlItems[m_iTopItem].Height : m_loctlItems[m_iTopItem].Width) <= (bVert ? panelControls.Height : panelControls.Width))
@@ -448,7 +449,7 @@ namespace EllaVel
 								iY += bVert ? m_loctlItems[m_iTopItem].Height : m_loctlItems[m_iTopItem].Width;
 								m_iTopItem -= iStep;
 							}
-							m_iTopItem += iStep;
+							m_iTopItem = Math.Min(m_iTopItem + iStep, iN);
 						}
 						m_iTopItem -= m_iTopItem % iStep;
 						Rebuild();

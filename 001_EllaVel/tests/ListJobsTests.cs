@@ -107,6 +107,12 @@ namespace EllaVel.Tests
 				lst.SelectControl(lst.Items[5]);
 				Assert.Same(lst.Items[5], lst.CurrentSelected);
 				Assert.Equal(new[] { "desel null", "sel 2", "desel 2", "sel 5" }, m_lsEvents);
+				// A list area lower than an item: the clicked item that shows stays on the panel.
+				frm.ClientSize = new Size(217, 15);
+				Control ctlShown = lst.Items[TopItem(lst)];
+				((Button)ctlShown.Controls[0]).PerformClick();
+				Assert.True(WaitFor(() => lst.CurrentSelected == ctlShown));
+				Assert.Equal(lst.Items.IndexOf(ctlShown), TopItem(lst));
 			}
 		}
 
